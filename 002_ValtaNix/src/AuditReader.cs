@@ -1,0 +1,91 @@
+namespace ValtaNix
+{
+    using System;
+    using System.Runtime.CompilerServices;
+    using System.Runtime.Versioning;
+
+    public class AuditReader
+    {
+        private AuditReader()
+        {
+        }
+
+        /// <summary>
+        /// Starts the native cursor at datestart; true means an entry was written through
+        /// pAuditRec.
+        /// </summary>
+        private static unsafe bool ReadFirstAuditEntry(int datestart, AUDIT_REC** pAuditRec)
+        {
+            return (Module1.RALLATO_GetFirstAuditVRec(pAuditRec, datestart) != 0);
+        }
+
+        /// <summary>
+        /// Advances the same native cursor; false ends the scan.
+        /// </summary>
+        private static unsafe bool ReadNextAudit(AUDIT_REC** pAuditRec)
+        {
+            return (Module1.RALLATO_GetNextAuditVRec(pAuditRec) != 0);
+        }
+
+        /// <summary>
+        /// An entry passes when its date lies in [sdate, edate] inclusive, its user matches
+        /// provlist and its type matches; type -1 accepts every type.
+        /// </summary>
+        private static unsafe bool MeetsFilter(int sdate, int edate, sbyte* provlist, int type, AUDIT_REC* pAuditRec)
+        {
+            if ((pAuditRec->DateStamp >= sdate) && (pAuditRec->DateStamp <= edate))
+            {
+                sbyte* numPtr;
+                // A null or empty provlist skips the user check, so every user passes.
+                if (provlist != null)
+                {
+                    numPtr = provlist;
+                    if (*provlist != 0)
+                    {
+                        do
+                        {
+                            numPtr++;
+                        }
+                        while (*numPtr != 0);
+                    }
+                    if (((long)(numPtr - provlist)) > 0)
+                    {
+                        // Offset 0x1d is the user field that ConvertEntry also reads; the
+                        // comparison ignores case.
+                        if (Module1.strcmpi((sbyte*)pAuditRec + 0x1d, provlist) != 0)
+                        {
+                            return false;
+                        }
+                    }
+                }
+                if ((pAuditRec->AuditType != type) && (type != -1))
+                {
+                    return false;
+                }
+                return true;
+            }
+            return false;
+        }
+
+        /// <summary>
+        /// A null pointer yields a record with zero numbers and null strings rather than null.
+        /// </summary>
+        private unsafe AuditRec ConvertEntry(AUDIT_REC* pAuditRec)
+        {
+            AuditRec rec = new AuditRec();
+            if (pAuditRec != null)
+            {
+                rec.AuditId = pAuditRec->AuditKey;
+                rec.Date = pAuditRec->DateStamp;
+                rec.Time = pAuditRec->TimeStamp;
+                rec.Type = pAuditRec->AuditType;
+                // Both strings are read up to their terminating zero, so the native record must
+                // hold terminated text at 0x1d and 0x29.
+                rec.UserID = new string((sbyte*)pAuditRec + 0x1d);
+                rec.ProcedureRec = pAuditRec->ProcedureRec;
+                rec.Data = new string((sbyte*)pAuditRec + 0x29);
+            }
+            return rec;
+        }
+    }
+}

@@ -1,0 +1,13 @@
+Public Module modVersion
+    Public Const Major As String = "2.5"
+    Public Const Minor As Integer = 37
+    Public Const Revision As Integer = 16302
+
+    ' ------------------------------------------------------------------
+    ' When adding a new function, raise MINOR (middle number)
+    '
+    Public Function GetVersion() As String
+        ' The literal "2.5" is used here, not Major. Result: "2.5.37.16302".
+        Return "2.5" + "." + CStr(Minor) + "." + CStr(Revision)
+    End Function
+End Module
