@@ -1,0 +1,7 @@
+using Xunit;
+
+public class BuildTests
+{
+    [Fact]
+    public void TestAssemblyLoads() => Assert.Equal("Pms.Tests", typeof(BuildTests).Assembly.GetName().Name);
+}
