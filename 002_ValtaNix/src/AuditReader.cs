@@ -1,13 +1,46 @@
 namespace ValtaNix
 {
     using System;
+    using System.Collections.Generic;
     using System.Runtime.CompilerServices;
+    using System.Runtime.InteropServices;
     using System.Runtime.Versioning;
 
     public class AuditReader
     {
         private AuditReader()
         {
+        }
+
+        /// <summary>
+        /// Reads the audit entries dated sdate to edate, of the user userId (null or empty: every
+        /// user) and of the given type (-1: every type).
+        /// </summary>
+        public static unsafe AuditRec[] ReadAuditEntries(int sdate, int edate, string userId, int type)
+        {
+            List<AuditRec> entries = new List<AuditRec>();
+            AuditReader reader = new AuditReader();
+            AUDIT_REC* pAuditRec = null;
+            IntPtr provlist = Marshal.StringToHGlobalAnsi(userId);
+            try
+            {
+                if (ReadFirstAuditEntry(sdate, &pAuditRec))
+                {
+                    do
+                    {
+                        if (MeetsFilter(sdate, edate, (sbyte*)provlist, type, pAuditRec))
+                        {
+                            entries.Add(reader.ConvertEntry(pAuditRec));
+                        }
+                    }
+                    while (ReadNextAudit(&pAuditRec));
+                }
+            }
+            finally
+            {
+                Marshal.FreeHGlobal(provlist);
+            }
+            return entries.ToArray();
         }
 
         /// <summary>

@@ -44,9 +44,9 @@ namespace ValtaNix
                 else
                 {
                     Boolean aborted = false;
-                    // Only an OK result with aborted set to true yields an identifier; every other
+                    // Only an OK result that was not aborted yields an identifier; every other
                     // combination returns an empty string.
-                    if (SelectPatientForm.Launch(ref pat, ref aborted, "") == SelectPatientForm.ReturnValueEnum.OK && aborted == retValue)
+                    if (SelectPatientForm.Launch(ref pat, ref aborted, "") == SelectPatientForm.ReturnValueEnum.OK && aborted != retValue)
                     {
                         PatId = pat.PatientIdentifier;
                     }

@@ -8,7 +8,7 @@ namespace ValtaNix
     using System.Runtime.CompilerServices;
     using System.Runtime.Versioning;
 
-    internal class HelperStuff
+    public class HelperStuff
     {
         private HelperStuff()
         {
@@ -47,7 +47,7 @@ namespace ValtaNix
         /// Returns true only when the native database initializes and the ODBC query runs; the
         /// row's contents are not examined.
         /// </summary>
-        internal static bool ValidateClientCreditals(string connectionString)
+        public static bool ValidateClientCreditals(string connectionString)
         {
             OdbcConnection DCon = new OdbcConnection();
             DCon.ConnectionString = connectionString;

@@ -18,6 +18,14 @@ namespace ValtaNix
         private string _PelneroExePath;
 
         /// <summary>
+        /// Attaches the resolver that loads the practice libraries from the install folder.
+        /// </summary>
+        public WorkingDirOverrider()
+        {
+            AppDomain.CurrentDomain.AssemblyResolve += new ResolveEventHandler(CurrentDomain_AssemblyResolve);
+        }
+
+        /// <summary>
         /// Must remove the same static handler that was added, otherwise later resolution failures
         /// in this AppDomain keep probing the install folder.
         /// </summary>

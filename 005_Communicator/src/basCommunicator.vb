@@ -57,7 +57,7 @@ EH_Continue:
         gTrayMenu.SupportPackages = True
         gTrayMenu.PreviewCalls = IsTrue(GetSetting("User\Interface\Preview", ""))
         gTrayMenu.SupportDtmf = IsTrue(xItem.Value("Dtmf", "1"))
-        gTrayMenu.Initialize(gAppDisplayName, xMenu, Device)
+        gTrayMenu.Initialize(gAppDisplayName, xMenu, UCClientUI.UCClientUi.Device)
 
 
     End Sub
@@ -191,7 +191,7 @@ EH_Continue:
                 SetComboId(frmAB.cmbDevice, xValues.Value("DeviceId"))
                 frmAB.btnSearch_Click(Nothing, Nothing)
 
-            Case "SHOWCALL"
+            Case "SHOWCALL", "SOFTPHONE"
                 ShowPhone()
 
             Case "SETTINGS"
@@ -240,6 +240,9 @@ EH_Continue:
                 ' The connection's custom data is saved only when sId is non-empty after the
                 ' lookup.
                 If Len(sId) > 0 Then
+                    If Right(sParam, 1) = ")" Then
+                        sParam = Left(sParam, Len(sParam) - 1)
+                    End If
                     xMods = New dbValues()
                     xMods.Value("Custom") = sParam
                     xMods.Value("Id") = sId
@@ -287,7 +290,7 @@ EH_Continue:
             Case "SENDDIGITS"
                 ' For "SendDigits(digits=123)", this gives "123". Without "=", the whole parameter
                 ' is kept, minus any ")".
-                sParam = Replace(Mid(sParam, InStr(sParam & "=", "=") + 1), ")", "")
+                sParam = Replace(Mid(sParam, InStr(sParam, "=") + 1), ")", "")
                 ShowDtmf(sParam, gfrmPhone)
 
             Case Else

@@ -7,7 +7,7 @@ Module Areas
 #Region " Area Codes "
 
   '-- Connection to Locations database (Areas.lib)
-  Public gLocConn As OleDb.OleDbConnection = Nothing
+  Public gLocConn As Mono.Data.Sqlite.SqliteConnection = Nothing
 
   '-- <Locations>
   Public gLocations As New UCClient.dbPacket
@@ -47,7 +47,7 @@ Module Areas
     Dim iDigits, iTemp, iLenMin, iLenMax As Integer
     Dim oArea, oCountry As UCClient.dbPacket
     Dim sLocalAreaName As String
-    Dim oTemp As OleDb.OleDbDataReader
+    Dim oTemp As Mono.Data.Sqlite.SqliteDataReader
     Dim sLocalAreaCode As String
     Dim sDesc As String = ""
 
@@ -402,8 +402,8 @@ CheckRes:
       oTimeZone = GetTimeZone("TimeZone", lTimeZoneId)
 
       If lTimeZoneId2 > 0 Then
-        oTimeZone2 = GetTimeZone("TimeZone", lTimeZoneId)
-        oTimeZone = Nothing
+        oTimeZone2 = GetTimeZone("TimeZone2", lTimeZoneId2)
+        GetLocation.Append(oTimeZone2)
 
       ElseIf lTimeZoneId <> oNewLocation.Value("TimeZone\Id", 0) Then
         oTimeZone("DisplayName") = QT("TimeZone:" & oTimeZone("Name"))
@@ -433,7 +433,7 @@ EndSub:
 
     sTel = Replace(sTel, "+", "")
 
-    Dim oTemp As OleDb.OleDbDataReader
+    Dim oTemp As Mono.Data.Sqlite.SqliteDataReader
     Dim oArea As UCClient.dbPacket
 
     oTemp = GetLocationRes(sTel & "")
@@ -466,13 +466,13 @@ EndSub:
   ''' longest Country.Code prefix of up to 5 digits, or Nothing. sTel is ByRef and may be rewritten.
   ''' The caller must close the reader.
   ''' </summary>
-  Private Function GetLocationRes(ByRef sTel As String) As OleDb.OleDbDataReader
+  Private Function GetLocationRes(ByRef sTel As String) As Mono.Data.Sqlite.SqliteDataReader
 
     On Error GoTo EndSub
 
     Dim vOK As Boolean
-    Dim oConnCmd As OleDb.OleDbCommand = Nothing
-    Dim oTemp As OleDb.OleDbDataReader = Nothing
+    Dim oConnCmd As Mono.Data.Sqlite.SqliteCommand = Nothing
+    Dim oTemp As Mono.Data.Sqlite.SqliteDataReader = Nothing
 
     If gLocConn Is Nothing Then
       InitializeLocation()
@@ -489,7 +489,7 @@ AskLocation:
     sTemp = sTel
     Do While Len(sTemp) > 0
 
-      oConnCmd = New OleDb.OleDbCommand("SELECT Country.Id AS CId, Country.Code AS CCode, Country.Name as CName, Country.LocalName as CLocalName, Country.RemainderMin as CRemainderMin, Country.RemainderMax as CRemainderMax, Country.TimeZoneId as CTimeZoneId, Country.TimeZoneId2 as CTimeZoneId2, Country.LanguageCode, StdAccess, InternationalAccess, Area.* FROM Area left outer join Country ON Area.CountryId  = Country.ID where Area.Code=?", gLocConn)
+      oConnCmd = New Mono.Data.Sqlite.SqliteCommand("SELECT Country.Id AS CId, Country.Code AS CCode, Country.Name as CName, Country.LocalName as CLocalName, Country.RemainderMin as CRemainderMin, Country.RemainderMax as CRemainderMax, Country.TimeZoneId as CTimeZoneId, Country.TimeZoneId2 as CTimeZoneId2, Country.LanguageCode, StdAccess, InternationalAccess, Area.* FROM Area left outer join Country ON Area.CountryId  = Country.ID where Area.Code=?", gLocConn)
       oConnCmd.Parameters.AddWithValue("@Code", sTemp)
       oTemp = oConnCmd.ExecuteReader()
       oConnCmd.Dispose()
@@ -515,7 +515,7 @@ AskLocation:
     Do While Len(sTemp) > 0
 
       ' A constant empty Code and Id 0 let callers tell a country-only match from an area match.
-      oConnCmd = New OleDb.OleDbCommand("SELECT Country.Id AS CId, Country.Code AS CCode, Country.Name as CName, Country.LocalName as CLocalName, Country.RemainderMin as CRemainderMin, Country.RemainderMax as CRemainderMax, Country.TimeZoneId as CTimeZoneId, Country.TimeZoneId2 as CTimeZoneId2, '' as Code, 0 as Id, '' as Name, InternationalAccess, StdAccess FROM Country where Code=?", gLocConn)
+      oConnCmd = New Mono.Data.Sqlite.SqliteCommand("SELECT Country.Id AS CId, Country.Code AS CCode, Country.Name as CName, Country.LocalName as CLocalName, Country.RemainderMin as CRemainderMin, Country.RemainderMax as CRemainderMax, Country.TimeZoneId as CTimeZoneId, Country.TimeZoneId2 as CTimeZoneId2, '' as Code, 0 as Id, '' as Name, InternationalAccess, StdAccess FROM Country where Code=?", gLocConn)
       oConnCmd.Parameters.AddWithValue("@Code", sTemp)
       oTemp = oConnCmd.ExecuteReader()
       oConnCmd.Dispose()
@@ -548,18 +548,18 @@ EndSub:
   ''' <summary>
   ''' Longest-prefix match in the Special table, limited to one country.
   ''' </summary>
-  Private Function GetSpecialRes(ByVal sTel As String, CountryId As Long) As OleDb.OleDbDataReader
+  Private Function GetSpecialRes(ByVal sTel As String, CountryId As Long) As Mono.Data.Sqlite.SqliteDataReader
 
     On Error GoTo EndSub
 
-    Dim oConnCmd As OleDb.OleDbCommand
-    Dim oTemp As OleDb.OleDbDataReader
+    Dim oConnCmd As Mono.Data.Sqlite.SqliteCommand
+    Dim oTemp As Mono.Data.Sqlite.SqliteDataReader
     Dim sTemp As String
 
     sTemp = sTel
     Do While Len(sTemp) > 0
 
-      oConnCmd = New OleDb.OleDbCommand("SELECT * from Special where Code=? and CountryId=" & CountryId, gLocConn)
+      oConnCmd = New Mono.Data.Sqlite.SqliteCommand("SELECT * from Special where Code=? and CountryId=" & CountryId, gLocConn)
       oConnCmd.Parameters.AddWithValue("@Code", sTemp)
       oTemp = oConnCmd.ExecuteReader()
       oConnCmd.Dispose()
@@ -584,12 +584,12 @@ EndSub:
   ''' Returns Nothing for a Null or zero id. TimeZoneId is untyped, and adding 0 coerces it to a
   ''' number.
   ''' </summary>
-  Private Function GetTimeZone(ByVal sName As String, TimeZoneId) As UCClient.dbPacket
+  Private Function GetTimeZone(ByVal sName As String, TimeZoneId As Object) As UCClient.dbPacket
 
     On Error GoTo EndSub
 
-    Dim oConnCmd As OleDb.OleDbCommand
-    Dim oTemp As OleDb.OleDbDataReader
+    Dim oConnCmd As Mono.Data.Sqlite.SqliteCommand
+    Dim oTemp As Mono.Data.Sqlite.SqliteDataReader
     Dim oTimeZone As UCClient.dbPacket = Nothing
 
     If VarType(TimeZoneId) = VariantType.Null Then Return Nothing
@@ -598,7 +598,7 @@ EndSub:
 
     If TimeZoneId = 0 Then Return Nothing
 
-    oConnCmd = New OleDb.OleDbCommand("SELECT * from TimeZone where Id=" & TimeZoneId, gLocConn)
+    oConnCmd = New Mono.Data.Sqlite.SqliteCommand("SELECT * from TimeZone where Id=" & TimeZoneId, gLocConn)
     oTemp = oConnCmd.ExecuteReader()
     oConnCmd.Dispose()
 
@@ -625,13 +625,13 @@ EndSub:
 
     '-- Open the Locations database
     If Exist(gCurrPath & "Areas.lib") Then
-      gLocConn = New OleDb.OleDbConnection
+      gLocConn = New Mono.Data.Sqlite.SqliteConnection
 
       ' Jet is available only to 32-bit processes, so 64-bit processes use ACE.
       If Environment.Is64BitProcess Then
-        gLocConn.ConnectionString = "Provider=Microsoft.Ace.OLEDB.12.0;Data source=" & gCurrPath & "Areas.lib"
+        gLocConn.ConnectionString = "Data Source=" & gCurrPath & "Areas.lib"
       Else
-        gLocConn.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & gCurrPath & "Areas.lib"
+        gLocConn.ConnectionString = "Data Source=" & gCurrPath & "Areas.lib"
       End If
 
       gLocConn.Open()
@@ -657,8 +657,8 @@ EndSub:
 
     On Error GoTo EndSub
 
-    Dim oAreas As OleDb.OleDbCommand
-    Dim oArea As OleDb.OleDbDataReader
+    Dim oAreas As Mono.Data.Sqlite.SqliteCommand
+    Dim oArea As Mono.Data.Sqlite.SqliteDataReader
     Dim sLocalName, sName As String
     Dim oLocation As New UCClient.dbPacket("Loc" & iLocationId)
 
@@ -682,7 +682,7 @@ EndSub:
     If gFirstAreaId = 0 Then gFirstAreaId = iLocationId
 
     '-- SELECT Area.* FROM Area where Area.Id=iLocationId
-    oAreas = New OleDb.OleDbCommand("SELECT * FROM Area where Id=" & iLocationId, gLocConn)
+    oAreas = New Mono.Data.Sqlite.SqliteCommand("SELECT * FROM Area where Id=" & iLocationId, gLocConn)
     oArea = oAreas.ExecuteReader()
     oAreas.Dispose()
 
@@ -696,7 +696,7 @@ EndSub:
       oArea.Close()
 
       '-- SELECT Country.* FROM Country where Country.Id=Area.CountryId
-      oAreas = New OleDb.OleDbCommand("SELECT * FROM Country where Id=" & oLocation.Value("Area\CountryId"), gLocConn)
+      oAreas = New Mono.Data.Sqlite.SqliteCommand("SELECT * FROM Country where Id=" & oLocation.Value("Area\CountryId"), gLocConn)
       oArea = oAreas.ExecuteReader()
       oAreas.Dispose()
 
@@ -736,7 +736,7 @@ EndSub:
 
     On Error GoTo EndSub
 
-    Dim oTemp As OleDb.OleDbDataReader
+    Dim oTemp As Mono.Data.Sqlite.SqliteDataReader
     Dim sTemp As String
 
     sTemp = DigitsOnly(sTel, False)
@@ -779,7 +779,7 @@ EndSub:
 
     On Error GoTo EndSub
 
-    Dim oTemp As OleDb.OleDbDataReader
+    Dim oTemp As Mono.Data.Sqlite.SqliteDataReader
     Dim sTemp As String
 
     sTemp = DigitsOnly(sTel, False)

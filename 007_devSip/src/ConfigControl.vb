@@ -77,7 +77,7 @@ L1:
 	End Sub
 
     Dim gLocPath As String
-    Dim gLocConn As New OleDb.OleDbConnection
+    Dim gLocConn As New Mono.Data.Sqlite.SqliteConnection
     Dim m_CountryId As Integer = 0
     Dim m_IntAccess As String = ""
     Dim m_StdAccess As String = ""
@@ -118,8 +118,8 @@ L1:
 
         Dim obj As New clsLocation
         obj = Me.locCountry.SelectedItem
-        Dim loccomm As New OleDb.OleDbCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & obj.Id & " and not NonGeographic order by Area.Name", gLocConn)
-        Dim locdata As System.Data.OleDb.OleDbDataReader = loccomm.ExecuteReader
+        Dim loccomm As New Mono.Data.Sqlite.SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & obj.Id & " and not NonGeographic order by Area.Name", gLocConn)
+        Dim locdata As Mono.Data.Sqlite.SqliteDataReader = loccomm.ExecuteReader
 
         If locdata Is Nothing Then Exit Sub
 
@@ -170,12 +170,12 @@ L0:
         Resume Next
 L1:
 
-        gLocPath = My.Application.Info.DirectoryPath & "\"
-        gLocConn = New OleDb.OleDbConnection
+        gLocPath = gCurrPath
+        gLocConn = New Mono.Data.Sqlite.SqliteConnection
         If Environment.Is64BitProcess Then
-            gLocConn.ConnectionString = "Provider=Microsoft.Ace.Oledb.12.0;Data source=" & gLocPath & "Areas.lib"
+            gLocConn.ConnectionString = "Data Source=" & gLocPath & "Areas.lib"
         Else
-            gLocConn.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & gLocPath & "Areas.lib"
+            gLocConn.ConnectionString = "Data Source=" & gLocPath & "Areas.lib"
         End If
 
         gLocConn.Open()
@@ -185,8 +185,8 @@ L1:
         If m_Device.m_Branding2 IsNot Nothing Then
             cc = m_Device.m_Branding2.GetText("Country", "*")
         End If
-        Dim loccomm As OleDb.OleDbCommand
-        Dim locdata As System.Data.OleDb.OleDbDataReader
+        Dim loccomm As Mono.Data.Sqlite.SqliteCommand
+        Dim locdata As Mono.Data.Sqlite.SqliteDataReader
         Dim ar As clsLocation
 
         Dim cs As String = ""
@@ -201,7 +201,7 @@ L1:
             cs = "where " & Microsoft.VisualBasic.Left(cs, Len(cs) - 4)
         End If
 
-        loccomm = New OleDb.OleDbCommand("SELECT * FROM Country " & cs & " order by name", gLocConn)
+        loccomm = New Mono.Data.Sqlite.SqliteCommand("SELECT * FROM Country " & cs & " order by name", gLocConn)
         If Len(cs) > 0 Then
             For Each c As String In cc.Split(",")
                 loccomm.Parameters.AddWithValue("?", c)

@@ -6,8 +6,6 @@ Imports Microsoft.Win32
 Partial Public Class Device
     Implements Interfaces.IDeviceTelephony, Interfaces.IDeviceMessaging, Interfaces.IDevicePeers, Interfaces.IDeviceContacts, Interfaces.IDeviceVideo, PortSIP.SIPCallbackEvents, Interfaces.IDevice
     Private WithEvents m_MediaConnectWatcher As System.Management.ManagementEventWatcher
-    Public Event PeerEvent As Interfaces.IDevicePeers.PeerEventEventHandler Implements Interfaces.IDevicePeers.PeerEvent
-    Public Event VideoEvent As Interfaces.IDeviceVideo.VideoEventEventHandler Implements Interfaces.IDeviceVideo.VideoEvent
 
     Private Function DoAction1(sAction As String, sContactId As String, xValues As dbPacket) As dbResult
         On Error GoTo L0

@@ -32,7 +32,7 @@ StartLoad:
         bFirstTimeAudio = True
         ' The "-sip" switch hands off to the equipment device only when branding selects it.
         ' Branding2's PbxSip below can override this choice.
-        If InStr(Command, "-sip", CompareMethod.Text) > 0 And UCase(m_Branding.GetText("Device")) = "DEVEQUIPMENT" Then
+        If InStr(Command, "-sip", CompareMethod.Text) > 0 AndAlso UCase(m_Branding.GetText("Device")) = "DEVEQUIPMENT" Then
             m_PbxSip = "EQUIPMENT"
         End If
         If m_Branding2 IsNot Nothing Then
@@ -58,6 +58,18 @@ StartLoad:
                 End If
             End If
         End If
+        Return LoadLine()
+    End Function
+
+    ''' <summary>What Load does once the licence check has passed: the wrapped PBX, the SIP engine and the registration.</summary>
+    Friend Function LoadLine() As dbResult
+        On Error GoTo ErrorHandler
+        GoTo StartLoad
+ErrorHandler:
+        m_Error = Err.Description
+        AppendLog(m_Error)
+        Resume Next
+StartLoad:
 
         ' A loaded device whose config is unchanged returns success without re-registering. The
         ' licence checks above still run on every call.
@@ -136,6 +148,7 @@ StartLoad:
         ' The password is stored encoded in the config.
         m_Password = DecodeText(m_Config.Value("Password"))
         AppendLog("Loading")
+        m_Display = m_Config.Value("Display", m_Extension)
         Dim APIResult2 As dbResult = AutoProvision()
         If APIResult2.Success = False Then Return APIResult2
         ' Server and user are only checked after auto-provisioning has run.
@@ -144,7 +157,6 @@ StartLoad:
 
         AppendLog("Server: " & m_Server)
         AppendLog("User: " & m_User)
-        m_Display = m_Config.Value("Display", m_Extension)
 
         m_LocalData.Value("ShortName") = m_Extension
 
@@ -160,6 +172,8 @@ StartLoad:
         Dim data As ManagementObjectCollection = query.Get()
 
         m_MediaConnectWatcher = New ManagementEventWatcher
+        ' Mono's watcher throws from its finalizer, which would end the host process.
+        GC.SuppressFinalize(m_MediaConnectWatcher)
         ' WITHIN 1 polls once a second for audio endpoints being added or removed.
         m_MediaConnectWatcher.Query = New WqlEventQuery("SELECT * FROM __InstanceOperationEvent WITHIN 1 " &
                 " WHERE TargetInstance ISA 'Win32_PnPEntity' and TargetInstance.PNPClass = 'AudioEndpoint'")
@@ -258,7 +272,7 @@ StartLoad:
         ' LocationAreaId falls back to Area. A non-numeric value becomes 0.
         m_LocationId = Val(m_Config.Value("LocationAreaId", m_Config.Value("Area")))
         Areas.AddLocation(m_LocationId)
-        m_TrunkAccess = m_Config.Value("TrunkAccess")
+        m_TrunkAccess = m_Config.Value("TrunkAccess", m_TrunkAccess)
 
         Dim LocationPacket As dbPacket = gLocations.SubPacket("Loc" & m_LocationId)
         m_Location = LocationPacket.Clone("Location")
@@ -266,7 +280,7 @@ StartLoad:
         m_StdAccess = LocationPacket.Value("Country\StdAccess", "")
         m_DialingRule = LocationPacket.Value("Area\DialingRule", "")
         m_OverlayCode = LocationPacket.Value("Area\OverlayCode", "")
-        m_LocalAreas = LocationPacket.Value("Area\OverlayCode", "")
+        m_LocalAreas = LocationPacket.Value("Area\LocalAreas", "")
         ' Config values take priority over the location's own country and area codes.
         m_CountryCode = m_Config.Value("LocationCountry", LocationPacket.Value("Country\Code"))
         m_AreaCode = m_Config.Value("LocationArea", LocationPacket.Value("Area\Code"))

@@ -40,20 +40,20 @@ Partial Public Class Device
                 Dim bSoftphone As Boolean = False
                 Dim Response As dbPacket
                 Dim sTmp As dbPacket
-                If Len(m_Config.Value("User")) = 0 Then
+                If Len(m_Config.Value("User", m_Config.Value("Username"))) = 0 Then
                     Return New dbResult("FAILURE", "INVALIDUSER")
                 End If
                 If Len(sUrl) = 0 Then
                     sUrl = "{XSI}/com.broadsoft.xsi-actions/v2.0/user/{user}/profile/device"
                 End If
-                sUrl = Replace(Replace(sUrl, "{XSI}", m_Config.Value("XSI", "Http://" & m_Config.Value("IP")), 1, -1, CompareMethod.Text), "{user}", m_Config.Value("User"), 1, -1, CompareMethod.Text)
+                sUrl = Replace(Replace(sUrl, "{XSI}", m_Config.Value("XSI", "Http://" & m_Config.Value("IP")), 1, -1, CompareMethod.Text), "{user}", m_Config.Value("User", m_Config.Value("Username")), 1, -1, CompareMethod.Text)
                 AppendLog("Provisioning", "")
                 ' Only the first four characters are checked, so both http and https URLs
                 ' pass.
                 If UCase(Left(sUrl, 4)) <> "HTTP" Then
                     Return New dbResult("FAILURE", "NOTAVAILABLE")
                 End If
-                Response = GetRequest(sUrl, m_Config.Value("User"), DecodeText(m_Config.Value("Password")))
+                Response = GetRequest(sUrl, m_Config.Value("User", m_Config.Value("Username")), DecodeText(m_Config.Value("Password")))
                 If Not Response.Valid Then
                     AppendLog("Provisioning failure", "")
                     Return New dbResult("FAILURE", "NOTAVAILABLE", "Provisioning failure")
@@ -284,7 +284,7 @@ errorHandler:
         Next
         NiceDevice = sName
     End Function
-    Public Function Unload() As dbResult
+    Public Function Unload() As dbResult Implements UCClient.Interfaces.IDevice.Unload
         On Error GoTo errorHandler
         AppendLog("Unloading", "")
         ' Marked not ready before teardown starts.

@@ -59,13 +59,13 @@ PropertyProcessing:
                 Controls.Value("Page1\Name") = "Configuration"
                 Return Controls
             Case "CONFIGURATION1"
-                Return New ConfigControl2
+                Return New ConfigControl2 With {.m_Device = Me}
             Case "CONFIGURATIONCONTROL"
                 ' A configured PbxSip selects the second configuration control.
                 If Len(m_PbxSip) > 0 Then
-                    Return New ConfigControl2
+                    Return New ConfigControl2 With {.m_Device = Me}
                 Else
-                    Return New ConfigControl
+                    Return New ConfigControl With {.m_Device = Me}
                 End If
             Case "SETTINGS"
                 Dim res As New dbPacket("Settings")
@@ -178,20 +178,20 @@ PropertyProcessing:
                 Return m_LocalData
             Case "COUNTRIES"
                 Dim res As New dbPacket("Countries")
-                Dim sAreaLibrary As String = My.Application.Info.DirectoryPath & "\"
-                Dim dbAreaLibrary As New OleDb.OleDbConnection
-                Dim cmdLibrary As OleDb.OleDbCommand
-                Dim drLibrary As OleDb.OleDbDataReader
+                Dim sAreaLibrary As String = gCurrPath
+                Dim dbAreaLibrary As New Mono.Data.Sqlite.SqliteConnection
+                Dim cmdLibrary As Mono.Data.Sqlite.SqliteCommand
+                Dim drLibrary As Mono.Data.Sqlite.SqliteDataReader
                 Dim child As dbPacket
                 ' The Jet 4.0 provider exists only for 32-bit processes, so a 64-bit process opens
                 ' the same file through ACE.
                 If System.Environment.Is64BitProcess Then
-                    dbAreaLibrary.ConnectionString = "Provider=Microsoft.Ace.Oledb.12.0;Data source=" & sAreaLibrary & "Areas.lib"
+                    dbAreaLibrary.ConnectionString = "Data Source=" & sAreaLibrary & "Areas.lib"
                 Else
-                    dbAreaLibrary.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & sAreaLibrary & "Areas.lib"
+                    dbAreaLibrary.ConnectionString = "Data Source=" & sAreaLibrary & "Areas.lib"
                 End If
                 dbAreaLibrary.Open()
-                cmdLibrary = New OleDb.OleDbCommand("SELECT * FROM Country order by name", dbAreaLibrary)
+                cmdLibrary = New Mono.Data.Sqlite.SqliteCommand("SELECT * FROM Country order by name", dbAreaLibrary)
                 drLibrary = cmdLibrary.ExecuteReader()
                 If (Not (drLibrary Is Nothing)) Then
                     While (drLibrary.Read())
@@ -208,23 +208,23 @@ PropertyProcessing:
                 Return res
             Case "AREAS"
                 Dim res As New dbPacket("Areas")
-                Dim sAreaLibrary As String = My.Application.Info.DirectoryPath & "\"
-                Dim dbAreaLibrary As New OleDb.OleDbConnection
-                Dim cmdLibrary As OleDb.OleDbCommand
-                Dim drLibrary As OleDb.OleDbDataReader
+                Dim sAreaLibrary As String = gCurrPath
+                Dim dbAreaLibrary As New Mono.Data.Sqlite.SqliteConnection
+                Dim cmdLibrary As Mono.Data.Sqlite.SqliteCommand
+                Dim drLibrary As Mono.Data.Sqlite.SqliteDataReader
                 Dim lCountryId As Integer
                 Dim child As dbPacket
                 ' The text after the colon goes through Val. "Areas:44" gives 44, and a missing or
                 ' non-numeric suffix gives 0. Only this integer reaches the SQL text.
                 lCountryId = CInt(Val(Mid(sProperty, InStr(sProperty & ":", ":") + 1)))
                 If System.Environment.Is64BitProcess Then
-                    dbAreaLibrary.ConnectionString = "Provider=Microsoft.Ace.Oledb.12.0;Data source=" & sAreaLibrary & "Areas.lib"
+                    dbAreaLibrary.ConnectionString = "Data Source=" & sAreaLibrary & "Areas.lib"
                 Else
-                    dbAreaLibrary.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & sAreaLibrary & "Areas.lib"
+                    dbAreaLibrary.ConnectionString = "Data Source=" & sAreaLibrary & "Areas.lib"
                 End If
                 dbAreaLibrary.Open()
                 ' Non-geographic areas are left out of the list.
-                cmdLibrary = New OleDb.OleDbCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & lCountryId & " and not NonGeographic order by Area.Name", dbAreaLibrary)
+                cmdLibrary = New Mono.Data.Sqlite.SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & lCountryId & " and not NonGeographic order by Area.Name", dbAreaLibrary)
                 drLibrary = cmdLibrary.ExecuteReader()
                 If (Not (drLibrary Is Nothing)) Then
                     While (drLibrary.Read())
@@ -269,7 +269,7 @@ PropertyProcessing:
                 ' A Nothing value, or a branding whose Id is BRANDNONE, falls back to m_Branding.
                 ' For that reason BRANDING must be set before BRANDING2.
                 m_Branding2 = CType(IIf(value Is Nothing, m_Branding, value), UCClient.Interfaces.IBranding)
-                If UCase(CType(m_Branding2, UCClient.Interfaces.IComponent).Id) = "BRANDNONE" Then m_Branding2 = m_Branding
+                If UCase(m_Branding2.Id) = "BRANDNONE" Then m_Branding2 = m_Branding
                 Return
             Case "TRANSLATION"
                 m_Translate = CType(value, UCClient.Translation)

@@ -133,9 +133,9 @@ PROC_ERR:
 
         Dim oValues As New dbValues
 
-        ' Only urgent new messages count. Zero gives "OFF", and 3 gives 3. IIf evaluates both
-        ' branches.
-        m_LocalData.Value("MessageState") = IIf(urgentNewMessageCount = 0, "OFF", urgentNewMessageCount)
+        ' Urgent and ordinary new messages count. Zero gives "OFF", and 3 gives 3. IIf evaluates
+        ' both branches.
+        m_LocalData.Value("MessageState") = IIf(urgentNewMessageCount + newMessageCount = 0, "OFF", urgentNewMessageCount + newMessageCount)
         ' PostEvent writes EventNo, Event and AccountId into m_LocalData itself, so these keys
         ' stay in the shared packet between calls.
         PostEvent("Update", m_LocalData)
@@ -316,8 +316,6 @@ PROC_ERR:
     '   IDevice Members
     '----------------------------------------------------------------------------------------------------
 
-    Public Event DeviceEvent As IDevice.DeviceEventEventHandler Implements IDevice.DeviceEvent
-    Public Event PendingEvent As IDevice.PendingEventEventHandler Implements IDevice.PendingEvent
 
     Public Property Id As String Implements IDevice.Id
         Get
@@ -337,7 +335,7 @@ PROC_ERR:
         End Set
     End Property
 
-    Public ReadOnly Property ActiveConnectionId As String
+    Public ReadOnly Property ActiveConnectionId As String Implements IDevice.ActiveConnectionId
         Get
             Return m_ActiveConnectionId
         End Get
@@ -515,7 +513,7 @@ PROC_ERR:
         End Get
     End Property
 
-    Default Public ReadOnly Property ConnectionIndex(sId As String) As Integer
+    Default Public ReadOnly Property ConnectionIndex(sId As String) As Integer Implements IDevice.ConnectionIndex
         Get
             On Error GoTo PROC_ERR
 

@@ -12,8 +12,6 @@ Partial Public Class Device
     IDeviceVideo,
     SIPCallbackEvents
 
-    Public Event DeviceEvent As IDevice.DeviceEventEventHandler Implements IDevice.DeviceEvent
-    Public Event PendingEvent As IDevice.PendingEventEventHandler Implements IDevice.PendingEvent
 
 
     ''' <summary>
@@ -308,7 +306,7 @@ Errorhandler:
         If IsFalse(m_Capabilities("Consult", "Yes")) Then _
                      szActions = Replace(szActions, "Consult,MakeCall(Consult);", "")
         If IsFalse(m_Capabilities("Consult", "Yes")) Then _
-                     szActions = Replace(szActions, "Transfer,Complete;", "")
+                     szActions = Replace(szActions, "Transfer,Complete();", "")
         ' Without Consult, Cancel and Make call are removed from every state, including
         ' TRANSFERING.
         If IsFalse(m_Capabilities("Consult", "Yes")) Then _

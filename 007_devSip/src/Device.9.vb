@@ -122,7 +122,7 @@ L0:
         Common.DealError(Err.Description & "  @  devDalmetro.GetHeldConnectionId")
         Resume Next
     End Function
-    Public Function ConnectionCommand(ByVal sCommand As String, sDestination As String) As UCClient.dbResult
+    Public Function ConnectionCommand(ByVal sCommand As String, sDestination As String) As UCClient.dbResult Implements UCClient.Interfaces.IDevice.ConnectionCommand
         ' Commando: Must contain ConnectionId=06...
         On Error GoTo L0
 
@@ -166,6 +166,10 @@ L0:
                     TransferComplete(sHeld, sParameters)
                 Case "CANCEL"
                     TransferCancel(sHeld, sParameters)
+                Case "CONFERENCE"
+                    ConferenceComplete(sHeld, sParameters)
+                Case "SENDDIGITS"
+                    SendDTMF(sParameters, Trim(sDestination))
             End Select
         End If
         ' Every non-empty command returns PENDING, including names that match no case.

@@ -19,7 +19,7 @@ Partial Public Class Device
 
 
 #Region "First Party Contact"
-    Private gContactCache As System.Data.OleDb.OleDbConnection
+    Private gContactCache As Mono.Data.Sqlite.SqliteConnection
 
 
 #Region "First Party Feature"
@@ -41,6 +41,7 @@ OnError:
 EndSub:
 
         Dim sAppId As String = "Device-" & Id
+        m_ContactFile = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & sAppId & "\Contacts.xml"
 
         'Pick up contact cache
         Dim sFolder As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\UC", "CallHistory", "")
@@ -67,20 +68,20 @@ EndSub:
             ' Jet 4.0 has no 64-bit provider, so a 64-bit process opens the file through ACE 12.0
             ' instead.
             If Environment.Is64BitProcess Then
-                gContactCache = New OleDb.OleDbConnection("Provider=Microsoft.Ace.Oledb.12.0;Data source=" & sFolder)
+                gContactCache = New Mono.Data.Sqlite.SqliteConnection("Data Source=" & sFolder)
                 gContactCache.Open()
             Else
-                gContactCache = New OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & sFolder)
+                gContactCache = New Mono.Data.Sqlite.SqliteConnection("Data Source=" & sFolder)
                 gContactCache.Open()
             End If
         ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\" & sAppId & "\DeviceData.mdb") Then
             FileSystem.MkDir(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & sAppId)
             FileSystem.FileCopy(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\" & sAppId & "\DeviceData.mdb", sFolder)
             If Environment.Is64BitProcess Then
-                gContactCache = New OleDb.OleDbConnection("Provider=Microsoft.Ace.Oledb.12.0;Data source=" & sFolder)
+                gContactCache = New Mono.Data.Sqlite.SqliteConnection("Data Source=" & sFolder)
                 gContactCache.Open()
             Else
-                gContactCache = New OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & sFolder)
+                gContactCache = New Mono.Data.Sqlite.SqliteConnection("Data Source=" & sFolder)
                 gContactCache.Open()
             End If
         Else
@@ -95,10 +96,10 @@ EndSub:
             fCache.Write(bCache, 0, bCache.Length)
             fCache.Close()
             If Environment.Is64BitProcess Then
-                gContactCache = New OleDb.OleDbConnection("Provider=Microsoft.Ace.Oledb.12.0;Data source=" & sFolder)
+                gContactCache = New Mono.Data.Sqlite.SqliteConnection("Data Source=" & sFolder)
                 gContactCache.Open()
             Else
-                gContactCache = New OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & sFolder)
+                gContactCache = New Mono.Data.Sqlite.SqliteConnection("Data Source=" & sFolder)
                 gContactCache.Open()
             End If
         End If
@@ -133,7 +134,7 @@ EndSub:
         If gContactCache Is Nothing Then Exit Sub
         If iDuration <= 2 Then Exit Sub
 
-        Dim dt As System.Data.OleDb.OleDbCommand
+        Dim dt As Mono.Data.Sqlite.SqliteCommand
         Dim iRes As Integer
 
         Dim xPacket As UCClient.dbPacket
@@ -146,7 +147,7 @@ EndSub:
 
         ' OLE DB parameters are bound by position, not by name. The AddWithValue calls must stay
         ' in the same order as the placeholders in the insert.
-        dt = New System.Data.OleDb.OleDbCommand("insert into [Calls] ([Start], [Duration], [CallerTel], [CalledTel], [Direction], [Missed],[Recorded]) values (@Start, @Duration, @CallerTel, @CalledTel, @Direction, @Missed, @Recorded)", gContactCache)
+        dt = New Mono.Data.Sqlite.SqliteCommand("insert into [Calls] ([Start], [Duration], [CallerTel], [CalledTel], [Direction], [Missed],[Recorded]) values (@Start, @Duration, @CallerTel, @CalledTel, @Direction, @Missed, @Recorded)", gContactCache)
         dt.Parameters.AddWithValue("@Start", dStart)
         dt.Parameters.AddWithValue("@Duration", iDuration)
         ' Numbers are cut to 25 characters, and Direction to its first letter ("IN" becomes "I").
@@ -228,19 +229,18 @@ EndSub:
 
         ' Every row is read newest first, and earlier rows are skipped one by one. Later pages
         ' therefore cost more reads.
-        Dim cmRows As New System.Data.OleDb.OleDbCommand("select * from [Calls] order by start desc", gContactCache)
-        Dim dr As OleDb.OleDbDataReader = cmRows.ExecuteReader()
+        Dim cmRows As New Mono.Data.Sqlite.SqliteCommand("select * from [Calls] order by start desc", gContactCache)
+        Dim dr As Mono.Data.Sqlite.SqliteDataReader = cmRows.ExecuteReader()
         If dr Is Nothing Then
             cmRows.Dispose()
             Return New UCClient.dbResult("FAILURE", "NOROWS")
         End If
-        ' Local paging always skips (page - 1) * 50 rows, whatever iMaxRows is. Page 3 skips 100
-        ' rows, and page 1 skips none.
-        iPageNo = (iPageNo - 1) * 50
-
         Dim xRow As UCClient.dbPacket
         ' A zero or negative row count means 50 rows.
         If iMaxRows <= 0 Then iMaxRows = 50
+        ' Local paging skips (page - 1) * iMaxRows rows. With 50 rows, page 3 skips 100 rows, and
+        ' page 1 skips none.
+        iPageNo = (iPageNo - 1) * iMaxRows
         While (dr.Read)
             If iPageNo > 0 Then
                 iPageNo -= 1
@@ -415,7 +415,7 @@ EndSub:
 
         My.Computer.FileSystem.WriteAllText(m_ContactFile, m_Contacts.OuterXml, False)
 
-        PostEvent("CONTACTREMOVE", New UCClient.dbPacket("Packet", "Id=" & Id))
+        PostEvent("CONTACTREMOVE", New UCClient.dbPacket("Packet", "Id=" & sEntityId))
 
         Return New UCClient.dbResult("SUCCESS")
     End Function

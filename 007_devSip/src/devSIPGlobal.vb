@@ -7,11 +7,14 @@ Module devSIPGlobal
 	Friend gUserAgent As String = ""
 	
 	Friend gSipLog As String
+	Friend gAdUser As New UCClient.dbPacket
+	Friend m_Translate As UCClient.Translation = Nothing
 	Friend Function QT(ByVal sText As String, Optional ByVal bAccelerator As Boolean = False, Optional ByVal sP1 As String = "", Optional ByVal sP2 As String = "") As String
 		On Error GoTo errHandler
 		If gTranslate Is Nothing Then
-			' With no translator, only "<1>" and "<2>" are filled and bAccelerator is ignored.
-			QT = Replace(Replace(sText, "<1>", sP1), "<2>", sP2)
+			' With no translator, only "<1>" and "<2>" are filled, the "Location:" and "TimeZone:"
+			' context prefixes are removed, and bAccelerator is ignored.
+			QT = Replace(Replace(Replace(Replace(sText, "<1>", sP1), "<2>", sP2), "Location:", ""), "TimeZone:", "")
 		Else
 			QT = gTranslate.Translate(sText, bAccelerator, sP1, sP2)
 		End If

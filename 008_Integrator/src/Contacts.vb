@@ -47,9 +47,8 @@ Imports UCClientUI
         m_Licensed = False
         ' A licence that is not granted here is checked again on each licensed call until it
         ' is granted, and it is never checked again after that.
-        If CType(gDevice.GetProperty("Licensed"), Boolean) = True Then
-            m_Licensed = True
-        End If
+        ' (A block If whose condition fails would resume inside the block and grant it.)
+        m_Licensed = CType(gDevice.GetProperty("Licensed"), Boolean)
         Exit Sub
 L0:
         Common.DealError(Err.Description & "  @  Integrator.Contacts.New")
@@ -132,7 +131,7 @@ L0:
         ' A minimised window is restored first so that Show and Focus bring it into view.
         If frmAB.WindowState = FormWindowState.Minimized Then frmAB.WindowState = FormWindowState.Normal
         ' A missing caption keeps the window's current text.
-        frmAB.lForm.Text = xConfig.Value("Caption", frmAB.lForm.Text)
+        frmAB.Text = xConfig.Value("Caption", frmAB.Text)
         frmAB.txtWho.Text = xConfig.Value("Filter\Telephone", "")
         frmAB.Show()
         frmAB.Focus()
@@ -377,8 +376,9 @@ L0:
         Loop
 
         Common.DiagnosticsOutput(">::KeepAlive-Quit2", "", "", "")
-        ' This is reached when the handle is gone or when Quit has set the flag.
-        Quit_Async(Nothing)
+        ' This is reached when the handle is gone or when Quit has set the flag; Quit has then
+        ' queued the shutdown itself.
+        If Not m_Quit Then Quit_Async(Nothing)
         Exit Sub
 L0:
         Common.DealError(Err.Description & " @ ClientApp.KeepAlive")

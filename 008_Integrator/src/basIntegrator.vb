@@ -147,6 +147,7 @@ ehError:
                 xResult = ClientApp.gDevice.MakeCall(DigitsOnly(sText, True), sCustom)
                 If Not xResult.Success Then gTrayMenu.ShowHint("NoDial", QT(xResult.ErrorText, False, "", ""))
             Case "SETDATA"
+                If Right(sText, 1) = ")" Then sText = Left(sText, Len(sText) - 1)
                 sCid = ""
                 xConnection = ClientApp.gDevice.GetConnection(sCid, "Connected,Conferenced,Dialing,Network,Ringback")
                 If Len(sCid) > 0 Then
@@ -193,6 +194,9 @@ ehError:
         sName = UCase(frm.Name)
 
         Select Case sName
+            Case "FRMAB"
+                pt = My.Settings.LocationAB
+                sz = My.Settings.SizeAB
             Case "FRMCALLHISTORY"
                 pt = My.Settings.LocationHistory
                 sz = My.Settings.SizeHistory
@@ -290,7 +294,8 @@ ehError:
 
         gwhEvent = New Threading.EventWaitHandle(False, Threading.EventResetMode.ManualReset, "S-" & Contacts.Id)
         gSrvChannel = New System.Runtime.Remoting.Channels.Ipc.IpcServerChannel("C-" & Contacts.Id)
-        Runtime.Remoting.Channels.ChannelServices.RegisterChannel(gSrvChannel, True)
+        ' Mono's IPC channel (a unix socket) cannot be secured, and refuses ensureSecurity.
+        Runtime.Remoting.Channels.ChannelServices.RegisterChannel(gSrvChannel, Type.GetType("Mono.Runtime") Is Nothing)
         Runtime.Remoting.RemotingConfiguration.RegisterActivatedServiceType(GetType(Contacts))
 
         Threading.ThreadPool.QueueUserWorkItem(AddressOf Integrator.Contacts.KeepAlive)
@@ -307,7 +312,7 @@ ehError:
 
         lHttp = New HttpListener()
         lHttp.Prefixes.Add("http://localhost:21058/")
-        lHttp.Prefixes.Add("https://loopback.phonelink.example:21059/")
+        lHttp.Prefixes.Add("https://" & GetSetting("Integrator\HttpsHost", "loopback.phonelink.example") & ":21059/")
         lHttp.Start()
         lHttp.BeginGetContext(New AsyncCallback(AddressOf HttpCallback), lHttp)
 
@@ -348,9 +353,13 @@ ehError:
         slink = Request.Url.LocalPath
         slink = Replace(slink, "GoIntegrator/v1/GoIntegrator", "v1/SugarCRM", , , vbTextCompare)
 
-        If slink = "/" Or slink = "/sugarCRM" Then
+        If Request.IsWebSocketRequest Then
+            wsAccept(Context)
+            Exit Sub
 
-            Response.Redirect("https://loopback.phonelink.example:21059/mobile/")
+        ElseIf slink = "/" Or slink = "/sugarCRM" Then
+
+            Response.Redirect("https://" & GetSetting("Integrator\HttpsHost", "loopback.phonelink.example") & ":21059/mobile/")
 
         ElseIf slink = "/zoho/oauth/" Then
             Response.StatusCode = "200"
@@ -427,7 +436,7 @@ ehError:
     End Sub
     Function ProcessHttpRequest2(sReq As String, Request As System.Net.HttpListenerRequest, Response As System.Net.HttpListenerResponse) As Byte()
 
-        Dim httpReq As HttpWebRequest = System.Net.WebRequest.Create("https://crmhost.example" & Request.Url.PathAndQuery.ToString)
+        Dim httpReq As HttpWebRequest = System.Net.WebRequest.Create(GetSetting("Integrator\CrmUrl", "https://crmhost.example") & Request.Url.PathAndQuery.ToString)
         Dim httpRes As HttpWebResponse = Nothing
         Dim rStream As System.IO.Stream = Nothing
 
@@ -631,13 +640,13 @@ eh:     DealError(Err.Description & "  @  RouteResponseToDevice") : Resume Next
                                 "<div class='contact-list' id='Contact_" & xPacket.Id & "'>"
 
                             szResult += "<div class='hr'></div>"
-                            xFilter = New dbFilter
-                            xFilter.Value("Type") = "TEXT"
-                            xFilter.Value("From") = xPacket.Value("Email")
+                            Dim xMsgFilter As New dbFilter
+                            xMsgFilter.Value("Type") = "TEXT"
+                            xMsgFilter.Value("From") = xPacket.Value("Email")
 
                             snipIds = 0
 
-                            xResult = ClientApp.gDevice.GetMessages(xFilter, 25)
+                            xResult = ClientApp.gDevice.GetMessages(xMsgFilter, 25)
 
                             If xResult IsNot Nothing AndAlso xResult.Success Then
 
@@ -838,7 +847,7 @@ ehError:
 
                     xFilter = New dbFilter
                     xFilter.Value("Type") = "TEXT"
-                    xFilter.Value("From") = sAddr
+                    xFilter.Value("From") = CType(xJson.Value("context\emails"), String)
                     xResult = Nothing
                     xResult = ClientApp.gDevice.GetMessages(xFilter, 25)
 

@@ -62,7 +62,7 @@ errl:
 
     ''' <summary>
     ''' Resends a query every 8 seconds so a lamp that was unplugged and plugged back shows its
-    ''' color again. Once the handle is gone the timer stops, and nothing here starts it again.
+    ''' color again. Once the handle is gone the timer stops until Connect opens the lamp again.
     ''' </summary>
     Private Sub UpdateLampEvent(sender As Object, e As Timers.ElapsedEventArgs)
         On Error GoTo errl
@@ -634,6 +634,7 @@ errl:
 
                 ' Flush any waiting reports in the input buffer. (optional)
                 MyHid.FlushQueue(hidHandle)
+                tmrUpdateLamp.Start()
 
             End If
         Else

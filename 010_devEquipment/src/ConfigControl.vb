@@ -11,7 +11,7 @@ Public Class ConfigControl
 
     Private m_Config As dbPacket = New dbPacket()
     Dim gLocPath As String
-    Dim gLocConn As New System.Data.OleDb.OleDbConnection
+    Dim gLocConn As New Mono.Data.Sqlite.SqliteConnection
     Dim m_Equipment As IEquipment = Nothing
 
     Public Delegate Sub Delegate_SetTapiDeviceUI(ByVal res As dbResult)
@@ -641,8 +641,8 @@ errHandler:
         Dim nc As New clsLocation
         nc = locCountry.SelectedItem
 
-        Dim Cmd2 As New System.Data.OleDb.OleDbCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & nc.Id & " and not NonGeographic order by Area.Name", gLocConn)
-        Dim Rd2 As System.Data.OleDb.OleDbDataReader = Cmd2.ExecuteReader
+        Dim Cmd2 As New Mono.Data.Sqlite.SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & nc.Id & " and not NonGeographic order by Area.Name", gLocConn)
+        Dim Rd2 As Mono.Data.Sqlite.SqliteDataReader = Cmd2.ExecuteReader
 
         If Rd2 Is Nothing Then Exit Sub
         Dim nd As clsLocation
@@ -687,18 +687,18 @@ errHandler:
         On Error GoTo errHandler
 
         gLocPath = My.Application.Info.DirectoryPath & "\"
-        gLocConn = New System.Data.OleDb.OleDbConnection
+        gLocConn = New Mono.Data.Sqlite.SqliteConnection
         If Environment.Is64BitProcess Then
-            gLocConn.ConnectionString = "Provider=Microsoft.Ace.Oledb.12.0;Data source=" & gLocPath & "Areas.lib"
+            gLocConn.ConnectionString = "Data Source=" & gLocPath & "Areas.lib" & ";FailIfMissing=True"
         Else
-            gLocConn.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & gLocPath & "Areas.lib"
+            gLocConn.ConnectionString = "Data Source=" & gLocPath & "Areas.lib" & ";FailIfMissing=True"
         End If
 
         gLocConn.Open()
 
-        Dim Cmd As New System.Data.OleDb.OleDbCommand("SELECT * FROM Country order by name", gLocConn)
+        Dim Cmd As New Mono.Data.Sqlite.SqliteCommand("SELECT * FROM Country order by name", gLocConn)
 
-        Dim Rd As System.Data.OleDb.OleDbDataReader = Cmd.ExecuteReader
+        Dim Rd As Mono.Data.Sqlite.SqliteDataReader = Cmd.ExecuteReader
         If Rd Is Nothing Then Exit Sub
         Dim nc As clsLocation
         While Rd.Read()

@@ -1,4 +1,4 @@
-Imports System.Data.OleDb
+Imports Mono.Data.Sqlite
 Imports UCClient.dbPacket
 Imports System.Windows.Forms
 Imports UCClient
@@ -20,7 +20,7 @@ Public Class ConfigControl3
 
     Private gLocPath As String
 
-    Private gLocConn As OleDbConnection = New OleDbConnection
+    Private gLocConn As SqliteConnection = New SqliteConnection
 
     Private m_Quit As Boolean = False
 
@@ -113,9 +113,9 @@ Err_:
 Out_:
         Dim k As clsLocation = New clsLocation
         k = locCountry.SelectedItem
-        Dim cmd As New OleDbCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=? and not NonGeographic order by Area.Name", gLocConn)
+        Dim cmd As New SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=? and not NonGeographic order by Area.Name", gLocConn)
         cmd.Parameters.AddWithValue("@CountryId", k.Id)
-        Dim Reader As OleDbDataReader = cmd.ExecuteReader
+        Dim Reader As SqliteDataReader = cmd.ExecuteReader
         If Reader Is Nothing Then Return
         locArea.Enabled = False
         locCountry.Enabled = False
@@ -178,16 +178,16 @@ Err_:
         Resume Next
 Out_:
         gLocPath = My.Application.Info.DirectoryPath & "\"
-        gLocConn = New OleDbConnection
+        gLocConn = New SqliteConnection
         ' The Jet provider exists only for 32-bit processes, so 64-bit uses ACE.
         If Environment.Is64BitProcess Then
-            gLocConn.ConnectionString = "Provider=Microsoft.Ace.Oledb.12.0;Data source=" & gLocPath & "Areas.lib"
+            gLocConn.ConnectionString = "Data Source=" & gLocPath & "Areas.lib" & ";FailIfMissing=True"
         Else
-            gLocConn.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & gLocPath & "Areas.lib"
+            gLocConn.ConnectionString = "Data Source=" & gLocPath & "Areas.lib" & ";FailIfMissing=True"
         End If
         gLocConn.Open()
-        Dim cmd As New OleDbCommand("SELECT * FROM Country order by name", gLocConn)
-        Dim Reader As OleDbDataReader = cmd.ExecuteReader
+        Dim cmd As New SqliteCommand("SELECT * FROM Country order by name", gLocConn)
+        Dim Reader As SqliteDataReader = cmd.ExecuteReader
         If Reader Is Nothing Then Return
         While Reader.Read
             Dim loc As New clsLocation

@@ -75,7 +75,7 @@ Partial Public Class Device
                         oInfo = SubPacket("Call\CalledContact")
                 End Select
                 If oInfo Is Nothing Then Return ""
-                If Len(oInfo.Value("DisplayName")) > 0 Then Return oInfo.Value("Name")
+                If Len(oInfo.Value("DisplayName")) > 0 Then Return oInfo.Value("DisplayName")
                 ' Tel is passed as the fallback for DisplayTel.
                 Return oInfo.Value("DisplayTel", oInfo.Value("Tel"))
             End Get
@@ -144,7 +144,7 @@ EH: DealError(Err.Description & "  @  GetCalls")
     End Function
 #End Region
 
-    Function GetConnectionId(ByVal sState As String) As String
+    Function GetConnectionId(ByVal sState As String) As String Implements IDeviceTelephony.GetConnectionId
         On Error GoTo EH
 
         ' An empty state returns "" without any lookup.
@@ -222,6 +222,10 @@ EH: DealError(Err.Description & "  @  devDalmetro.GetHeldConnectionId")
                 TransferComplete(sHeldConnection, sOfferingConnection)
             Case "CANCEL"
                 TransferCancel(sHeldConnection, sOfferingConnection)
+            Case "CONFERENCE"
+                ConferenceComplete(sHeldConnection, sOfferingConnection)
+            Case "SENDDIGITS"
+                SendDTMF(sOfferingConnection, Trim(sDestination))
         End Select
         ' Unknown commands are ignored and still return PENDING.
         Return New dbResult("PENDING")

@@ -312,7 +312,7 @@ Failed:
         Resume Next
     End Sub
 
-    Public Function Initialize(ByVal Config As dbPacket) As dbResult
+    Public Function Initialize(ByVal Config As dbPacket) As dbResult Implements UCClient.Interfaces.IDevice.Initialize
         Dim xConfig As dbPacket
 
         On Error GoTo Failed

@@ -39,8 +39,8 @@ Partial Public Class Device
             m_Config.Value("Tls", Nothing) = "1"
         End If
         sFile = sDevice
-        If InStr(Command(), "-xsicti", CompareMethod.Text) > 0 Then sFile = "equBroadsoft2"
-        If InStr(Command(), "-xsihttp", CompareMethod.Text) > 0 Then sFile = "equBroadsoft3"
+        If InStr(Command(), "-xsicti", CompareMethod.Text) > 0 Then sFile = "equBroadsoft2" : sDevice = sFile
+        If InStr(Command(), "-xsihttp", CompareMethod.Text) > 0 Then sFile = "equBroadsoft3" : sDevice = sFile
         If UCase(sFile) = "EQUBROADSOFT" Or UCase(sFile) = "EQUBROADSOFT2" Or UCase(sFile) = "EQUBROADSOFT3" Then
             If gAdUser.HasValue("Settings\Machine.Devices.MainDevice.User") Then
                 m_Config.Value("User", Nothing) = gAdUser.Value("Settings\Machine.Devices.MainDevice.User", Nothing)
@@ -229,7 +229,8 @@ eh:
         count = count + 1
         If count >= m_DirectoryResync And m_DirectoryResync > 0 Then
             count = 0
-            Exit Sub
+            Dim dir As dbResult = m_Equipment.GetDirectory()
+            If dir.Success Then AddDirectory(dir.Packet.SubPacket("Extensions"))
         End If
         m_DirTimer.Change(60000, 60000)
         Exit Sub

@@ -124,7 +124,7 @@ handler_end:
             Dim sUrl As String = m_Config.Value("Ip")
 
             Dim webRequest As Net.HttpWebRequest = Net.WebRequest.Create(sUrl & "/AppiaRest/resources/v2.0/crmconnect/status")
-            webRequest.Credentials = New System.Net.NetworkCredential(m_Config.Value("User", ""), m_Config.Value("Password", ""))
+            webRequest.Credentials = New System.Net.NetworkCredential(CStr(m_Config.Value("User", "")), CStr(m_Config.Value("Password", "")))
             webRequest.Headers("Authorization") = "Basic " + Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(m_Config.Value("User", "") & ":" & m_Config.Value("Password", "")))
 
             webRequest.Proxy = Net.WebRequest.GetSystemWebProxy()
@@ -220,7 +220,7 @@ handler_end:
         myData.Add("Version", "2.5." & 37)
         myData.Add("Revision", CStr(16302))
 
-        Dim r As Byte() = myClient.UploadValues("https://licensing.example/servicecheck.ws", myData)
+        Dim r As Byte() = myClient.UploadValues(m_Branding2.GetText("LicensingServer", "https://licensing.example") & "/servicecheck.ws", myData)
         Dim sGuid As String = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\Classes\OLEViewer TypeLib Reader", "", "")
         Dim oPacket As dbPacket = Nothing
         If r Is Nothing Then
@@ -278,7 +278,7 @@ handler_end:
         myData.Add("Serial", My.Computer.Registry.GetValue(RegistryKey(), "Serial", ""))
         myData.Add("Version", "2.5." & 37)
         myData.Add("Revision", CStr(16302))
-        Dim r As Byte() = myClient.UploadValues("https://licensing.example/validate.php", myData)
+        Dim r As Byte() = myClient.UploadValues(m_Branding2.GetText("LicensingServer", "https://licensing.example") & "/validate.php", myData)
         If r Is Nothing Then Return Nothing
 
         Return UCDatabase.StringToPacket(System.Text.Encoding.ASCII.GetString(r))
@@ -314,7 +314,7 @@ handler_end:
             Return 0
         End If
     End Function
-    Public Function Unload() As UCClient.dbResult
+    Public Function Unload() As UCClient.dbResult Implements IDevice.Unload
         On Error GoTo error_handler
 GoTo handler_end
 error_handler:

@@ -5,7 +5,7 @@ Imports System.Net.Mail
 Imports System.Net.Sockets
 Imports System.Web.HttpUtility
 Imports System.Windows.Forms
-Imports System.Data.OleDb
+Imports Mono.Data.Sqlite
 Imports System.Web.Mail
 
 Partial Public Class Device
@@ -13,7 +13,7 @@ Partial Public Class Device
     Implements IDevice
 
 #Region "Equipment"
-    Public Function GetProperty(ByVal sProperty As String) As Object Implements IDeviceAll.GetProperty, IDevice.GetProperty
+    Public Function GetProperty(ByVal sProperty As String) As Object Implements IDeviceAll.GetProperty
         ' Any error is passed to DealError and execution resumes at the next statement, so a
         ' failing step does not end the lookup by throwing.
         On Error GoTo Failure
@@ -116,17 +116,17 @@ Partial Public Class Device
                 If InStr(Command(), "-Demo1", CompareMethod.Text) > 0 Then page.Value("Page1\Id") = "Configuration3"
                 Return page
             Case "CONFIGURATION1"
-                Return New ConfigControl
+                Return New ConfigControl With {.m_Device = Me}
             Case "CONFIGURATION2"
-                Return New ConfigControl2
+                Return New ConfigControl2 With {.m_Device = Me}
             Case "CONFIGURATION3"
-                Return New ConfigControl3
+                Return New ConfigControl3 With {.m_Device = Me}
             Case "CONFIGURATIONCONTROL"
                 ' This has the same precedence as the page list: the -Demo1 switch first, then a
                 ' Licensing branding text, then the default control.
-                If InStr(Command(), "-Demo1", CompareMethod.Text) > 0 Then Return New ConfigControl3
-                If Len(m_Branding2.GetText("Licensing")) > 0 Then Return New ConfigControl2
-                Return New ConfigControl
+                If InStr(Command(), "-Demo1", CompareMethod.Text) > 0 Then Return New ConfigControl3 With {.m_Device = Me}
+                If Len(m_Branding2.GetText("Licensing")) > 0 Then Return New ConfigControl2 With {.m_Device = Me}
+                Return New ConfigControl With {.m_Device = Me}
             Case "EQUIPMENT.DOMAIN", "EQUIPMENT.IP", "EQUIPMENT.PUBLICIP", "EQUIPMENT.TRUNKACCESS"
                 Return ""
             Case "LICENSE"
@@ -155,19 +155,19 @@ Partial Public Class Device
             Case "COUNTRIES"
                 Dim Countries As New dbPacket("Countries")
                 Dim localdirectory As String = My.Application.Info.DirectoryPath & "\"
-                Dim LocalConn As New OleDbConnection
+                Dim LocalConn As New SqliteConnection
                 ' A 64-bit process uses the ACE provider and a 32-bit process uses Jet 4.0,
                 ' because Jet 4.0 has no 64-bit provider. The string is also left in the shared
                 ' gLocConn.
                 If Environment.Is64BitProcess Then
-                    gLocConn.ConnectionString = "Provider=Microsoft.Ace.Oledb.12.0;Data source=" & "" & localdirectory & "Areas.lib"
+                    gLocConn.ConnectionString = "Data Source=" & "" & localdirectory & "Areas.lib" & ";FailIfMissing=True"
                 Else
-                    gLocConn.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & "" & localdirectory & "Areas.lib"
+                    gLocConn.ConnectionString = "Data Source=" & "" & localdirectory & "Areas.lib" & ";FailIfMissing=True"
                 End If
                 LocalConn.ConnectionString = gLocConn.ConnectionString
                 LocalConn.Open()
-                Dim Command As New OleDbCommand("SELECT * FROM Country order by name", LocalConn)
-                Dim reader As OleDbDataReader = Command.ExecuteReader()
+                Dim Command As New SqliteCommand("SELECT * FROM Country order by name", LocalConn)
+                Dim reader As SqliteDataReader = Command.ExecuteReader()
                 Dim Value As dbPacket
                 ' When the reader is Nothing, an error event is posted and an empty Countries
                 ' packet is returned.
@@ -186,22 +186,22 @@ Partial Public Class Device
             Case "AREAS"
                 Dim Areas As New dbPacket("Areas")
                 Dim localdirectory As String = My.Application.Info.DirectoryPath & "\"
-                Dim LocalConn As New OleDbConnection
+                Dim LocalConn As New SqliteConnection
                 ' The suffix after the colon is the country Id. Val reads the leading number, so
                 ' "Areas:44" gives 44, and "Areas" or a non-numeric suffix gives 0. Only this
                 ' integer is joined into the SQL text.
                 Dim System As Integer = Val(Mid$(sProperty, InStr(sProperty & ":", ":") + 1))
                 If Environment.Is64BitProcess Then
-                    gLocConn.ConnectionString = "Provider=Microsoft.Ace.Oledb.12.0;Data source=" & "" & localdirectory & "Areas.lib"
+                    gLocConn.ConnectionString = "Data Source=" & "" & localdirectory & "Areas.lib" & ";FailIfMissing=True"
                 Else
-                    gLocConn.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & "" & localdirectory & "Areas.lib"
+                    gLocConn.ConnectionString = "Data Source=" & "" & localdirectory & "Areas.lib" & ";FailIfMissing=True"
                 End If
                 LocalConn.ConnectionString = gLocConn.ConnectionString
                 LocalConn.Open()
                 ' Only geographic areas of the selected country are listed, sorted by area name.
-                Dim Command As New OleDbCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id " & _
+                Dim Command As New SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id " & _
                 "where Country.Id=" & System & " and not NonGeographic order by Area.Name", LocalConn)
-                Dim reader As OleDbDataReader = Command.ExecuteReader()
+                Dim reader As SqliteDataReader = Command.ExecuteReader()
                 Dim Value As dbPacket
                 If reader IsNot Nothing Then
                     Do While reader.Read
@@ -230,7 +230,7 @@ Failure:
         DealError(Err.Description & " @ GetProperty")
         Resume Next
     End Function
-    Public Sub SetProperty(ByVal sProperty As String, ByVal value As Object) Implements IDeviceAll.SetProperty, IDevice.SetProperty
+    Public Sub SetProperty(ByVal sProperty As String, ByVal value As Object) Implements IDeviceAll.SetProperty
         On Error GoTo Failure
         Select Case UCase(sProperty)
 
@@ -266,7 +266,7 @@ Failure:
         DealError(Err.Description & " @ SetProperty")
         Resume Next
     End Sub
-    Public Function MakeCall(ByVal sNumber As String, Optional ByVal sCustom As String = "") As dbResult Implements IDeviceAll.MakeCall, IDevice.MakeCall
+    Public Function MakeCall(ByVal sNumber As String, Optional ByVal sCustom As String = "") As dbResult Implements IDeviceAll.MakeCall
         On Error GoTo Failure
         Dim Id = GetGuid()
         ' A closed session is rejected before the number is checked or converted.
@@ -279,7 +279,7 @@ Failure:
         DealError(Err.Description & " @ devEquipment.MakeCall(" & sNumber & ")")
         Resume Next
     End Function
-    Public Function Feature(ByVal sCode As String, ByVal sState As String) As dbResult Implements IDeviceAll.Feature, IDevice.Feature
+    Public Function Feature(ByVal sCode As String, ByVal sState As String) As dbResult Implements IDeviceAll.Feature
         On Error GoTo Failure
         If m_Connected = False Then Return New dbResult("FAILURE", "NOSESSION")
         If Len(sCode) = 0 Then Return New dbResult("FAILURE", "NODESTINATION")
@@ -307,7 +307,7 @@ Failure:
         DealError(Err.Description & " @ Feature(" & sCode & ")")
         Resume Next
     End Function
-    Public Function AgentLogin(ByVal sAgent As String, ByVal sGroup As String, ByVal sPassword As String) As dbResult Implements IDeviceAll.AgentLogin, IDevice.AgentLogin
+    Public Function AgentLogin(ByVal sAgent As String, ByVal sGroup As String, ByVal sPassword As String) As dbResult Implements IDeviceAll.AgentLogin
         Dim rCommand As dbPacket
         On Error GoTo Failure
         If m_Connected = False Then Return New dbResult("FAILURE", "NOSESSION")
@@ -324,7 +324,7 @@ Failure:
         DealError(Err.Description & " @ AgentLogin(" & sAgent & ")")
         Resume Next
     End Function
-    Public Function AgentChangeState(ByVal sAgent As String, ByVal sState As String) As dbResult Implements IDeviceAll.AgentChangeState, IDevice.AgentChangeState
+    Public Function AgentChangeState(ByVal sAgent As String, ByVal sState As String) As dbResult Implements IDeviceAll.AgentChangeState
         On Error GoTo Failure
         If m_Connected = False Then Return New dbResult("FAILURE", "NOSESSION")
         Dim rCommand As New dbPacket("Packet")
@@ -338,7 +338,7 @@ Failure:
         DealError(Err.Description & " @ AgentChangeState(" & sAgent & "=" & sState & ")")
         Resume Next
     End Function
-    Public Function AgentLogout(ByVal sAgent As String, ByVal sGroup As String) As dbResult Implements IDeviceAll.AgentLogout, IDevice.AgentLogout
+    Public Function AgentLogout(ByVal sAgent As String, ByVal sGroup As String) As dbResult Implements IDeviceAll.AgentLogout
         Dim rCommand As dbPacket
         On Error GoTo Failure
         If m_Connected = False Then Return New dbResult("FAILURE", "NOSESSION")
@@ -353,7 +353,7 @@ Failure:
         DealError(Err.Description & " @ AgentLogout(" & sAgent & ")")
         Resume Next
     End Function
-    Public Function Pickup(ByVal sNumber As String) As dbResult Implements IDeviceAll.Pickup, IDevice.Pickup
+    Public Function Pickup(ByVal sNumber As String) As dbResult Implements IDeviceAll.Pickup
         On Error GoTo Failure
         If m_Connected = False Then Return New dbResult("FAILURE", "NOSESSION")
         If Len(sNumber) = 0 Then Return New dbResult("FAILURE", "NODESTINATION")
@@ -369,7 +369,7 @@ Failure:
     ''' Ringing connection, Unhold a Held one, and Hangup, Hold and TransferBlind a Connected one.
     ''' Any other state returns NOENTITY.
     ''' </summary>
-    Public Function Answer(ConnectionId As String) As dbResult Implements IDeviceAll.Answer, IDevice.Answer
+    Public Function Answer(ConnectionId As String) As dbResult Implements IDeviceAll.Answer
         On Error GoTo Failure
         If Len(ConnectionId) = 0 Then Return New dbResult("FAILURE", "MISSINGPARAMETER")
         If GetConnection(ConnectionId, "Ringing") Is Nothing Then Return New dbResult("FAILURE", "NOENTITY")
@@ -379,7 +379,7 @@ Failure:
         DealError(Err.Description & " @ Answer")
         Resume Next
     End Function
-    Public Function Hangup(ConnectionId As String) As dbResult Implements IDeviceAll.Hangup, IDevice.Hangup
+    Public Function Hangup(ConnectionId As String) As dbResult Implements IDeviceAll.Hangup
         On Error GoTo Failure
         If Len(ConnectionId) = 0 Then Return New dbResult("FAILURE", "MISSINGPARAMETER")
         If GetConnection(ConnectionId, "Connected") Is Nothing Then Return New dbResult("FAILURE", "NOENTITY")
@@ -390,7 +390,7 @@ Failure:
         Resume Next
     End Function
 
-    Public Function Hold(ConnectionId As String) As dbResult Implements IDeviceAll.Hold, IDevice.Hold
+    Public Function Hold(ConnectionId As String) As dbResult Implements IDeviceAll.Hold
         On Error GoTo Failure
         If Len(ConnectionId) = 0 Then Return New dbResult("FAILURE", "MISSINGPARAMETER")
         If GetConnection(ConnectionId, "Connected") Is Nothing Then Return New dbResult("FAILURE", "NOENTITY")
@@ -401,7 +401,7 @@ Failure:
         Resume Next
     End Function
 
-    Public Function Unhold(ConnectionId As String) As dbResult Implements IDeviceAll.Unhold, IDevice.Unhold
+    Public Function Unhold(ConnectionId As String) As dbResult Implements IDeviceAll.Unhold
         On Error GoTo Failure
         If Len(ConnectionId) = 0 Then Return New dbResult("FAILURE", "MISSINGPARAMETER")
         If GetConnection(ConnectionId, "Held") Is Nothing Then Return New dbResult("FAILURE", "NOENTITY")
@@ -412,7 +412,7 @@ Failure:
         Resume Next
     End Function
 
-    Public Function TransferBlind(ConnectionId As String, Number As String) As dbResult Implements IDeviceAll.TransferBlind, IDevice.TransferBlind
+    Public Function TransferBlind(ConnectionId As String, Number As String) As dbResult Implements IDeviceAll.TransferBlind
         On Error GoTo Failure
         If Len(ConnectionId) = 0 Then Return New dbResult("FAILURE", "MISSINGPARAMETER")
         If Len(Number) = 0 Then Return New dbResult("FAILURE", "NODESTINATION")

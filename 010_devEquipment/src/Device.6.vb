@@ -158,10 +158,10 @@ EndSub:
         Dim xPacket As New dbPacket("Packet")
 
         With xPacket
-            .set_Value("Device", Nothing, m_Device)
-            .set_Value("Command", Nothing, "SendDTMF")
-            .set_Value("Connection", Nothing, ConnectionId)
-            .set_Value("DTMF", Nothing, DTMF)
+            .Value("Device", Nothing) = m_Device
+            .Value("Command", Nothing) = "SendDTMF"
+            .Value("Connection", Nothing) = ConnectionId
+            .Value("DTMF", Nothing) = DTMF
         End With
         SendDTMF = m_Equipment.ConnectionCommand(xPacket)
         Exit Function
@@ -214,8 +214,8 @@ HandleError:
         ' handles them.
         If Not m_Branding2 Is Nothing AndAlso m_Branding2.GetInteger("DeviceAb", 0) <> 0 Then
             Dim cp As New dbPacket
-            cp.set_Value("Feature", Nothing, "Delete")
-            cp.set_Value("Id", True, sEntityId)
+            cp.Value("Feature", Nothing) = "Delete"
+            cp.Value("Id", True) = sEntityId
             Return m_Equipment.FeatureCommand(cp)
         End If
         Return Delete1(sType, sEntityId)
@@ -231,9 +231,9 @@ HandleError:
         On Error GoTo HandleError
         If Not m_Branding2 Is Nothing AndAlso m_Branding2.GetInteger("DeviceAb", 0) <> 0 Then
             Dim cp As New dbPacket
-            cp.set_Value("Feature", Nothing, "Save")
-            cp.set_Value("Id", True, sEntityId)
-            cp.set_SubPacket("Values", True, xValues)
+            cp.Value("Feature", Nothing) = "Save"
+            cp.Value("Id", True) = sEntityId
+            cp.SubPacket("Values", True) = xValues
             ' The contact and refresh events below are posted whatever r reports.
             Dim r As UCClient.dbResult = m_Equipment.FeatureCommand(cp)
             PostEvent("CONTACTUPDATE", xValues)
@@ -263,8 +263,8 @@ HandleError:
         On Error GoTo HandleError
         If Not m_Branding2 Is Nothing AndAlso m_Branding2.GetInteger("DeviceAb", 0) <> 0 Then
             Dim cp As New dbPacket
-            cp.set_Value("Feature", Nothing, "Search")
-            cp.set_SubPacket("Filter", True, Filter)
+            cp.Value("Feature", Nothing) = "Search"
+            cp.SubPacket("Filter", True) = Filter
             Return m_Equipment.FeatureCommand(cp)
         End If
         Return Search1(sType, Filter)
@@ -279,7 +279,7 @@ HandleError:
     ''' <summary>
     ''' Always returns Nothing, so this device supplies no entity actions.
     ''' </summary>
-    Function GetActions(ByVal oEntity As UCClient.dbPacket, ByVal sEntityType As String) As UCClient.dbPacket
+    Function GetActions(ByVal oEntity As UCClient.dbPacket, ByVal sEntityType As String) As UCClient.dbPacket Implements IDevice.GetActions
         On Error GoTo HandleError
         Return Nothing
         Exit Function
@@ -329,16 +329,16 @@ HandleError:
     ''' Deflect or Destination for TransferComplete, are sent as empty strings.
     ''' </summary>
     Public Function SendCommand(ByVal sDevice As String, ByVal sCommand As String, ByVal sConnId As String,
-                                ByVal sConsultId As String, ByVal sDest As String) As dbResult
+                                Optional ByVal sConsultId As String = "", Optional ByVal sDest As String = "") As dbResult
         On Error GoTo HandleError
         Dim xPacket As New dbPacket("Packet")
 
         With xPacket
-            .set_Value("Device", Nothing, sDevice)
-            .set_Value("Command", Nothing, sCommand)
-            .set_Value("Connection", Nothing, sConnId)
-            .set_Value("Consultation", Nothing, sConsultId)
-            .set_Value("Destination", Nothing, sDest)
+            .Value("Device", Nothing) = sDevice
+            .Value("Command", Nothing) = sCommand
+            .Value("Connection", Nothing) = sConnId
+            .Value("Consultation", Nothing) = sConsultId
+            .Value("Destination", Nothing) = sDest
         End With
         SendCommand = m_Equipment.ConnectionCommand(xPacket)
         Exit Function

@@ -141,6 +141,7 @@ licerror:                   If Len(sError) > 0 Then
                                     AddDirectory(dir.Packet.SubPacket("Extensions"))
                                 End If
                                 SetEquipConnected(aconnected)
+                                m_Capabilities = GetProperty("Capabilities")
 
                                 m_Equipment.Monitor(m_Config.Value("Device"), "DE")
                                 m_Equipment.Snapshot(m_Config.Value("Device"))
@@ -241,7 +242,7 @@ licerror:                   If Len(sError) > 0 Then
                         End If
                         If Packet.Value("Device") = m_Device Then
                             SyncLock mrSync
-                                Packet.Value("Call\DurationTotal") = DateDiff(DateInterval.Second, Packet.Value("Call\Start", Now.ToUniversalTime), Now.ToUniversalTime)
+                                Packet.Value("Call\DurationTotal") = DateDiff(DateInterval.Second, CDate(Packet.Value("Call\Start", Now.ToUniversalTime)), Now.ToUniversalTime)
                                 Packet.Value("Call\External") = "1"
                                 PostConnectionEvent(Packet.Value("Connection"), Packet.Value("State"), Packet)
                             End SyncLock

@@ -335,7 +335,7 @@ DoError:
         lpInfo.mem = Space(200)
         lpInfo.dwTotalSize = 240
 
-        Dim iResult As Integer
+        Dim iResult As Integer = -1
         iResult = lineTranslateAddress(0, 0, &H20000, sDest, 0, 0, lpInfo)
         If iResult = 0 Then
             ' The displayable-string offset counts from the start of the structure, but mem holds
@@ -556,7 +556,6 @@ DoError:
         Resume Next
     End Function
 
-    Public Event PeerEvent As UCClient.Interfaces.IDevicePeers.PeerEventEventHandler Implements UCClient.Interfaces.IDeviceAll.PeerEvent
 
     Public Function RequestPeer(ByVal sShortName As String, ByVal sMessage As String) As UCClient.dbResult Implements UCClient.Interfaces.IDeviceAll.RequestPeer
         On Error GoTo DoError

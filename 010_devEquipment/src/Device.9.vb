@@ -27,8 +27,6 @@ Partial Public Class Device
 #Region "Events"
 
 #Region "Delegates"
-  Public Event DeviceEvent As IDevice.DeviceEventEventHandler Implements IDevice.DeviceEvent 'Raise this to fire an event with the dbPacket
-  Public Event PendingEvent As IDevice.PendingEventEventHandler Implements IDevice.PendingEvent 'Raise this event to create a pending event (to cancel on the next refresh)
 
 #End Region
 
@@ -68,16 +66,13 @@ Failed:
   'Does this device handle multiple connections (added from Campaign View clicking on Phone number-to internal/external transfer) - for managing whether to remove connection listing on hangup 
 
   'Management of connection information
-  Private m_RingingConnectionId As String
-  Private m_HeldConnectionId As String
-  Private m_ConnectedConnectionId As String
 
 
 #End Region
 
 #Region "Connection details"
 
-  Public ReadOnly Property ActiveConnectionId As String
+  Public ReadOnly Property ActiveConnectionId As String Implements IDevice.ActiveConnectionId
     Get
       Return m_ActiveConnectionId
     End Get
@@ -101,11 +96,11 @@ Failed:
   ''' <summary>
   ''' The id is passed ByVal here, so the caller never sees the rewrite done by the ByRef overload.
   ''' </summary>
-  Public Function GetConnection(ByVal ConnectionId As String) As Connection
+  Public Function GetConnection(ByVal ConnectionId As String) As Connection Implements IDevice.GetConnection
     Return GetConnection(ConnectionId, "")
   End Function
 
-  Public Function GetConnection(ByRef ConnectionId As String, ByRef State As String) As Connection
+  Public Function GetConnection(ByRef ConnectionId As String, ByRef State As String) As Connection Implements IDevice.GetConnection
     On Error GoTo Failed
 
     ' "*" is treated like an empty id, meaning match by state instead of by id.
@@ -116,7 +111,7 @@ Failed:
     SyncLock Connections.SyncRoot
       For Each Conn In Connections
         If Conn IsNot Nothing AndAlso Len(Conn.Id) > 0 Then
-          If Conn.Id = ConnectionId Then
+          If Conn.Id = ConnectionId AndAlso (InStr(State & ",", Conn.Value("State", Nothing) & ",", CompareMethod.Text) Or Len(State) = 0) Then
             ' Both ByRef arguments are overwritten with the found id and state, so callers can see
             ' which connection matched.
             ConnectionId = Conn.Id
@@ -170,7 +165,7 @@ Failed:
   ''' iIndex is 1-based and counts only slots with an id, the same numbering ConnectionIndex
   ''' returns. 0 or a value past the count returns Nothing.
   ''' </summary>
-  Public Function GetConnection(ByRef iIndex As Integer) As Connection
+  Public Function GetConnection(ByRef iIndex As Integer) As Connection Implements IDevice.GetConnection
     On Error GoTo Failed
 
     Dim Conn As Connection
@@ -195,7 +190,7 @@ Failed:
   ''' <summary>
   ''' Null slots and slots with an empty id are not counted.
   ''' </summary>
-  Public ReadOnly Property ConnectionsCount As Integer
+  Public ReadOnly Property ConnectionsCount As Integer Implements IDevice.ConnectionsCount
     Get
       On Error GoTo Failed
 
@@ -218,7 +213,7 @@ Failed:
   ''' <summary>
   ''' This returns the 1-based position used by GetConnection(Integer), or 0 when sId is not found.
   ''' </summary>
-  Default Public ReadOnly Property ConnectionIndex(ByVal sId As String) As Integer
+  Default Public ReadOnly Property ConnectionIndex(ByVal sId As String) As Integer Implements IDevice.ConnectionIndex
     Get
       On Error GoTo Failed
 
@@ -245,7 +240,7 @@ Failed:
 
 #Region "Device Properties and Methods"
 
-  Public Function TransferVM(ByVal ConnectionId As String, ByVal Number As String) As dbResult
+  Public Function TransferVM(ByVal ConnectionId As String, ByVal Number As String) As dbResult Implements IDevice.TransferVM
     'Transfer caller voicemail to another participant
     Return New dbResult("FAILURE", "COMMANDNOTSUPPORTED")
   End Function

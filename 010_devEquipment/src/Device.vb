@@ -1,4 +1,4 @@
-Imports System.Data.OleDb
+Imports Mono.Data.Sqlite
 Imports System.Threading
 Imports System.Timers
 Imports System.Runtime.InteropServices
@@ -6,13 +6,13 @@ Imports System.Runtime.InteropServices
 Partial Public Class Device
     Implements UCClient.Interfaces.IDeviceAll
     Implements UCClient.Interfaces.IDevice
-    Private gContactCache As OleDbConnection = Nothing
+    Private gContactCache As SqliteConnection = Nothing
     Private m_LocationId As Long
     ''' <summary>
     ''' Contacts are saved under the roaming application data folder.
     ''' </summary>
     Private m_ContactFile As String = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData) & "\Contacts.dat"
-    Private m_Contacts As UCClient.dbPacket = Nothing
+    Friend m_Contacts As UCClient.dbPacket = Nothing
     Dim m_Device As String = ""
     Private WithEvents m_Equipment As UCClient.Interfaces.IEquipment = Nothing
     Dim m_Directory As New UCClient.dbPacket
@@ -48,28 +48,11 @@ Partial Public Class Device
 
     Private mrSync As New Object 'For synchronisation locking
     '*** NEW FOR X3
-    <System.Runtime.InteropServices.StructLayoutAttribute(System.Runtime.InteropServices.LayoutKind.Sequential, CharSet:=System.Runtime.InteropServices.CharSet.Ansi)>
-    Public Structure LINETRANSLATEOUTPUT
-        Dim dwTotalSize As Integer
-        Dim dwNeededSize As Integer
-        Dim dwUsedSize As Integer
-        Dim dwDialableStringSize As Integer
-        Dim dwDialableStringOffset As Integer
-        Dim dwDisplayableStringSize As Integer
-        Dim dwDisplayableStringOffset As Integer
-        Dim dwCurrentCountry As Integer
-        Dim dwDestCountry As Integer
-        Dim dwTranslateResults As Integer
-        <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValArray, ArraySubType:=System.Runtime.InteropServices.UnmanagedType.I1, SizeConst:=LINETRANSLATEOUTPUT_FIXEDSIZE)>
-        Dim inf() As Byte
-    End Structure
     Declare Function lineTranslateAddress Lib "tapi32.DLL" (hLineApp As Integer, dwDeviceID As Integer, dwAPIVersion As Integer, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpszAddressIn As String, dwCard As Integer, dwTranslateOptions As Integer, ByRef lpTranslateOutput As LINETRANSLATEOUTPUT) As Integer
 
     '*** NEW for C5.
-    Event PeerEvent As UCClient.Interfaces.IDevicePeers.PeerEventEventHandler Implements UCClient.Interfaces.IDevicePeers.PeerEvent
     ' ****events
     '***newEventHandling
-    Event VideoEvent As UCClient.Interfaces.IDeviceVideo.VideoEventEventHandler Implements UCClient.Interfaces.IDeviceVideo.VideoEvent
 
 #Region "IDevice"
     Private WithEvents m_DevUc As UCClient.Interfaces.IDeviceAll = Nothing
@@ -97,8 +80,6 @@ Partial Public Class Device
     Dim Connections(0) As Connection
     'AdQuery
     Dim m_MinSearchLen As Integer = 6
-    Event DeviceEvent As UCClient.Interfaces.IDevice.DeviceEventEventHandler Implements UCClient.Interfaces.IDevice.DeviceEvent
-    Event PendingEvent As UCClient.Interfaces.IDevice.PendingEventEventHandler Implements UCClient.Interfaces.IDevice.PendingEvent
     Dim syncDeviceEvent As New Object
 #End Region
 #Region "FirstCRM"
@@ -145,10 +126,10 @@ Proceed:
         If System.IO.File.Exists(DbFile) Then
             ' Jet 4.0 exists only as a 32-bit provider, so a 64-bit process must use ACE 12.0.
             If System.Environment.Is64BitProcess Then
-                gContactCache = New OleDbConnection("Provider=Microsoft.Ace.Oledb.12.0;Data source=" & DbFile)
+                gContactCache = New SqliteConnection("Data Source=" & DbFile)
                 gContactCache.Open()
             Else
-                gContactCache = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & DbFile)
+                gContactCache = New SqliteConnection("Data Source=" & DbFile)
                 gContactCache.Open()
             End If
         Else
@@ -159,10 +140,10 @@ Proceed:
                 ' than the roaming default.
                 FileCopy(System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData) & "\" & DbAl & "\" & "DeviceData.mdb", DbFile)
                 If System.Environment.Is64BitProcess Then
-                    gContactCache = New OleDbConnection("Provider=Microsoft.Ace.Oledb.12.0;Data source=" & DbFile)
+                    gContactCache = New SqliteConnection("Data Source=" & DbFile)
                     gContactCache.Open()
                 Else
-                    gContactCache = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & DbFile)
+                    gContactCache = New SqliteConnection("Data Source=" & DbFile)
                     gContactCache.Open()
                 End If
             Else ' If file does not exist, create it frm res file
@@ -177,18 +158,18 @@ Proceed:
                 fsWrite.Close()
 
                 If System.Environment.Is64BitProcess Then
-                    gContactCache = New OleDbConnection("Provider=Microsoft.Ace.Oledb.12.0;Data source=" & DbFile)
+                    gContactCache = New SqliteConnection("Data Source=" & DbFile)
                     gContactCache.Open()
                 Else
-                    gContactCache = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & DbFile)
+                    gContactCache = New SqliteConnection("Data Source=" & DbFile)
                     gContactCache.Open()
                 End If
             End If
         End If
-        ' A failed Open is logged and resumed past, which leaves the connection closed. In that
-        ' case contacts are not loaded.
+        ' A failed Open is logged and resumed past, which leaves the connection closed. The call
+        ' history is then off; the contacts below still load.
         If gContactCache.State = ConnectionState.Closed Then
-            Exit Sub
+            gContactCache = Nothing
         End If
 
         'outlook contacts
@@ -229,7 +210,7 @@ Proceed:
 
         Dim numAffected As Integer
         Dim sql As String = "insert into [Calls] ([Start], [Duration], [CallerTel], [CalledTel], [Direction], [Missed],[Recorded]) values (@Start, @Duration, @CallerTel, @CalledTel, @Direction, @Missed, @Recorded)"
-        Dim Command As New OleDbCommand(sql, gContactCache)
+        Dim Command As New SqliteCommand(sql, gContactCache)
         Command.Parameters.AddWithValue("@Start", startTime)
         Command.Parameters.AddWithValue("@Duration", dur)
         ' Numbers are cut to 25 characters and Direction to its first letter before being written.
@@ -326,18 +307,18 @@ Proceed:
         Dim xHist As UCClient.dbPacket = xReply.SubPacket("Entities", True)
 
         ' Newest calls come first, so page 1 holds the most recent ones.
-        Dim Command As New OleDbCommand("select * from [Calls] order by start desc", gContactCache)
-        Dim Reader As OleDbDataReader = Command.ExecuteReader()
+        Dim Command As New SqliteCommand("select * from [Calls] order by start desc", gContactCache)
+        Dim Reader As SqliteDataReader = Command.ExecuteReader()
         If Reader Is Nothing Then
             Command.Dispose()
             Return New UCClient.dbResult("FAILURE", "NOROWS")
         End If
 
-        ' Rows to skip are counted in pages of 50, whatever iMaxRows is. Page 3 skips 100 rows,
-        ' page 1 skips none, and page 0 or below gives a negative count, so it also skips none.
-        iPageNo = (iPageNo - 1) * 50
         ' A non-positive row limit falls back to 50.
         If iMaxRows <= 0 Then iMaxRows = 50
+        ' Rows to skip are counted in pages of iMaxRows. Page 1 skips none, and page 0 or below
+        ' gives a negative count, so it also skips none.
+        iPageNo = (iPageNo - 1) * iMaxRows
 
         Do While Reader.Read
             If iPageNo > 0 Then

@@ -1,4 +1,4 @@
-Imports System.Data.OleDb
+Imports Mono.Data.Sqlite
 Imports UCClient
 
 Public Class ConfigControl2
@@ -199,7 +199,7 @@ L18:            If gAdUser.hasValue("Settings\Machine.Devices.MainDevice.User") 
                     txtDevice.Enabled = False
                     txtDevice.Text = gAdUser.Value("Settings\Machine.Devices.MainDevice.User")
                 End If
-                If gAdUser.hasValue("Password") Then
+                If gAdUser.hasValue("Settings\Machine.Devices.MainDevice.Password") Then
                     txtPassword.Enabled = False
                     txtPassword.Text = "*"
                 End If
@@ -254,25 +254,25 @@ L0:         Return Code & IIf(Len(Code) > 0, " - ", "") & Name
         Public StdAccess As String
     End Class
     Dim gLocPath As String
-    Dim gLocConn As New OleDbConnection
+    Dim gLocConn As New SqliteConnection
 
     Sub InitLocation_old()
         On Error GoTo DealError
 L1:
         gLocPath = My.Application.Info.DirectoryPath & "\"
-        gLocConn = New OleDbConnection
+        gLocConn = New SqliteConnection
         ' The Jet 4.0 provider is 32-bit only, so a 64-bit process needs ACE.
         If Environment.Is64BitProcess Then
-            gLocConn.ConnectionString = "Provider=Microsoft.Ace.Oledb.12.0;Data source=" & gLocPath & "Areas.lib"
+            gLocConn.ConnectionString = "Data Source=" & gLocPath & "Areas.lib" & ";FailIfMissing=True"
         Else
-            gLocConn.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & gLocPath & "Areas.lib"
+            gLocConn.ConnectionString = "Data Source=" & gLocPath & "Areas.lib" & ";FailIfMissing=True"
         End If
         gLocConn.Open()
-        Dim cmd As OleDbCommand
+        Dim cmd As SqliteCommand
         Dim c As clsLocation
         Dim i As Integer
 L2:
-        Dim dr As OleDbDataReader
+        Dim dr As SqliteDataReader
 
         Dim c1 As String = m_Device.m_Branding2.GetText("Country", "1")
         Dim c2 As String = ""
@@ -281,7 +281,7 @@ L2:
         Next
         ' One "Code=?" per comma-separated code, with the trailing " or " (4 characters) cut. For
         ' example, "1,44" gives "Code=? or Code=?".
-        cmd = New OleDbCommand("SELECT * FROM Country where " & Strings.Left(c2, Len(c2) - 4), gLocConn)
+        cmd = New SqliteCommand("SELECT * FROM Country where " & Strings.Left(c2, Len(c2) - 4), gLocConn)
         For Each c3 As String In c1.Split(",")
             ' OLE DB parameters are positional, so they must be added in the same order as the
             ' placeholders.
@@ -300,7 +300,7 @@ L3:             c4.Id = dr("Id")
                 m_StdAccess = dr("StdAccess")
             End While
         End If
-        cmd = New OleDbCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & c4.Id & " and not NonGeographic order by Area.Name", gLocConn)
+        cmd = New SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & c4.Id & " and not NonGeographic order by Area.Name", gLocConn)
         dr = cmd.ExecuteReader
         If dr Is Nothing Then
             Exit Sub
@@ -350,8 +350,8 @@ DealError:
         On Error GoTo DealError
 L1:     Dim c As New clsLocation
         c = locCountry.SelectedItem
-        Dim cmd As New OleDbCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & c.Id & " and not NonGeographic order by Area.Name", gLocConn)
-        Dim dr As OleDbDataReader = cmd.ExecuteReader
+        Dim cmd As New SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & c.Id & " and not NonGeographic order by Area.Name", gLocConn)
+        Dim dr As SqliteDataReader = cmd.ExecuteReader
         If dr Is Nothing Then
             Exit Sub
         End If
@@ -400,15 +400,15 @@ DealError:
         On Error GoTo DealError
 L1:
         gLocPath = My.Application.Info.DirectoryPath & "\"
-        gLocConn = New OleDbConnection
+        gLocConn = New SqliteConnection
         If Environment.Is64BitProcess Then
-            gLocConn.ConnectionString = "Provider=Microsoft.Ace.Oledb.12.0;Data source=" & gLocPath & "Areas.lib"
+            gLocConn.ConnectionString = "Data Source=" & gLocPath & "Areas.lib" & ";FailIfMissing=True"
         Else
-            gLocConn.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & gLocPath & "Areas.lib"
+            gLocConn.ConnectionString = "Data Source=" & gLocPath & "Areas.lib" & ";FailIfMissing=True"
         End If
         gLocConn.Open()
-        Dim cmd As OleDbCommand
-        Dim dr As OleDbDataReader
+        Dim cmd As SqliteCommand
+        Dim dr As SqliteDataReader
         Dim c As clsLocation
         Dim c1 As String = m_Device.m_Branding2.GetText("Country", "1")
         Dim c2 As String = ""
@@ -419,7 +419,7 @@ L1:
         If InStr(c1, ",") = 0 Then
             locCountry.DropDownStyle = ComboBoxStyle.DropDownList
         End If
-L3:     cmd = New OleDbCommand("SELECT * FROM Country where " & Strings.Left(c2, Len(c2) - 4) & " order by name", gLocConn)
+L3:     cmd = New SqliteCommand("SELECT * FROM Country where " & Strings.Left(c2, Len(c2) - 4) & " order by name", gLocConn)
         For Each c3 As String In c1.Split(",")
             cmd.Parameters.AddWithValue("Code", c3)
         Next

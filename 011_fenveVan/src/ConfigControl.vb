@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Security.Cryptography
 Imports System.Reflection
-Imports System.Data.OleDb
+Imports Mono.Data.Sqlite
 Imports UCClient
 Partial Public Class ConfigControl
     Inherits UserControl
@@ -13,7 +13,7 @@ Partial Public Class ConfigControl
     Private m_Config As New UCClient.dbPacket
 
     Private gLocPath As String
-    Private gLocConn As New OleDbConnection
+    Private gLocConn As New SqliteConnection
     Private m_Equipment As Interfaces.IEquipment = Nothing
     Private bIgnoreChange As Boolean = False
     Private m_Quit As Boolean = False
@@ -363,9 +363,9 @@ dbg_start:
         Dim cLoc As clsLocation
         l = CType(locCountry.SelectedItem, clsLocation)
 
-        Dim lCommand As New System.Data.OleDb.OleDbCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & l.Id & " and not NonGeographic order by Area.Name", gLocConn)
+        Dim lCommand As New Mono.Data.Sqlite.SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & l.Id & " and not NonGeographic order by Area.Name", gLocConn)
 
-        Dim gLocReader As System.Data.OleDb.OleDbDataReader = lCommand.ExecuteReader()
+        Dim gLocReader As Mono.Data.Sqlite.SqliteDataReader = lCommand.ExecuteReader()
         If gLocReader Is Nothing Then Exit Sub
 
         locArea.Enabled = False
@@ -424,17 +424,17 @@ dbg:
         Resume Next
 dbg_start:
 
-        gLocPath = (My.Application.Info.DirectoryPath & "\")
-        gLocConn = New System.Data.OleDb.OleDbConnection
+        gLocPath = fenveVanGlobal.gCurrPath
+        gLocConn = New Mono.Data.Sqlite.SqliteConnection
         If Environment.Is64BitProcess Then
-            gLocConn.ConnectionString = "Provider=Microsoft.Ace.Oledb.12.0;Data source=" & gLocPath & "Areas.lib"
+            gLocConn.ConnectionString = "Data Source=" & gLocPath & "Areas.lib"
         Else
-            gLocConn.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & gLocPath & "Areas.lib"
+            gLocConn.ConnectionString = "Data Source=" & gLocPath & "Areas.lib"
         End If
         gLocConn.Open()
 
-        Dim sCommand As New System.Data.OleDb.OleDbCommand("SELECT * FROM Country order by name", gLocConn)
-        Dim gLocReader As System.Data.OleDb.OleDbDataReader = sCommand.ExecuteReader
+        Dim sCommand As New Mono.Data.Sqlite.SqliteCommand("SELECT * FROM Country order by name", gLocConn)
+        Dim gLocReader As Mono.Data.Sqlite.SqliteDataReader = sCommand.ExecuteReader
         If gLocReader Is Nothing Then Exit Sub
         Do While gLocReader.Read
             Dim l As New clsLocation

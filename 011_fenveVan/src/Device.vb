@@ -6,7 +6,7 @@ Imports System.Runtime.InteropServices
 Imports System.Threading
 Imports System.IO
 Imports System.Text
-Imports System.Data.OleDb
+Imports Mono.Data.Sqlite
 Imports System.Security.Principal
 Imports System.Net
 Imports System.Collections.Specialized
@@ -56,14 +56,14 @@ Public Class Device
         Return
     End Sub
 
-    Private gContactCache As OleDbConnection = Nothing
+    Private gContactCache As SqliteConnection = Nothing
     Private m_LocationId As Int64
     Private m_ContactFile As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Contacts.dat"
     Private m_Contacts As dbPacket = Nothing
     Private m_Device As String = ""
     Private m_Cloud As Boolean = False
     Private m_CloudKey As String = ""
-    Private m_CloudUrl As String = "https://apps.galnotec.com/cloudcontacts/api/v1/"
+    Private m_CloudUrl As String = My.Settings.CloudContactsUrl
     Private m_Directory As New dbPacket
     Private m_Data As New dbPacket("Data")
     Private m_Connected As Boolean = False
@@ -111,20 +111,20 @@ EndErrorHandler:
         m_Config.Value("FirstParty") = "1"
         If IO.File.Exists(sHistoryFile) Then
             If Environment.Is64BitProcess Then
-                gContactCache = New OleDbConnection("Provider=Microsoft.Ace.Oledb.12.0;Data source=" & sHistoryFile)
+                gContactCache = New SqliteConnection("Data Source=" & sHistoryFile)
                 gContactCache.Open()
             Else
-                gContactCache = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & sHistoryFile)
+                gContactCache = New SqliteConnection("Data Source=" & sHistoryFile)
                 gContactCache.Open()
             End If
         ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\" & sDbFile & "\" & "DeviceData.mdb") Then
             MkDir(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & sDbFile)
             FileCopy(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\" & sDbFile & "\" & "DeviceData.mdb", sHistoryFile)
             If Environment.Is64BitProcess Then
-                gContactCache = New OleDbConnection("Provider=Microsoft.Ace.Oledb.12.0;Data source=" & sHistoryFile)
+                gContactCache = New SqliteConnection("Data Source=" & sHistoryFile)
                 gContactCache.Open()
             Else
-                gContactCache = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & sHistoryFile)
+                gContactCache = New SqliteConnection("Data Source=" & sHistoryFile)
                 gContactCache.Open()
             End If
 
@@ -140,10 +140,10 @@ EndErrorHandler:
             oStream.Write(gaByte, 0, gaByte.Length)
             oStream.Close()
             If Environment.Is64BitProcess Then
-                gContactCache = New OleDbConnection("Provider=Microsoft.Ace.Oledb.12.0;Data source=" & sHistoryFile)
+                gContactCache = New SqliteConnection("Data Source=" & sHistoryFile)
                 gContactCache.Open()
             Else
-                gContactCache = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & sHistoryFile)
+                gContactCache = New SqliteConnection("Data Source=" & sHistoryFile)
                 gContactCache.Open()
             End If
         End If
@@ -173,7 +173,7 @@ EndErrorHandler:
         If gContactCache Is Nothing Then Exit Sub
         If iLen <= 2 Then Exit Sub
         Dim sStart As DateTime = CDate(xCall.Value("_LocalStart", Now)).ToUniversalTime
-        Dim cmd As New OleDbCommand _
+        Dim cmd As New SqliteCommand _
         ("insert into [Calls] ([Start], [Duration], [CallerTel], [CalledTel], [Direction], [Missed],[Recorded]) values (@Start, @Duration, @CallerTel, @CalledTel, @Direction, @Missed, @Recorded)", gContactCache)
         cmd.Parameters.AddWithValue("@Start", sStart)
         cmd.Parameters.AddWithValue("@Duration", iLen)
@@ -257,14 +257,14 @@ EndErrorHandler:
         If gContactCache Is Nothing Then Return New dbResult("FAILURE", "NOSESSION")
         Dim xResultPacket As New dbPacket("Packet")
         Dim xMyEntities As dbPacket = xResultPacket.SubPacket("Entities", True)
-        Dim dbCmd As New OleDbCommand("select * from [Calls] order by start desc", gContactCache)
-        Dim dbReader As OleDbDataReader = dbCmd.ExecuteReader
+        Dim dbCmd As New SqliteCommand("select * from [Calls] order by start desc", gContactCache)
+        Dim dbReader As SqliteDataReader = dbCmd.ExecuteReader
         If dbReader Is Nothing Then
             dbCmd.Dispose()
             Return New dbResult("FAILURE", "NOROWS")
         End If
-        iPageNo = (iPageNo - 1) * 50
         If iMaxRows <= 0 Then iMaxRows = 50
+        iPageNo = (iPageNo - 1) * iMaxRows
         While dbReader.Read
             If iPageNo > 0 Then
                 iPageNo -= 1
@@ -356,7 +356,7 @@ EndErrorHandler:
         Dim iMaxRows As Int32 = Filter.Value("MaxRows", 0)
         Dim sId As String = Filter.Value("Id")
         Dim sWordSearch As String = Filter.Value("Who") & "," & Filter.Value("Where") & "," & Filter.Value("What")
-        Dim sTelSearch As String = Filter.Value("Telephone")
+        Dim sTelSearch As String = DigitsOnly(Filter.Value("Telephone"))
         Dim xResultPacket As New dbPacket("Result")
         Dim xEntity As dbPacket = Nothing
         Dim xMyEntities As dbPacket = xResultPacket.SubPacket("Entities", True)
@@ -407,7 +407,7 @@ EndErrorHandler:
         If m_Cloud Then Return CloudDelete(sType, sEntityId)
         m_Contacts.Value("Id" & sEntityId) = ""
         My.Computer.FileSystem.WriteAllText(m_ContactFile, m_Contacts.OuterXml, False)
-        PostEvent("CONTACTREMOVE", New dbPacket("Packet", "Id=" & Me.Id))
+        PostEvent("CONTACTREMOVE", New dbPacket("Packet", "Id=" & sEntityId))
         Return New dbResult("SUCCESS")
 
     End Function
@@ -643,7 +643,7 @@ EndErrorHandler:
         Req.Method = sMethod
         If Len(m_CloudKey) > 0 Then Req.Headers.Item("Authorization") = "Bearer " & m_CloudKey
         Dim Resp As HttpWebResponse
-        If Len(sBody) > 0 Then
+        If Len(sBody) > 0 AndAlso sMethod <> "GET" Then
             Dim data As Byte() = Encoding.UTF8.GetBytes(sBody)
             Dim stream As Stream = Req.GetRequestStream()
 
@@ -831,6 +831,7 @@ EndErrorHandler:
             xEntity.Value("Email") = xPacket.Value("Email")
             xEntity.Value("Web") = xPacket.Value("Website")
             xEntity.Value("Notes") = xPacket.Value("Notes")
+            xEntity.Value("DisplayName") = GetDisplayName(xEntity)
             xMyEntities.Append(xEntity)
         Next
         If xMyEntities.Count = 0 Then
@@ -909,7 +910,7 @@ EndErrorHandler:
             End If
 
             If oResult.Success Then
-                m_State = "ONLINE"
+                Me.PostStateEvent("ONLINE")
             Else
                 m_License = oResult.Value("Licenses\License")
                 If m_License = "CRM" Then
@@ -951,6 +952,20 @@ EndErrorHandler:
         End If
         If Len(oValidation.Value("License")) > 0 Then My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\Classes\Evtavan", "Mode", oValidation.Value("License"))
         If Len(oValidation.Value("AddinInclude")) > 0 Then My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\Classes\Evtavan", "Include", oValidation.Value("AddinInclude"))
+        Return Me.LoadData()
+
+    End Function
+
+    ''' <summary>Load behind the licence check: the home location, the contacts and the call history.</summary>
+    Friend Function LoadData() As dbResult
+
+        On Error GoTo ErrorHandler
+        GoTo EndErrorHandler
+ErrorHandler:
+        m_Error = Err.Description
+        PostEventError("Error: " & m_Error)
+        Resume Next
+EndErrorHandler:
 
         '==================================================================================
 
@@ -968,6 +983,8 @@ EndErrorHandler:
         m_DialingRule = xLocation.Value("Area\DialingRule", "")
         m_OverlayCode = xLocation.Value("Area\OverlayCode", "")
         m_LocalAreas = xLocation.Value("Area\OverlayCode", "")
+        Me.FirstLoad()
+        m_Ready = True
         Return New dbResult("PENDING")
 
     End Function
@@ -1015,7 +1032,7 @@ EndErrorHandler:
         oValues.Add("Serial", My.Computer.Registry.GetValue(Me.RegistryKey, "Serial", ""))
         oValues.Add("Version", "2.6." & 12)
         oValues.Add("Revision", 17141)
-        Dim tResponse As Byte() = oWebClient.UploadValues("https://www.renmevel.com/servicecheck.ws", oValues)
+        Dim tResponse As Byte() = oWebClient.UploadValues(My.Settings.ServiceCheckUrl, oValues)
         Dim oBasepacket As dbPacket
         Dim sEncoded As String = Common.EncodeHash(ApplicationName())
         If tResponse Is Nothing Then
@@ -1095,7 +1112,7 @@ EndErrorHandler:
         oValues.Add("Version", "2.6." & 12)
         oValues.Add("Revision", 17141)
 
-        Dim tResponse As Byte() = oWebClient.UploadValues("https://www.renmevel.com/validate.php", oValues)
+        Dim tResponse As Byte() = oWebClient.UploadValues(My.Settings.ValidateUrl, oValues)
         If tResponse Is Nothing Then
             Return Nothing
         Else
@@ -1233,28 +1250,26 @@ EndErrorHandler:
                 xPacket.Value("Page1\Name") = "Configuration"
                 If InStr(Command(), "-Demo1", CompareMethod.Text) > 0 Then xPacket.Value("Page1\Id") = "Configuration3"
                 Return xPacket
-            Case "CONFIGURATION1"
-                Return New ConfigControl
-            Case "CONFIGURATIONCONTROL"
-                Return New ConfigControl
+            Case "CONFIGURATION1", "CONFIGURATIONCONTROL"
+                Return New ConfigControl With {.m_Device = Me}
             Case "LICENSE"
-                Return m_Data.Value("License", "")
+                Return m_License
             Case "DATA"
                 m_Data.Value("State") = m_State
                 Return m_Data
             Case "COUNTRIES"
                 Dim xCountries As dbPacket
                 xCountries = New dbPacket("Countries")
-                Dim sAppPath As String = My.Application.Info.DirectoryPath & "\"
-                Dim xLocConn As OleDbConnection = New OleDbConnection
+                Dim sAppPath As String = fenveVanGlobal.gCurrPath
+                Dim xLocConn As SqliteConnection = New SqliteConnection
                 If Environment.Is64BitProcess Then
-                    xLocConn.ConnectionString = "Provider=Microsoft.Ace.Oledb.12.0;Data source=" & sAppPath & "Areas.lib"
+                    xLocConn.ConnectionString = "Data Source=" & sAppPath & "Areas.lib"
                 Else
-                    xLocConn.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & sAppPath & "Areas.lib"
+                    xLocConn.ConnectionString = "Data Source=" & sAppPath & "Areas.lib"
                 End If
                 xLocConn.Open()
-                Dim cmd1 As OleDbCommand = New OleDbCommand("SELECT * FROM Country order by name", xLocConn)
-                Dim mdbReader1 As OleDbDataReader = cmd1.ExecuteReader
+                Dim cmd1 As SqliteCommand = New SqliteCommand("SELECT * FROM Country order by name", xLocConn)
+                Dim mdbReader1 As SqliteDataReader = cmd1.ExecuteReader
                 Dim xCountry As dbPacket
                 If Not mdbReader1 Is Nothing Then
                     While mdbReader1.Read
@@ -1270,17 +1285,17 @@ EndErrorHandler:
             Case "AREAS"
                 Dim xAreas As dbPacket
                 xAreas = New dbPacket("Areas")
-                Dim sAppPath As String = My.Application.Info.DirectoryPath & "\"
-                Dim xLocConn As OleDbConnection = New OleDbConnection
+                Dim sAppPath As String = fenveVanGlobal.gCurrPath
+                Dim xLocConn As SqliteConnection = New SqliteConnection
                 Dim iCountry As Int32 = Val(Mid(sProperty, InStr(sProperty & ":", ":") + 1))
                 If Environment.Is64BitProcess Then
-                    xLocConn.ConnectionString = "Provider=Microsoft.Ace.Oledb.12.0;Data source=" & sAppPath & "Areas.lib"
+                    xLocConn.ConnectionString = "Data Source=" & sAppPath & "Areas.lib"
                 Else
-                    xLocConn.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & sAppPath & "Areas.lib"
+                    xLocConn.ConnectionString = "Data Source=" & sAppPath & "Areas.lib"
                 End If
                 xLocConn.Open()
-                Dim cmd1 As OleDbCommand = New OleDbCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & iCountry & " and not NonGeographic order by Area.Name", xLocConn)
-                Dim mdbReader1 As OleDbDataReader = cmd1.ExecuteReader
+                Dim cmd1 As SqliteCommand = New SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & iCountry & " and not NonGeographic order by Area.Name", xLocConn)
+                Dim mdbReader1 As SqliteDataReader = cmd1.ExecuteReader
                 Dim xArea As dbPacket
                 If Not mdbReader1 Is Nothing Then
                     While mdbReader1.Read
@@ -1342,7 +1357,7 @@ EndErrorHandler:
 
     End Function
 
-    Function Feature(sCode As String, sState As String) As dbResult Implements IDevice.Feature, IDeviceTelephony.Feature
+    Function Feature(sCode As String, sState As String) As dbResult Implements IDevice.Feature
 
         On Error GoTo ErrorHandler
         GoTo EndErrorHandler
@@ -1597,7 +1612,7 @@ ErrorHandler:
         Resume Next
 EndErrorHandler:
 
-        Return New dbResult("FAILURE", "UNKNOWNCOMMAND")
+        Return Delete1(sType, sEntityId)
 
     End Function
 
@@ -1610,7 +1625,7 @@ ErrorHandler:
         Resume Next
 EndErrorHandler:
 
-        Return New dbResult("FAILURE", "UNKNOWNCOMMAND")
+        Return Save1(sType, sEntityId, xValues)
 
     End Function
 
@@ -1623,7 +1638,7 @@ ErrorHandler:
         Resume Next
 EndErrorHandler:
 
-        Return New dbResult("FAILURE", "UNKNOWNCOMMAND")
+        Return Search1(sType, Filter)
 
     End Function
 
@@ -1761,7 +1776,7 @@ AllDone:
 
     End Function
 
-    Public Function GetPicture(sPicture As String) As System.Drawing.Image
+    Public Function GetPicture(sPicture As String) As System.Drawing.Image Implements IDeviceAll.GetPicture
 
         Return GetPicture(sPicture, "")
 
@@ -1801,7 +1816,7 @@ EndErrorHandler:
 
     Function GetContactData(sType As String, sId As String) As dbResult Implements IDeviceTelephony.GetContactData
 
-        Return Nothing
+        Return GetContactData1(sType, sId)
 
     End Function
 
@@ -1849,11 +1864,11 @@ EndErrorHandler:
         End Get
     End Property
 
-    Public Function GetConnection(ConnectionId As String) As Connection
+    Public Function GetConnection(ConnectionId As String) As Connection Implements IDevice.GetConnection
         Return GetConnection(ConnectionId, "")
     End Function
 
-    Public Function GetConnection(ByRef ConnectionId As String, ByRef State As String) As Connection
+    Public Function GetConnection(ByRef ConnectionId As String, ByRef State As String) As Connection Implements IDevice.GetConnection
 
         On Error GoTo ErrorHandler
         GoTo EndErrorHandler
@@ -1892,7 +1907,7 @@ NextConnection:
         Return Nothing
     End Function
 
-    Public Function GetConnection(ByRef iIndex As Int32) As Connection Implements IDevice.GetConnection, IDeviceTelephony.GetConnection
+    Public Function GetConnection(ByRef iIndex As Int32) As Connection Implements IDevice.GetConnection
 
         On Error GoTo ErrorHandler
         GoTo EndErrorHandler
@@ -2556,7 +2571,7 @@ EndErrorHandler:
 
     End Function
 
-    Public Function GetConnectionId(sState As String) As String
+    Public Function GetConnectionId(sState As String) As String Implements IDeviceTelephony.GetConnectionId
 
         On Error GoTo ErrorHandler
         GoTo EndErrorHandler
@@ -2605,7 +2620,7 @@ EndErrorHandler:
 
     End Function
 
-    Public Function ConnectionCommand(sCommand As String, sDestination As String) As dbResult
+    Public Function ConnectionCommand(sCommand As String, sDestination As String) As dbResult Implements IDevice.ConnectionCommand
 
         On Error GoTo ErrorHandler
         GoTo EndErrorHandler
@@ -2683,7 +2698,7 @@ EndErrorHandler:
 
     End Function
 
-    Public Function GetConnectionValue(ConnId As String, sValueName As String) As String
+    Public Function GetConnectionValue(ConnId As String, sValueName As String) As String Implements IDeviceAll.GetConnectionValue
 
         On Error GoTo ErrorHandler
         GoTo EndErrorHandler
@@ -2704,7 +2719,7 @@ EndErrorHandler:
 
     End Function
 
-    Public Sub SetConnectionValue(ConnId As String, sValueName As String, sValue As String)
+    Public Sub SetConnectionValue(ConnId As String, sValueName As String, sValue As String) Implements IDeviceAll.SetConnectionValue
 
         On Error GoTo ErrorHandler
         GoTo EndErrorHandler

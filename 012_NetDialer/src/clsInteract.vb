@@ -148,13 +148,12 @@ Start:
     End If
 
 
-    Dim p As Button = New Button
+    Dim p As Button = New btnDial
 
     p.Name = "btnDial"
     p.Size = New Drawing.Size(21, 21)
     p.Text = ""
     p.Image() = My.Resources.Makecall16
-    AddHandler p.Click, AddressOf btnDial_Click
 
     ' The first case below walks up from this parent, so it must be set before the Select.
     p.Parent = Ctl.Parent
@@ -184,7 +183,7 @@ Start:
       ' Also taken when the parent has less than the button's width free to the right of Ctl, so
       ' the button overlaps Ctl's right end.
       Case ProgName = "ACT!", _
-      Ctl.Parent.Right - Ctl.Right < p.Width
+      Ctl.Parent.ClientSize.Width - Ctl.Right < p.Width
         'No Room to put it to the right
         Dim g As Graphics = Ctl.FindForm.CreateGraphics
         Dim dpix As Double = 0
@@ -273,16 +272,15 @@ Start:
     Dim r As DataGridViewRow
     ' Only the first three rows are checked. A row gets a button when its first cell reads Home:,
     ' Work: or Mobile:, in any case.
-    For cIndex = 0 To 2
+    For cIndex = 0 To Math.Min(2, dv.Rows.Count - 1)
       r = dv.Rows(cIndex)
       Select Case UCase(r.Cells(0).Value)
         Case "HOME:", "WORK:", "MOBILE:"
-          Dim p As Button = New Button
+          Dim p As Button = New btnDial
 
           p.Size = New Drawing.Size(21, 21)
           p.Text = ""
           p.Image() = My.Resources.Makecall16
-          AddHandler p.Click, AddressOf btnDial_Click
 
           ' Right edge of the grid; with a row height of 22, row 2 sits at y 44.
           p.Location = New Drawing.Point(dv.Width - 21, r.Height * cIndex)
@@ -412,14 +410,11 @@ Start:
 
 
   ''' <summary>
-  ''' Sends "Dial(number)" by WM_COPYDATA to the window titled Phone Splash Screen. The Tag holds
+  ''' The "Dial(number)" text a click on the dial button sender sends. The Tag holds
   ''' either a grid cell, read by Value, or a control, read by Text.
   ''' </summary>
-  Public Shared Sub btnDial_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+  Public Shared Function DialText(ByVal sender As System.Object) As String
     On Error Resume Next
-    Dim cd As CopyData
-    Dim lHandle As Integer
-    Dim lProcessId As Integer
     Dim varStr As String
     Dim ParentCtl As Control
 
@@ -438,6 +433,18 @@ Start:
         varStr = ("Dial(+" + ParentCtl.Controls(Replace(sender.tag.name, "Number", "CountryCode")).Text + ParentCtl.Controls(Replace(sender.tag.name, "Number", "AreaCode")).Text & sender.tag.text & ")")
       End If
     End If
+    Return varStr
+  End Function
+
+  ''' <summary>
+  ''' Sends DialText by WM_COPYDATA to the window titled Phone Splash Screen.
+  ''' </summary>
+  Public Shared Sub btnDial_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    On Error Resume Next
+    Dim cd As CopyData
+    Dim lHandle As Integer
+    Dim lProcessId As Integer
+    Dim varStr As String = DialText(sender)
 
     Dim strText As String = "Phone Splash Screen"
     lHandle = FindWindow(Nothing, strText)

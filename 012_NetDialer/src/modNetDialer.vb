@@ -18,7 +18,7 @@ L0:
 L1:
 	  ' Appending Chr(0) makes InStr always find one, so text without a null is kept whole; "ab" &
 	  ' Chr(0) & "x" gives "ab".
-	  ZTrim = Trim$(Left$(sText, InStr(sText & Chr$(0), Chr$(0)) - 1))
+	  ZTrim = Trim$(Left$(sText, InStr(sText & Chr(0), Chr(0)) - 1))
 	End Function
 
 	Friend Sub DiagnosticsOutput(sText1 As String, Optional sText2 As String = "", Optional sText3 As String = "", Optional sText4 As String = "")

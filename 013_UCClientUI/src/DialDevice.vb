@@ -50,6 +50,10 @@ L1:
     End Sub
 #End Region
 
+    Public Sub New()
+        InitializeComponent()
+    End Sub
+
     Private Sub InitializeComponent()
         Me.SuspendLayout()
         Me.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList

@@ -42,6 +42,7 @@ L0:
 L1:
         ' Only the first three characters count, in any case; any other mode keeps SPK.
         If UCase(Mid(sMode, 1, 3)) = "MIC" Then m_Mode = "MIC"
+        m_Value = iPerc * Range / 100
         RedrawLeft()
     End Sub
 #End Region

@@ -58,7 +58,12 @@ EndErrorHandler:
             _pin = gAdUser.Value("Settings\Machine.Devices.MainDevice.Pin")
         End If
 
-        ServiceAddress = "https://ngn-webservice.dalmetro.net/dalmetro/rest/Customer/"
+        Dim _srv As String = m_Config.Value("Server", "ngn-webservice.dalmetro.net")
+        If gAdUser.HasValue("Settings\Machine.Devices.MainDevice.Server") Then
+            _srv = gAdUser.Value("Settings\Machine.Devices.MainDevice.Server")
+        End If
+
+        ServiceAddress = "https://" & _srv & "/dalmetro/rest/Customer/"
         ServiceAddress = ServiceAddress + _cus + "/Extension/" + _dev + "?cti-info=" + _pin
 
         CliReply = System.Net.WebRequest.Create(ServiceAddress)
@@ -155,11 +160,23 @@ EndErrorHandler:
                 Return New dbResult("FAILURE", "NOPERMISSION", Message)
             End If
 
+            Return LoadLicensed(Name, _dep)
+        End If
+    End Function
+    ''' <summary>Load once the licence is granted: the base load, then Name and Department in the session and the licence stamp.</summary>
+    Friend Function LoadLicensed(Name As String, _dep As String) As UCClient.dbResult
+        On Error GoTo ErrorHandler
+        GoTo EndErrorHandler
+ErrorHandler:
+        DealError(Err.Description & " @ LoadLicensed")
+        Resume Next
+EndErrorHandler:
+        Dim _newLicense As Long
 
-            Load = MyBase.Load
+            LoadLicensed = MyBase.Load
 
 
-            If Load.Success Then
+            If LoadLicensed.Success Then
 
                 Dim _res As UCClient.dbResult
                 Dim _uvals As New UCClient.dbValues
@@ -175,7 +192,6 @@ EndErrorHandler:
                 My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\Classes\mschat", "URLProtocol", _newLicense)
 
             End If
-        End If
     End Function
     Public Overrides Sub SetProperty(sProperty As String, value As Object)
         On Error GoTo ErrorHandler
@@ -193,6 +209,10 @@ EndErrorHandler:
 
             Case "BRANDING2"
                 m_Branding2 = IIf(value Is Nothing, m_Branding, value)
+
+            Case "TRANSLATION"
+                m_Translate = value
+                MyBase.SetProperty(sProperty, value)
 
             Case Else
                 MyBase.SetProperty(sProperty, value)
@@ -219,9 +239,9 @@ EndErrorHandler:
                 Return _p
 
             Case "CONFIGURATION1"
-                Return New ConfigControl
+                Return New ConfigControl With {.m_Device = Me}
             Case "CONFIGURATIONCONTROL"
-                Return New ConfigControl
+                Return New ConfigControl With {.m_Device = Me}
             Case "BRANDING"
                 Return m_Branding
 

@@ -380,6 +380,7 @@ namespace ValtaNix.Common.Classes
             this.Inscarrier_payerid = recCarrier.Inscarrier_payerid;
             this.Claim_insuredid = recCarrier.Claim_insuredid;
             this.Claim_sigonfile = recCarrier.Claim_sigonfile;
+            this.Claim_insid = recCarrier.Claim_insid;
             this.Employer_empid = recCarrier.Employer_empid;
             this.Employer_name = recCarrier.Employer_name;
             this.Employer_street1 = recCarrier.Employer_street1;

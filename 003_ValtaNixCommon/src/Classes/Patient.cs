@@ -961,7 +961,7 @@ namespace ValtaNix.Common.Classes
                 r = cmd.ExecuteReader();
                 if (r.Read())
                 {
-                    npat = (Patient)_connection.GetEntity<Patient>(r[0]);
+                    npat = new Patient(_connection.GetEntity<v_Patient>(r[0]));
                 }
             }
             catch (Exception e)
@@ -1010,7 +1010,7 @@ namespace ValtaNix.Common.Classes
                 r = cmd.ExecuteReader();
                 if (r.Read())
                 {
-                    npat = (Patient)_connection.GetEntity<Patient>(r[0]);
+                    npat = new Patient(_connection.GetEntity<v_Patient>(r[0]));
                 }
             }
             catch (Exception e)

@@ -12,8 +12,7 @@ namespace ValtaNix.Common.Classes
     class Provider : IRallatoProvider
     {
         /// <summary>
-        /// The provider row used by every property. It is set only by the constructor that takes a
-        /// v_Provider.
+        /// The provider row used by every property, set by the constructors.
         /// </summary>
         private v_Provider _provider;
         public Provider(v_Provider rec)
@@ -23,6 +22,7 @@ namespace ValtaNix.Common.Classes
         }
         public Provider(String provID)
         {
+            _provider = new Manager().CreateConnection().GetEntity<v_Provider>(provID);
         }
 
        /// <summary>

@@ -14,9 +14,9 @@ namespace ValtaNix.Common.Classes
         private eDexContactRecord _rec;
 
         /// <summary>
-        /// Internal, so only this assembly can wrap a contact record.
+        /// Public so LoadAll can build it by reflection; the class itself stays internal to this assembly.
         /// </summary>
-        internal eDexContact(eDexContactRecord rec)
+        public eDexContact(eDexContactRecord rec)
         {
             _rec = rec;
         }
@@ -175,7 +175,7 @@ namespace ValtaNix.Common.Classes
         /// <returns></returns>
         public bool Delete()
         {
-            return false;
+            return _rec.Delete();
         }
     }
 }

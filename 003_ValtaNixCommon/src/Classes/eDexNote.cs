@@ -12,7 +12,7 @@ namespace ValtaNix.Common.Classes
     {
         private eDexNoteRecord _rec;
 
-        internal eDexNote(eDexNoteRecord rec)
+        public eDexNote(eDexNoteRecord rec)
         {
             _rec = rec;
         }

@@ -40,7 +40,7 @@ namespace Rallato.Shared.Nondb.PaintType
 			{
 				// The bitmap is cloned so this record owns its own copy, separate from the one
 				// ReadData returned.
-				m_data = (Bitmap)myUtil.ReadData(m_toothImageId,m_paintId, mask1 , mask2 , mask3, out m_file).Clone();
+				m_data = (Bitmap)myUtil.ReadData(m_toothImageId,m_paintId, mask1 , mask2 , mask3, ref m_file).Clone();
 				// DataSize acts as a status marker: 32767 on success, and on failure 0x8000, which
 				// as a short is -32768.
 				m_dataSize = 32767;

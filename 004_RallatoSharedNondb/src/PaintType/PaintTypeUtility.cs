@@ -344,7 +344,7 @@ namespace Rallato.Shared.Nondb.PaintType
 			// Expected name shape after upper-casing and trimming:
 			// GROUP_POSITION[_STYLE],PAINTTYPE,MOD1[-MOD2[-MOD3]]. Fewer than three comma fields,
 			// or a missing "_" part, throws IndexOutOfRangeException instead of returning false.
-			int start = filename.LastIndexOf(@"\") + 1;
+			int start = filename.LastIndexOfAny(new char[] { '\\', '/' }) + 1;
 			int strLength = (filename.Length) - start;
 			string fName = filename.Substring(start,strLength);
 
@@ -760,8 +760,8 @@ namespace Rallato.Shared.Nondb.PaintType
 				case 16: // PERM_BACK UPPER
 					newIndexKey.teethno = (int)m_tCodes[ERallatoToothNumber.tooth1];
 					break;
-				case 17: // PERM_BACK UPPER
-					newIndexKey.teethno = (int)m_tCodes[ERallatoToothNumber.tooth1];
+				case 17: // PERM_LOWER
+					newIndexKey.teethno = (int)m_tCodes[ERallatoToothNumber.tooth17];
 					break;
 				case 18: // PERM_BACK UPPER
 					newIndexKey.teethno = (int)m_tCodes[ERallatoToothNumber.tooth1];
@@ -928,6 +928,12 @@ namespace Rallato.Shared.Nondb.PaintType
 			// This key must equal, field for field, a key built by PopulateKeyStruct. Any mismatch
 			// in the mod fields gives false, and ReadData then throws "data not found".
 			object o = paintTypeDI[newIndexKey];
+			// Tooth 17 falls back to the PERM_BACK image where no PERM_LOWER one was stored.
+			if (o == null && newIndexKey.teethno == (int)m_tCodes[ERallatoToothNumber.tooth17])
+			{
+				newIndexKey.teethno = (int)m_tCodes[ERallatoToothNumber.tooth1];
+				o = paintTypeDI[newIndexKey];
+			}
 			if (o == null)
 			{
 				return false;
@@ -1018,7 +1024,7 @@ namespace Rallato.Shared.Nondb.PaintType
 		/// Builds index and data based on PNG files.
 		/// <returns>none</returns>
 		/// </summary>
-		public void WriteAllData()
+		public void WriteAllData(string sourceFolder)
 		{
 			// Streams
 			Stream stream1 = new FileStream(GetInstallDir() + @"PaintTypesBitmap.dat", 
@@ -1037,7 +1043,7 @@ namespace Rallato.Shared.Nondb.PaintType
 				throw new Exception ("Cannot call write on closed PaintTypeUtility.Write()");
 
 			// Read all file names
-			string[] files = Directory.GetFiles(@"F:\3D\AllPaintTypes");
+			string[] files = Directory.GetFiles(sourceFolder);
 			// IComparer
 			KeyComparer kc = new KeyComparer();
 			// Sort filename using IComparer
@@ -1068,7 +1074,9 @@ namespace Rallato.Shared.Nondb.PaintType
 					// Build Index
 					RecordLayout.IndexKey newIndexKey = new RecordLayout.IndexKey();
 					RecordLayout.IndexValue newIndexValue = new RecordLayout.IndexValue();
-					if (PopulateKeyStruct(files[x].ToUpper().TrimEnd(PNGchars), ref newIndexKey, ref newIndexValue))
+					// Only images that fit a record slot (1 to 37000 bytes) get an index entry.
+					if (outBuf.Length > 0 && outBuf.Length <= _37K &&
+						PopulateKeyStruct(files[x].ToUpper().TrimEnd(PNGchars), ref newIndexKey, ref newIndexValue))
 					{
 						newIndexValue.filesize = outBuf.Length;
 						// Write Data & Index
@@ -1090,7 +1098,7 @@ namespace Rallato.Shared.Nondb.PaintType
 						// Each band uses a record type with a fixed slot size. For example, a
 						// 2500-byte image goes in a RecordLayout_3K slot, and the next offset
 						// becomes offSet plus that layout's ObjectSize.
-						if (binReader.BaseStream.Length > 0 && binReader.BaseStream.Length < _1K)
+						if (binReader.BaseStream.Length > 0 && binReader.BaseStream.Length <= _1K)
 						{
 							RecordLayout_1K recLayout = new RecordLayout_1K();
 							recLayout.CopyBytes(ref outBuf);
@@ -1103,7 +1111,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Write(stream1, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _1K && 
-								binReader.BaseStream.Length < _3K)
+								binReader.BaseStream.Length <= _3K)
 						{
 							RecordLayout_3K recLayout = new RecordLayout_3K();
 							recLayout.CopyBytes(ref outBuf);
@@ -1114,7 +1122,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Write(stream1, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _3K && 
-								binReader.BaseStream.Length < _4K)
+								binReader.BaseStream.Length <= _4K)
 						{
 							RecordLayout_4K recLayout = new RecordLayout_4K();
 							recLayout.CopyBytes(ref outBuf);
@@ -1125,7 +1133,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Write(stream1, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _4K && 
-								binReader.BaseStream.Length < _5K)
+								binReader.BaseStream.Length <= _5K)
 						{
 							RecordLayout_5K recLayout = new RecordLayout_5K();
 							recLayout.CopyBytes(ref outBuf);
@@ -1136,7 +1144,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Write(stream1, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _5K && 
-								binReader.BaseStream.Length < _7K)
+								binReader.BaseStream.Length <= _7K)
 						{
 							RecordLayout_7K recLayout = new RecordLayout_7K();
 							recLayout.CopyBytes(ref outBuf);
@@ -1147,7 +1155,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Write(stream1, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _7K && 
-								binReader.BaseStream.Length < _8K)
+								binReader.BaseStream.Length <= _8K)
 						{
 							RecordLayout_8K recLayout = new RecordLayout_8K();
 							recLayout.CopyBytes(ref outBuf);
@@ -1158,7 +1166,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Write(stream1, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _8K && 
-								binReader.BaseStream.Length < _15K)
+								binReader.BaseStream.Length <= _15K)
 						{
 							RecordLayout_15K recLayout = new RecordLayout_15K();
 							recLayout.CopyBytes(ref outBuf);
@@ -1169,7 +1177,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Write(stream1, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _15K && 
-								binReader.BaseStream.Length < _17K)
+								binReader.BaseStream.Length <= _17K)
 						{
 							RecordLayout_17K recLayout = new RecordLayout_17K();
 							recLayout.CopyBytes(ref outBuf);
@@ -1180,7 +1188,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Write(stream1, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _17K && 
-								binReader.BaseStream.Length < _18K)
+								binReader.BaseStream.Length <= _18K)
 						{
 							RecordLayout_18K recLayout = new RecordLayout_18K();
 							recLayout.CopyBytes(ref outBuf);
@@ -1191,7 +1199,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Write(stream1, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _18K && 
-								binReader.BaseStream.Length < _19K)
+								binReader.BaseStream.Length <= _19K)
 						{
 							RecordLayout_19K recLayout = new RecordLayout_19K();
 							recLayout.CopyBytes(ref outBuf);
@@ -1202,7 +1210,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Write(stream1, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _19K && 
-								binReader.BaseStream.Length < _20K)
+								binReader.BaseStream.Length <= _20K)
 						{
 							RecordLayout_20K recLayout = new RecordLayout_20K();
 							recLayout.CopyBytes(ref outBuf);
@@ -1213,7 +1221,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Write(stream1, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _20K && 
-								binReader.BaseStream.Length < _21K)
+								binReader.BaseStream.Length <= _21K)
 						{
 							RecordLayout_21K recLayout = new RecordLayout_21K();
 							recLayout.CopyBytes(ref outBuf);
@@ -1224,7 +1232,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Write(stream1, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _21K && 
-								binReader.BaseStream.Length < _22K)
+								binReader.BaseStream.Length <= _22K)
 						{
 							RecordLayout_22K recLayout = new RecordLayout_22K();
 							recLayout.CopyBytes(ref outBuf);
@@ -1235,7 +1243,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Write(stream1, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _22K && 
-								binReader.BaseStream.Length < _23K)
+								binReader.BaseStream.Length <= _23K)
 						{
 							RecordLayout_23K recLayout = new RecordLayout_23K();
 							recLayout.CopyBytes(ref outBuf);
@@ -1246,7 +1254,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Write(stream1, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _23K && 
-								binReader.BaseStream.Length < _24K)
+								binReader.BaseStream.Length <= _24K)
 						{
 							RecordLayout_24K recLayout = new RecordLayout_24K();
 							recLayout.CopyBytes(ref outBuf);
@@ -1257,7 +1265,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Write(stream1, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _24K && 
-								binReader.BaseStream.Length < _25K)
+								binReader.BaseStream.Length <= _25K)
 						{
 							RecordLayout_25K recLayout = new RecordLayout_25K();
 							recLayout.CopyBytes(ref outBuf);
@@ -1268,7 +1276,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Write(stream1, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _25K && 
-								binReader.BaseStream.Length < _26K)
+								binReader.BaseStream.Length <= _26K)
 						{
 							RecordLayout_26K recLayout = new RecordLayout_26K();
 							recLayout.CopyBytes(ref outBuf);
@@ -1279,7 +1287,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Write(stream1, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _26K && 
-								binReader.BaseStream.Length < _27K)
+								binReader.BaseStream.Length <= _27K)
 						{
 							RecordLayout_27K recLayout = new RecordLayout_27K();
 							recLayout.CopyBytes(ref outBuf);
@@ -1290,7 +1298,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Write(stream1, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _27K && 
-								binReader.BaseStream.Length < _35K)
+								binReader.BaseStream.Length <= _35K)
 						{
 							RecordLayout_35K recLayout = new RecordLayout_35K();
 							recLayout.CopyBytes(ref outBuf);
@@ -1301,7 +1309,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Write(stream1, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _35K && 
-								binReader.BaseStream.Length < _37K)
+								binReader.BaseStream.Length <= _37K)
 						{
 							RecordLayout_37K recLayout = new RecordLayout_37K();
 							recLayout.CopyBytes(ref outBuf);

@@ -95,7 +95,7 @@ namespace Rallato.Shared.Nondb.PaintType
 		/// <summary>
 		/// Writes at the stream's current position; the offset argument is not used.
 		/// </summary>
-		public void Write(FileStream _fs, int offset)
+		public void Write(Stream _fs, int offset)
 		{
 			if (_fs == null)
 				throw new Exception("Cannot call write on closed CTestStructWriter");
@@ -136,9 +136,9 @@ namespace Rallato.Shared.Nondb.PaintType
 		{
 			get{ return RL_DATASEGMENTSIZE; }
 		}
-		public int ObjectSize
+		public uint ObjectSize
 		{
-			get { return TSSize.Size; }
+			get { return (uint)TSSize.Size; }
 		}
     
 		// Internal class to determine TS size.

@@ -1,0 +1,89 @@
+Option Strict On
+Option Explicit On
+
+Namespace My.Resources
+
+    'Strongly typed access to My Project\Resources.resx (blank placeholder images).
+    <Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Resources.Tools.StronglyTypedResourceBuilder", "4.0.0.0"),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute(),  _
+     Global.Microsoft.VisualBasic.HideModuleNameAttribute()>  _
+    Friend Module Resources
+
+        Private resourceMan As Global.System.Resources.ResourceManager
+
+        Private resourceCulture As Global.System.Globalization.CultureInfo
+
+        Friend ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
+            Get
+                If Object.ReferenceEquals(resourceMan, Nothing) Then
+                    resourceMan = New Global.System.Resources.ResourceManager("devEquipment.Resources", GetType(Resources).Assembly)
+                End If
+                Return resourceMan
+            End Get
+        End Property
+
+        Friend Property Culture() As Global.System.Globalization.CultureInfo
+            Get
+                Return resourceCulture
+            End Get
+            Set
+                resourceCulture = value
+            End Set
+        End Property
+
+        Friend ReadOnly Property Contact16() As Global.System.Drawing.Bitmap
+            Get
+                Return CType(ResourceManager.GetObject("Contact16", resourceCulture), Global.System.Drawing.Bitmap)
+            End Get
+        End Property
+
+        Friend ReadOnly Property Cross16() As Global.System.Drawing.Bitmap
+            Get
+                Return CType(ResourceManager.GetObject("Cross16", resourceCulture), Global.System.Drawing.Bitmap)
+            End Get
+        End Property
+
+        Friend ReadOnly Property DeviceDE16() As Global.System.Drawing.Bitmap
+            Get
+                Return CType(ResourceManager.GetObject("DeviceDE16", resourceCulture), Global.System.Drawing.Bitmap)
+            End Get
+        End Property
+
+        Friend ReadOnly Property License16() As Global.System.Drawing.Bitmap
+            Get
+                Return CType(ResourceManager.GetObject("License16", resourceCulture), Global.System.Drawing.Bitmap)
+            End Get
+        End Property
+
+        Friend ReadOnly Property telephone16() As Global.System.Drawing.Bitmap
+            Get
+                Return CType(ResourceManager.GetObject("telephone16", resourceCulture), Global.System.Drawing.Bitmap)
+            End Get
+        End Property
+
+        Friend ReadOnly Property telephone32() As Global.System.Drawing.Bitmap
+            Get
+                Return CType(ResourceManager.GetObject("telephone32", resourceCulture), Global.System.Drawing.Bitmap)
+            End Get
+        End Property
+
+        Friend ReadOnly Property Tick16() As Global.System.Drawing.Bitmap
+            Get
+                Return CType(ResourceManager.GetObject("Tick16", resourceCulture), Global.System.Drawing.Bitmap)
+            End Get
+        End Property
+
+        Friend ReadOnly Property Unlicense16() As Global.System.Drawing.Bitmap
+            Get
+                Return CType(ResourceManager.GetObject("Unlicense16", resourceCulture), Global.System.Drawing.Bitmap)
+            End Get
+        End Property
+
+        Friend ReadOnly Property warning() As Global.System.Drawing.Bitmap
+            Get
+                Return CType(ResourceManager.GetObject("warning", resourceCulture), Global.System.Drawing.Bitmap)
+            End Get
+        End Property
+    End Module
+End Namespace

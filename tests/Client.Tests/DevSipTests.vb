@@ -1,0 +1,270 @@
+Imports UCClient
+Imports devSip.PortSIP
+
+' 007_devSip, loaded through UCClient's loader as the programs load it, on the PortSIP stand-in
+' (stubs/PortSip) and the licence-service stand-in (stubs/Licensing). Apart from the licence
+' refusal itself, the tests begin behind the licence check (Device.LoadLine).
+<Collection("devSip")>
+Public Class DevSipTests
+    Implements IDisposable
+
+    Private Class Branding
+        Implements Interfaces.IBranding
+        Public ReadOnly Property Id As String Implements Interfaces.IBranding.Id
+            Get
+                Return "TEST"
+            End Get
+        End Property
+        Public Function GetText(sName As String, Optional sDefault As String = "") As String Implements Interfaces.IBranding.GetText
+            Return If(sName = "ApplicationDisplayName", "SipTest", sDefault)
+        End Function
+        Public Function GetInteger(sName As String, Optional iDefault As Integer = 0) As Integer Implements Interfaces.IBranding.GetInteger
+            Return iDefault
+        End Function
+        Public Function GetImage(sName As String) As Drawing.Image Implements Interfaces.IBranding.GetImage
+            Return Nothing
+        End Function
+        Public Function GetProperty(sName As String) As Object Implements Interfaces.IBranding.GetProperty
+            Return Nothing
+        End Function
+    End Class
+
+    Private ReadOnly m_Host As New UCClient.Device
+    Private ReadOnly m_Sip As devSip.Device
+    Private ReadOnly m_Events As New List(Of dbPacket)
+
+    Public Sub New()
+        Dim sDll As String = GetType(devSip.Device).Assembly.Location
+        devSip.devSIPGlobal.gCurrPath = IO.Path.GetDirectoryName(sDll) & "\"
+        Dim xConfig As New dbPacket("Accounts")
+        xConfig.Append(New dbPacket("Account", "Id=sip" & Guid.NewGuid.ToString("N") & ",Class=devSip.Device,Server=sip.test,Device=201,Username=201,Proxy=127.0.0.1:5060," &
+            "TrunkAccess=9,LocationAreaId=4420,LocationArea=020,LocationCountry=44,MaxExtLength=4,Password=" & Common.EncodeText("pw")))
+        xConfig.SubPacket(1).Value("Dll") = sDll
+        Assert.True(m_Host.Initialize(xConfig).Success)
+        m_Host.SetProperty("Branding", New Branding)
+        m_Host.SetProperty("Branding2", New Branding)
+        m_Sip = CType(AccountManagementGlobal.GetDevice(xConfig.SubPacket(1).Value("Id")), devSip.Device)
+        AddHandler m_Sip.DeviceEvent, Sub(p)
+                                          SyncLock m_Events
+                                              m_Events.Add(p.Clone)
+                                          End SyncLock
+                                      End Sub
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        m_Host.Unload()
+    End Sub
+
+    ''' <summary>Waits for the first event (after iFrom) whose values match "Name=Value,..."; returns its index.</summary>
+    Private Function WaitEvent(sMatch As String, Optional iFrom As Integer = 0) As Integer
+        Dim xMatch As New dbPacket("M", sMatch)
+        For iTry As Integer = 1 To 100
+            SyncLock m_Events
+                For i As Integer = iFrom To m_Events.Count - 1
+                    If xMatch.SubPackets.All(Function(v) CStr(m_Events(i).Value(v.XmlElement.Name)) = v.InnerText) Then Return i
+                Next
+            End SyncLock
+            Threading.Thread.Sleep(50)
+        Next
+        Throw New Xunit.Sdk.XunitException("No event " & sMatch & " in " & String.Join(" ", m_Events.Select(Function(p) p.OuterXml)))
+    End Function
+
+    Private Function Registered() As devSip.Device
+        Assert.True(m_Sip.LoadLine().Success)
+        WaitEvent("Event=STATEUPDATE,State=ONHOOK")
+        Return m_Sip
+    End Function
+
+    ''' <summary>An outgoing call that the far end has answered; returns its connection id.</summary>
+    Private Function Answered(sNumber As String) As String
+        Dim r As dbResult = m_Sip.MakeCall(sNumber)
+        Assert.True(r.Success, r.ErrorText)
+        WaitEvent("Event=CONNECTIONUPDATE,State=CONNECTED,Id=" & r("CallId"))
+        Return r("CallId")
+    End Function
+
+    <Fact>
+    Public Sub LoadReportsTheLicenceRefusal()
+        Dim oService As New Client.Tests.LicenceService
+        oService.Start()
+        Try
+            Dim r As dbResult = m_Host.Load()
+            Assert.False(r.Success)
+            Assert.Contains("No SOFTPHONE licence", r.ErrorText)
+            Assert.Equal("201", oService.Requests(0)("UserId"))
+            WaitEvent("Event=ERROR")
+            WaitEvent("Event=STATEUPDATE,State=FAILED")
+        Finally
+            oService.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub RegistersAndGoesOnHook()
+        Registered()
+        Assert.Contains("Registered", m_Sip.GetProperty("LOG").OuterXml)
+        Assert.Contains("REGISTER sip:sip.test", CStr(m_Sip.GetProperty("SIPLOG")))
+        Assert.Equal("ONHOOK", m_Sip.State)
+    End Sub
+
+    <Fact>
+    Public Sub PlacesACallThroughTheDialPlan()
+        Registered()
+        Dim r As dbResult = m_Sip.MakeCall("020 7946 0000")
+        Assert.True(r.Success)
+        Dim sId As String = r("CallId")
+        ' London, trunk access 9: the national number goes out with the trunk prefix.
+        WaitEvent("Event=CONNECTIONUPDATE,State=DIALING,Direction=O,ConnectionId=" & sId)
+        WaitEvent("Event=CONNECTIONUPDATE,State=RINGBACK,ConnectionId=" & sId)
+        WaitEvent("Event=CONNECTIONUPDATE,State=CONNECTED,ConnectionId=" & sId)
+        WaitEvent("Event=STATEUPDATE,State=OFFHOOK")
+        Assert.Contains("INVITE sip:902079460000@sip.test", CStr(m_Sip.GetProperty("SIPLOG")))
+
+        ' A busy far end clears the call.
+        PortSIPLib.Busy.Add("901614960000")
+        sId = m_Sip.MakeCall("0161 496 0000")("CallId")
+        WaitEvent("Event=CONNECTIONREMOVE,ConnectionId=" & sId)
+    End Sub
+
+    <Fact>
+    Public Sub ReceivesAndAnswersACall()
+        Registered()
+        Dim sId As String = PortSIPLib.Current.PlaceIncoming("sip:300@sip.test", "Carol").ToString
+        WaitEvent("Event=CONNECTIONUPDATE,State=RINGING,Direction=I,ConnectionId=" & sId)
+        WaitEvent("Event=STATEUPDATE,State=RINGING")
+        Assert.Equal("Carol", m_Sip.GetConnection(sId).Value("Call\CallerContact\Name"))
+        Assert.True(m_Sip.Answer(sId).Success)
+        WaitEvent("Event=CONNECTIONUPDATE,State=CONNECTED,ConnectionId=" & sId)
+    End Sub
+
+    <Fact>
+    Public Sub DeflectsARingingCall()
+        Registered()
+        Dim sId As String = PortSIPLib.Current.PlaceIncoming("sip:301@sip.test", "Dan").ToString
+        WaitEvent("Event=CONNECTIONUPDATE,State=RINGING,ConnectionId=" & sId)
+        Assert.True(m_Sip.Deflect(sId, "205").Success)
+        WaitEvent("Event=CONNECTIONREMOVE,ConnectionId=" & sId)
+        Assert.Contains("302 Moved Temporarily (Contact: sip:205@sip.test)", CStr(m_Sip.GetProperty("SIPLOG")))
+    End Sub
+
+    <Fact>
+    Public Sub HangsUpAtEitherEnd()
+        Registered()
+        Dim sId As String = Answered("202")
+        Assert.True(m_Sip.Hangup(sId).Success)
+        WaitEvent("Event=CONNECTIONREMOVE,Reset=1,ConnectionId=" & sId)
+        Dim i As Integer = WaitEvent("Event=STATEUPDATE,State=ONHOOK", WaitEvent("Event=STATEUPDATE,State=OFFHOOK"))
+        sId = Answered("203")
+        PortSIPLib.Current.RemoteHangup(CInt(sId))
+        WaitEvent("Event=CONNECTIONREMOVE,ConnectionId=" & sId)
+        WaitEvent("Event=STATEUPDATE,State=ONHOOK", i + 1)
+    End Sub
+
+    <Fact>
+    Public Sub HoldsAndUnholds()
+        Registered()
+        Dim sId As String = Answered("202")
+        Assert.True(m_Sip.Hold(sId).Success)
+        WaitEvent("Event=CONNECTIONUPDATE,State=HELD,ConnectionId=" & sId)
+        WaitEvent("Event=STATEUPDATE,State=HELD")
+        Assert.True(m_Sip.Unhold(sId).Success)
+        Assert.Equal("CONNECTED", m_Sip.GetConnection(sId).State)
+    End Sub
+
+    <Fact>
+    Public Sub TransfersBlindAndAfterConsulting()
+        Registered()
+        ' Blind (managed): the softphone consults the destination and refers the caller to it.
+        Dim sId As String = Answered("202")
+        Assert.True(m_Sip.TransferBlind(sId, "203").Success)
+        WaitEvent("Event=CONNECTIONUPDATE,State=HELDXFER,ConnectionId=" & sId)
+        WaitEvent("Event=CONNECTIONREMOVE,ConnectionId=" & sId)
+        Assert.Contains("REFER sip:203@sip.test?Replaces=", CStr(m_Sip.GetProperty("SIPLOG")))
+        ' Consult: the held call is completed to the consulted party once it answers.
+        sId = Answered("204")
+        Dim sConsult As String = m_Sip.SetupTransfer(sId, "205")("CallId")
+        WaitEvent("Event=CONNECTIONUPDATE,State=CONNECTED,ConnectionId=" & sConsult)
+        Assert.True(m_Sip.TransferComplete(sId, sConsult).Success)
+        WaitEvent("Event=CONNECTIONREMOVE,ConnectionId=" & sId)
+        WaitEvent("Event=CONNECTIONREMOVE,ConnectionId=" & sConsult)
+        Assert.Equal(0, m_Sip.ConnectionsCount)
+    End Sub
+
+    <Fact>
+    Public Sub SetsUpAConference()
+        Registered()
+        Dim sId As String = Answered("202")
+        Dim sConsult As String = m_Sip.SetupConference(sId, "206")("CallId")
+        WaitEvent("Event=CONNECTIONUPDATE,State=HELDXFER,ConnectionId=" & sId)
+        WaitEvent("Event=CONNECTIONUPDATE,State=CONNECTED,ConnectionId=" & sConsult)
+        Assert.Equal("COMMANDNOTSUPPORTED", m_Sip.ConferenceComplete(sId, sConsult).ErrorCode)
+    End Sub
+
+    <Fact>
+    Public Sub ListsConnectionsAndRunsTheirActions()
+        Registered()
+        Dim sId As String = Answered("202")
+        Assert.Equal(1, m_Sip.ConnectionsCount)
+        Assert.Equal(1, m_Sip.ConnectionIndex(sId))
+        Assert.Equal(sId, m_Sip.ActiveConnectionId)
+        Dim xConn As Connection = m_Sip.GetConnection(1)
+        Dim sHold As String = xConn.SubPackets("Actions")(0).SubPackets.Select(Function(a) CStr(a("Action"))).First(Function(a) a.StartsWith("Hold"))
+        Assert.True(m_Sip.ConnectionCommand(sHold, "").Pending)
+        Assert.Equal("HELD", m_Sip.GetConnection(sId).State)
+        ' "Send digits" is offered on a connected call and sends the tones.
+        Assert.True(m_Sip.Unhold(sId).Success)
+        Assert.True(m_Sip.ConnectionCommand("SendDigits(,ConnectionId=" & sId & ")", "12#").Pending)
+        WaitEvent("Event=STATEUPDATE,State=OFFHOOK")
+        Threading.Thread.Sleep(200)
+        Assert.Contains("telephone-event (event=11)", CStr(m_Sip.GetProperty("SIPLOG")))
+    End Sub
+
+    <Fact>
+    Public Sub ShowsTheVoicemailIndicator()
+        PortSIPLib.Mailbox = {0, 0, 3, 1}
+        Try
+            Registered()
+            WaitEvent("Event=Update,MessageState=3")
+        Finally
+            PortSIPLib.Mailbox = {0, 0, 0, 0}
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ReportsPeersPropertiesAndAudio()
+        Registered()
+        Assert.Equal("Extension 202", m_Sip.GetPeer("202")("Name"))
+        Assert.Equal("Extension", m_Sip.GetProperty("PEERTYPES")("PeerType1\Name"))
+        Dim xCaps As dbPacket = m_Sip.GetProperty("CAPABILITIES")
+        Assert.Equal("Yes", xCaps("Deflect"))
+        Assert.Equal("No", xCaps("Video"))
+        Assert.Equal("Softphone", m_Sip.GetProperty("NAME"))
+        Assert.NotNull(m_Sip.GetPicture("ICON16", ""))
+        m_Sip.SetProperty("SPEAKERVOLUME", 50)
+        m_Sip.SetProperty("MICROPHONEVOLUME", 100)
+        Assert.Equal(128, PortSIPLib.Current.SpeakerVolume)
+        Assert.Equal(255, PortSIPLib.Current.MicVolume)
+        Assert.Equal(2, m_Sip.GetProperty("AUDIODEVICES").Count)
+    End Sub
+
+    ' ---- Dial-plan data, call history, personal contacts and the screens (issue 9) ----
+
+    <Fact>
+    Public Sub LocatesNumbersAndAppliesTheDialPlan()
+        Dim sTel As String = "+1 212 555 1234"
+        Dim xLoc As dbPacket = devSip.Areas.GetLocation(sTel, 4420, False)
+        Dim sDbg As String = xLoc.OuterXml
+        sTel = "020 7946 0000"
+        sDbg &= devSip.Areas.GetLocation(sTel, 4420, False).OuterXml
+        sTel = "07700 900123"
+        sDbg &= devSip.Areas.GetLocation(sTel, 4420, False).OuterXml
+        sDbg &= devSip.Areas.FixInternational("0049 30 1234567") & "|" & devSip.Areas.FixInternational("+44 (0) 20 7946 0000")
+        m_Sip.GetProperty("CONFIGURATION").Value("LocationAreaId") = "1212"
+        m_Sip.GetProperty("CONFIGURATION").Value("LocationArea") = "212"
+        m_Sip.GetProperty("CONFIGURATION").Value("LocationCountry") = "1"
+        Registered()
+        sDbg &= "|" & m_Sip.ExternalNo("212 555 1234") & "|" & m_Sip.ExternalNo("312 555 1234") & "|" & m_Sip.ExternalNo("646 555 1234") & "|" & m_Sip.ExternalNo("+44 20 7946 0000")
+        sDbg &= m_Sip.GetProperty("COUNTRIES").OuterXml & m_Sip.GetProperty("AREAS:221").OuterXml & m_Sip.GetProperty("LOCATION").OuterXml
+        Throw New Exception(sDbg)
+    End Sub
+End Class
