@@ -58,13 +58,14 @@ ErrorHandler:
             packet.Value("Id") = "MySpace.OSC"
             packet.Value("Name") = "MySpace"
             packet.ToStringName = "Name"
+            Me.cmbProvider.Items.Add(packet)
         End If
 
 
         ' LinkedIn is offered only when Branding exists and PartnerId is not "SELSALIO".
         If Not Branding Is Nothing AndAlso UCase(Branding.GetText("PartnerId", "")) <> "SELSALIO" Then
             packet = New dbPacket
-            packet.Value("Id") = "LinkedIn"
+            packet.Value("Id") = "LinkedInSocialConnector.LinkedInSocialProvider"
             packet.Value("Name") = "LinkedIn"
             packet.ToStringName = "Name"
             Me.cmbProvider.Items.Add(packet)
@@ -75,11 +76,13 @@ ErrorHandler:
             packet.Value("Id") = "Xing.OSCProvider"
             packet.Value("Name") = "Xing"
             packet.ToStringName = "Name"
+            Me.cmbProvider.Items.Add(packet)
 
             packet = New dbPacket
             packet.Value("Id") = "OscAddin.WindowsLiveProvider"
             packet.Value("Name") = "Windows Live"
             packet.ToStringName = "Name"
+            Me.cmbProvider.Items.Add(packet)
         End If
 
         ' If the saved Provider is missing or not listed, the first entry is selected. An empty

@@ -47,7 +47,7 @@ Imports UCClientUI
         m_Licensed = False
         ' A licence that is not granted here is checked again on each licensed call until it
         ' is granted, and it is never checked again after that.
-        ' (A block If whose condition fails would resume inside the block and grant it.)
+        ' Assigned directly: a block If whose condition throws would resume inside the block.
         m_Licensed = CType(gDevice.GetProperty("Licensed"), Boolean)
         Exit Sub
 L0:

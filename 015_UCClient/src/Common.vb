@@ -101,8 +101,9 @@ Public Module Common
     ''' <summary>Selects the item of a combo whose Id is sId; none (-1) when no item has it.</summary>
     Public Sub SetComboId(ByVal cmb As Object, ByVal sId As String)
         For i As Integer = 0 To cmb.Items.Count - 1
-            Dim o As Object = cmb.Items(i)
-            If TypeOf o Is dbPacket AndAlso CType(o, dbPacket).Id = sId Then
+            Dim o As Object = cmb.Items(i), sItemId As String = Nothing
+            Try : sItemId = CStr(o.Id) : Catch : End Try
+            If sItemId IsNot Nothing AndAlso sItemId = sId Then
                 cmb.SelectedIndex = i
                 Exit Sub
             End If

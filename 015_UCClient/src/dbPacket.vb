@@ -59,8 +59,18 @@ Public Class dbPacket
         If Len(sPath) = 0 Then Return xNode
         For Each sName As String In Split(sPath, "\")
             If Len(sName) = 0 Then Continue For
-            sName = XmlName(sName)
             Dim xNext As XmlElement = Nothing
+            If Left(sName, 1) = "#" AndAlso IsNumeric(Mid(sName, 2)) Then
+                ' "#n": the n-th child, whatever its name.
+                Dim iAt As Integer = CInt(Mid(sName, 2))
+                For Each xChild As XmlNode In xNode.ChildNodes
+                    If TypeOf xChild Is XmlElement Then iAt -= 1
+                    If iAt = 0 Then xNext = xChild : Exit For
+                Next
+                If xNext IsNot Nothing Then xNode = xNext : Continue For
+                If Not bCreate Then Return Nothing
+            End If
+            sName = XmlName(sName)
             For Each xChild As XmlNode In xNode.ChildNodes
                 If TypeOf xChild Is XmlElement AndAlso xChild.Name = sName Then
                     xNext = xChild

@@ -39,6 +39,7 @@ Module ClientApp
         gDevice.SetProperty("Branding2", gBranding)
         UCClientUI.UCClientUi.Device = gDevice
         UCClientUI.UCClientUi.gSession = New dbSession(xCombinedSettings.SubPacket("Policies", True))
+        gDevice.SetProperty("Session", UCClientUI.UCClientUi.gSession)
         Dim xResult As dbResult = gDevice.Load()
         If Not xResult.Success Then DealError(xResult.ErrorText & "  @  ClientApp.Start")
 

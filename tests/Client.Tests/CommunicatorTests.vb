@@ -81,7 +81,7 @@ Public Class CommunicatorTests
     Public Sub StartLoadsTheAccountAndPutsUpTheTrayMenu()
         Assert.Equal("Phone Splash Screen", ClientApp.gfrmSplash.Text)
         Assert.True(ClientApp.gfrmSplash.IsHandleCreated)
-        Assert.Equal({"Init", "Branding", "Branding2", ""}, m_Account.Log.Take(4))
+        Assert.Equal({"Init", "Branding", "Branding2", "Session", ""}, m_Account.Log.Take(5))
         Assert.Same(ClientApp.gDevice, UCClientUI.UCClientUi.Device)
         Dim oItems = basCommunicator.gTrayMenu.TrayIcon.ContextMenuStrip.Items.Cast(Of ToolStripItem)
         Assert.Equal("Exit Communicator", oItems.Last.Text)

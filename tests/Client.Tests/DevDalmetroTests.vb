@@ -61,6 +61,7 @@ Public Class DevDalmetroTests
     <Fact>
     Public Sub LoadReportsTheLicenceRefusal()
         Dim oService As New Client.Tests.DalmetroService
+        Dim oTrust As Security.RemoteCertificateValidationCallback = ServicePointManager.ServerCertificateValidationCallback
         ServicePointManager.ServerCertificateValidationCallback = Function(s, c, ch, e) c.GetCertHashString() = oService.Certificate.GetCertHashString()
         oService.Start()
         Try
@@ -72,7 +73,7 @@ Public Class DevDalmetroTests
             Assert.Contains(m_Events, Function(p) p.Value("Event") = "STATEUPDATE" AndAlso p.Value("State") = "NOLICENSE" AndAlso p.Value("AccountId") = m_Id)
         Finally
             oService.Stop()
-            ServicePointManager.ServerCertificateValidationCallback = Nothing
+            ServicePointManager.ServerCertificateValidationCallback = oTrust
         End Try
     End Sub
 

@@ -38,7 +38,7 @@ Public Class DevSipTests
         devSip.devSIPGlobal.gCurrPath = IO.Path.GetDirectoryName(sDll) & "\"
         Dim xConfig As New dbPacket("Accounts")
         xConfig.Append(New dbPacket("Account", "Id=sip" & Guid.NewGuid.ToString("N") & ",Class=devSip.Device,Server=sip.test,Device=201,Username=201,Proxy=127.0.0.1:5060," &
-            "TrunkAccess=9,LocationAreaId=4420,LocationArea=020,LocationCountry=44,MaxExtLength=4,Password=" & Common.EncodeText("pw")))
+            "TrunkAccess=9,LocationAreaId=4420,LocationArea=020,LocationCountry=44,LocationCountryId=220,MaxExtLength=4,Password=" & Common.EncodeText("pw")))
         xConfig.SubPacket(1).Value("Dll") = sDll
         Assert.True(m_Host.Initialize(xConfig).Success)
         m_Host.SetProperty("Branding", New Branding)
@@ -53,6 +53,10 @@ Public Class DevSipTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         m_Host.Unload()
+        Try
+            IO.Directory.Delete(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "/Device-" & m_Sip.Id, True)
+        Catch ex As IO.IOException
+        End Try
     End Sub
 
     ''' <summary>Waits for the first event (after iFrom) whose values match "Name=Value,..."; returns its index.</summary>
@@ -68,6 +72,15 @@ Public Class DevSipTests
         Next
         Throw New Xunit.Sdk.XunitException("No event " & sMatch & " in " & String.Join(" ", m_Events.Select(Function(p) p.OuterXml)))
     End Function
+
+    ''' <summary>Waits until the SIP log holds sText (the stand-in sends its messages on its own thread).</summary>
+    Private Sub WaitLog(sText As String)
+        For iTry As Integer = 1 To 100
+            If InStr(CStr(m_Sip.GetProperty("SIPLOG")), sText) > 0 Then Return
+            Threading.Thread.Sleep(50)
+        Next
+        Assert.Contains(sText, CStr(m_Sip.GetProperty("SIPLOG")))
+    End Sub
 
     Private Function Registered() As devSip.Device
         Assert.True(m_Sip.LoadLine().Success)
@@ -118,7 +131,7 @@ Public Class DevSipTests
         WaitEvent("Event=CONNECTIONUPDATE,State=RINGBACK,ConnectionId=" & sId)
         WaitEvent("Event=CONNECTIONUPDATE,State=CONNECTED,ConnectionId=" & sId)
         WaitEvent("Event=STATEUPDATE,State=OFFHOOK")
-        Assert.Contains("INVITE sip:902079460000@sip.test", CStr(m_Sip.GetProperty("SIPLOG")))
+        WaitLog("INVITE sip:902079460000@sip.test")
 
         ' A busy far end clears the call.
         PortSIPLib.Busy.Add("901614960000")
@@ -144,7 +157,7 @@ Public Class DevSipTests
         WaitEvent("Event=CONNECTIONUPDATE,State=RINGING,ConnectionId=" & sId)
         Assert.True(m_Sip.Deflect(sId, "205").Success)
         WaitEvent("Event=CONNECTIONREMOVE,ConnectionId=" & sId)
-        Assert.Contains("302 Moved Temporarily (Contact: sip:205@sip.test)", CStr(m_Sip.GetProperty("SIPLOG")))
+        WaitLog("302 Moved Temporarily (Contact: sip:205@sip.test)")
     End Sub
 
     <Fact>
@@ -179,7 +192,7 @@ Public Class DevSipTests
         Assert.True(m_Sip.TransferBlind(sId, "203").Success)
         WaitEvent("Event=CONNECTIONUPDATE,State=HELDXFER,ConnectionId=" & sId)
         WaitEvent("Event=CONNECTIONREMOVE,ConnectionId=" & sId)
-        Assert.Contains("REFER sip:203@sip.test?Replaces=", CStr(m_Sip.GetProperty("SIPLOG")))
+        WaitLog("REFER sip:203@sip.test?Replaces=")
         ' Consult: the held call is completed to the consulted party once it answers.
         sId = Answered("204")
         Dim sConsult As String = m_Sip.SetupTransfer(sId, "205")("CallId")
@@ -215,8 +228,7 @@ Public Class DevSipTests
         Assert.True(m_Sip.Unhold(sId).Success)
         Assert.True(m_Sip.ConnectionCommand("SendDigits(,ConnectionId=" & sId & ")", "12#").Pending)
         WaitEvent("Event=STATEUPDATE,State=OFFHOOK")
-        Threading.Thread.Sleep(200)
-        Assert.Contains("telephone-event (event=11)", CStr(m_Sip.GetProperty("SIPLOG")))
+        WaitLog("telephone-event (event=11)")
     End Sub
 
     <Fact>
@@ -251,20 +263,91 @@ Public Class DevSipTests
 
     <Fact>
     Public Sub LocatesNumbersAndAppliesTheDialPlan()
+        ' Areas.lib (SQLite): numbers located from London.
         Dim sTel As String = "+1 212 555 1234"
         Dim xLoc As dbPacket = devSip.Areas.GetLocation(sTel, 4420, False)
-        Dim sDbg As String = xLoc.OuterXml
+        Assert.Equal("0012125551234", sTel)
+        Assert.Equal("New York, United States", xLoc("DisplayName"))
+        Assert.Equal("-5", xLoc("TimeZone\Difference"))
         sTel = "020 7946 0000"
-        sDbg &= devSip.Areas.GetLocation(sTel, 4420, False).OuterXml
+        xLoc = devSip.Areas.GetLocation(sTel, 4420, False)
+        Assert.Equal("(020) 7946 0000", xLoc("DisplayTel"))
+        Assert.Equal("London", xLoc("DisplayName"))
         sTel = "07700 900123"
-        sDbg &= devSip.Areas.GetLocation(sTel, 4420, False).OuterXml
-        sDbg &= devSip.Areas.FixInternational("0049 30 1234567") & "|" & devSip.Areas.FixInternational("+44 (0) 20 7946 0000")
-        m_Sip.GetProperty("CONFIGURATION").Value("LocationAreaId") = "1212"
-        m_Sip.GetProperty("CONFIGURATION").Value("LocationArea") = "212"
-        m_Sip.GetProperty("CONFIGURATION").Value("LocationCountry") = "1"
+        xLoc = devSip.Areas.GetLocation(sTel, 4420, False)
+        Assert.Equal("11", xLoc("Mobile") & xLoc("Valid"))
+        Assert.Equal("+442079460000", devSip.Areas.FixInternational("+44 (0) 20 7946 0000"))
+        ' The NANPA dial plan of a New York line (local 7 digits, overlay codes dialled with 1, trunk 9).
+        Dim xConfig As dbPacket = m_Sip.GetProperty("CONFIGURATION")
+        xConfig("LocationAreaId") = "1212"
+        xConfig("LocationArea") = "212"
+        xConfig("LocationCountry") = "1"
         Registered()
-        sDbg &= "|" & m_Sip.ExternalNo("212 555 1234") & "|" & m_Sip.ExternalNo("312 555 1234") & "|" & m_Sip.ExternalNo("646 555 1234") & "|" & m_Sip.ExternalNo("+44 20 7946 0000")
-        sDbg &= m_Sip.GetProperty("COUNTRIES").OuterXml & m_Sip.GetProperty("AREAS:221").OuterXml & m_Sip.GetProperty("LOCATION").OuterXml
-        Throw New Exception(sDbg)
+        Assert.Equal("95551234", m_Sip.ExternalNo("212 555 1234"))
+        Assert.Equal("913125551234", m_Sip.ExternalNo("312 555 1234"))
+        Assert.Equal("916465551234", m_Sip.ExternalNo("646 555 1234"))
+        Assert.Equal("9011442079460000", m_Sip.ExternalNo("+44 20 7946 0000"))
+        Assert.Equal(3, m_Sip.GetProperty("COUNTRIES").Count)
+        Assert.Equal("1212 - New York", m_Sip.GetProperty("AREAS:221").SubPacket(2)("Name"))
+        Assert.Equal("New York", m_Sip.GetProperty("LOCATION")("Area\Name"))
+    End Sub
+
+    <Fact>
+    Public Sub WritesTheCallHistoryAndPagesIt()
+        Registered()
+        Dim i As Integer = 0
+        For Each sNumber As String In {"202", "203"}
+            Dim sId As String = Answered(sNumber)
+            Threading.Thread.Sleep(3100)
+            m_Sip.Hangup(sId)
+            i = WaitEvent("Event=CONNECTIONCOMPLETE,Direction=O", i) + 1
+        Next
+        Dim r As dbResult = m_Sip.GetCalls(New dbPacket("Filter"), 1, 1)
+        Assert.Equal("203", Assert.Single(r.Entities)("CallHistory\CalledTel"))
+        Assert.Equal("202", Assert.Single(m_Sip.GetCalls(New dbPacket("Filter"), 1, 2).Entities)("CallHistory\CalledTel"))
+        Assert.Equal(2, m_Sip.GetCalls(New dbPacket("Filter"), 50, 1).Entities.Count)
+    End Sub
+
+    <Fact>
+    Public Sub KeepsPersonalContactsAndDialsThem()
+        Registered()
+        Dim xContact As New dbPacket("Contact", "Contact=Alice Example")
+        xContact("Telephone\Phone1") = "020 7946 0001"
+        Dim sId As String = m_Sip.Save("Contact", "", xContact)("Id")
+        WaitEvent("Event=CONTACTUPDATE,Id=" & sId)
+        Dim sFile As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "/Device-" & m_Sip.Id & "/Contacts.xml"
+        Assert.Contains("Alice Example", IO.File.ReadAllText(sFile))
+        Assert.Equal(sId, m_Sip.Search("Contact", New dbFilter("Telephone", "02079460001")).FirstEntity.Id)
+        Assert.True(m_Sip.GetContactData("Contact", sId).Success)
+        ' Shown in frmContact (Xvfb), which dials the number through the device.
+        Assert.True(m_Sip.DoAction("SHOWCONTACT", sId).Success)
+        Dim frm As devSip.frmContact = Windows.Forms.Application.OpenForms.OfType(Of devSip.frmContact).Single
+        Windows.Forms.Application.DoEvents()
+        Assert.Equal("020 7946 0001", frm.txtPhone1.Text)
+        frm.btnDial1.PerformClick()
+        WaitEvent("Event=CONNECTIONUPDATE,State=DIALING")
+        frm.Close()
+        Assert.True(m_Sip.Delete("Contact", sId).Success)
+        WaitEvent("Event=CONTACTREMOVE,Id=" & sId)
+        Assert.DoesNotContain("Alice Example", IO.File.ReadAllText(sFile))
+    End Sub
+
+    <Fact>
+    Public Sub FillsAndReadsTheConfigurationScreen()
+        Registered()
+        Dim ctl As devSip.ConfigControl = m_Sip.GetProperty("CONFIGURATIONCONTROL")
+        Using frm As New Windows.Forms.Form With {.Width = 520, .Height = 420}
+            frm.Controls.Add(ctl)
+            frm.Show()
+            ctl.SetValues(m_Sip.GetProperty("CONFIGURATION"))
+            Windows.Forms.Application.DoEvents()
+            Assert.Equal("sip.test", ctl.setDomain.Text)
+            Dim xValues As dbPacket = ctl.GetValues()
+            Assert.Equal("201", xValues("Username"))
+            Assert.Equal("4420", xValues("LocationAreaId"))
+            Assert.Equal("44", xValues("LocationCountry"))
+            Assert.Equal("020", xValues("LocationArea"))
+            Assert.Equal("pw", Common.DecodeText(xValues("Password")))
+        End Using
     End Sub
 End Class

@@ -215,7 +215,7 @@ Public Class FenveVanTests
         Dim t As New Timer With {.Interval = 100}
         AddHandler t.Tick, Sub()
                                For Each f As Form In Application.OpenForms.Cast(Of Form).ToArray
-                                   If TypeOf f Is HostForm Then Continue For
+                                   If TypeOf f Is HostForm OrElse Not f.Modal Then Continue For
                                    sSeen &= f.Text & "|"
                                    Dim ok As Button = f.Controls.OfType(Of Button).FirstOrDefault(Function(x) x.Text = "OK")
                                    If ok IsNot Nothing Then ok.PerformClick() Else f.Close()

@@ -105,7 +105,7 @@ Public Class IntegratorTests
 
         Public Sub Dispose() Implements IDisposable.Dispose
             For Each frm As Form In Application.OpenForms.Cast(Of Form).ToList
-                If frm IsNot ClientApp.gfrmSplash Then frm.Dispose()
+                If frm.GetType.Assembly Is GetType(Contacts).Assembly AndAlso frm IsNot ClientApp.gfrmSplash Then frm.Dispose()
             Next
             basIntegrator.gTrayMenu.HideTrayIcon()
             ClientApp.gDevice.Unload()
@@ -122,6 +122,7 @@ Public Class IntegratorTests
     Public Sub New(p As Program)
         m_Account.Conns("c1") = "Connected"
         m_Account.Conns("c2") = "Ringing"
+        m_Account.Conns("c3") = "Held"
         m_Account.Log.Clear()
     End Sub
 
@@ -199,7 +200,7 @@ Public Class IntegratorTests
         Act("Dial([4420 1234,custom=x)") : Act("MakeCall(201)")
         Act("Answer()") : Act("Hangup()") : Act("Hold()") : Act("Unhold()") : Act("RecordSuspend()") : Act("RecordResume()")
         Act("SetData(abc)") : Act("SetProfile(BUSY)")
-        Assert.Equal({"ShowPhone ", "ShowPhone ", "MakeCall +4420 1234|x", "MakeCall 201|", "c2", "c1", "c1", "c1", "c1", "c1", "Connection c1 abc", "Availability"}, m_Account.Log)
+        Assert.Equal("ShowPhone |ShowPhone |MakeCall +4420 1234|x|MakeCall 201||c2|c1|c1|c3|c1|c1|Connection c1 abc|Availability", String.Join("|", m_Account.Log))
         Act("LyncDial(201)")
         Assert.Equal("tel:201", LyncClient.GetAutomation().Conversations.Last.Participants.Single)
         Act("Settings()", New dbPacket("Values", "Caption=Setup"))

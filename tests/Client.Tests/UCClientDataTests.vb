@@ -23,6 +23,11 @@ Public Class UCClientDataTests
         Assert.False(xItem.HasValue("Missing"))
         Assert.Equal("Type", xItem.SubPacket(1).XmlElement.Name)
         Assert.False(xItem.SubPacket(99).Valid)
+        ' "#n" is the n-th child whatever its name (frmContact's Telephone\#1).
+        Dim xContact As New dbPacket("Contact", "Name=Ann")
+        xContact("Telephone\Work") = "201" : xContact("Telephone\Mobile") = "202"
+        Assert.Equal("202", xContact("Telephone\#2"))
+        Assert.Equal("", xContact("Telephone\#3"))
 
         ' A sub-packet is the parent's own element: a change through it shows in the parent (007's call records).
         xItem.SubPacket("Call", False).Remove("CalledContact")
