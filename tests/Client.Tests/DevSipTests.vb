@@ -65,7 +65,8 @@ Public Class DevSipTests
         For iTry As Integer = 1 To 100
             SyncLock m_Events
                 For i As Integer = iFrom To m_Events.Count - 1
-                    If xMatch.SubPackets.All(Function(v) CStr(m_Events(i).Value(v.XmlElement.Name)) = v.InnerText) Then Return i
+                    Dim xEvent As dbPacket = m_Events(i)
+                    If xMatch.SubPackets.All(Function(v) CStr(xEvent.Value(v.XmlElement.Name)) = v.InnerText) Then Return i
                 Next
             End SyncLock
             Threading.Thread.Sleep(50)
