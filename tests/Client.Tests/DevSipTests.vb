@@ -351,4 +351,50 @@ Public Class DevSipTests
             Assert.Equal("pw", Common.DecodeText(xValues("Password")))
         End Using
     End Sub
+    ''' <summary>Runs a step that shows modal dialogs, answering each with OK; returns "Type:Title|" of each.</summary>
+    Private Function ClickThrough(a As Action) As String
+        Dim sSeen As String = ""
+        Dim t As New Windows.Forms.Timer With {.Interval = 100}
+        AddHandler t.Tick, Sub()
+                               For Each f As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToArray
+                                   If Not f.Modal Then Continue For
+                                   sSeen &= f.GetType.Name & ":" & f.Text & "|"
+                                   Dim ok As Windows.Forms.Button = f.Controls.OfType(Of Windows.Forms.Button).FirstOrDefault(Function(x) x.Text = "OK")
+                                   If ok IsNot Nothing Then ok.PerformClick() Else f.Close()
+                               Next
+                           End Sub
+        t.Start()
+        a()
+        t.Stop()
+        Return sSeen
+    End Function
+
+    <Fact>
+    Public Sub SelectsDevicesInTheirDialog()
+        Dim sSelected As String = Nothing
+        Assert.Equal("frmSelectDevice:|", ClickThrough(Sub() sSelected = m_Sip.GetProperty("DEVICESELECT:Microphone:Mic A; ;Mic B")))
+        Assert.Equal("Mic A; Mic B", sSelected)
+    End Sub
+
+    <Fact>
+    Public Sub RegistersTheSerialOnlyWithTheLicenceService()
+        Registered()
+        My.Computer.Registry.SetValue(m_Sip.RegistryKey, "Serial", "")
+        Dim ctl As devSip.ConfigControl = m_Sip.GetProperty("CONFIGURATIONCONTROL")
+        Dim oService As New Client.Tests.LicenceService
+        oService.Start()
+        Try
+            Using frm As New Windows.Forms.Form
+                frm.Controls.Add(ctl)
+                frm.Show()
+                ctl.SetValues(m_Sip.GetProperty("CONFIGURATION"))
+                ctl.licSerial.Text = "ABCDEFG1"
+                Assert.EndsWith(":Error|", ClickThrough(AddressOf ctl.licSetRelease.PerformClick))
+                Assert.Equal("ABCDEFG1", oService.Requests.Last()("Serial"))
+                Assert.Equal("REGISTER", ctl.licSetRelease.Tag)
+            End Using
+        Finally
+            oService.Stop()
+        End Try
+    End Sub
 End Class
