@@ -285,6 +285,17 @@ Partial Public Class Device
         Return New dbResult("SUCCESS", oPacket)
     End Function
 
+    ''' <summary>Appends a Device packet with the ProductName of each recording (bIn) or playout device of the SDK, named as InitAudio matches them.</summary>
+    Private Sub AddAudioDevices(ByVal xType As dbPacket, ByVal bIn As Boolean)
+        If m_sdkLib Is Nothing Then Exit Sub
+        For i As Integer = 0 To If(bIn, m_sdkLib.getNumOfRecordingDevices, m_sdkLib.getNumOfPlayoutDevices) - 1
+            Dim sName As New StringBuilder(256)
+            If If(bIn, m_sdkLib.getRecordingDeviceName(i, sName, 256), m_sdkLib.getPlayoutDeviceName(i, sName, 256)) = 0 Then
+                xType.Append(New dbPacket("Device")).Value("ProductName") = NiceDevice(sName.ToString)
+            End If
+        Next
+    End Sub
+
     Public Function DoAction1Custom(ByVal sAction As String, ByVal sContactId As String, ByVal xValues As dbPacket) As dbResult
         'Callback for Application-specific changes
         Return New dbResult("FAILURE", "COMMANDNOTSUPPORTED")

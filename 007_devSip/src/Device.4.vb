@@ -265,6 +265,9 @@ ErrorHandler:
         If IsTrue(m_AudioConfig.Value("CodecG722")) Then
             m_sdkLib.addAudioCodec(PortSIP.AUDIOCODEC_TYPE.AUDIOCODEC_G722)
         End If
+        If IsTrue(m_AudioConfig.Value("CodecG723")) Then
+            m_sdkLib.addAudioCodec(PortSIP.AUDIOCODEC_TYPE.AUDIOCODEC_G723)
+        End If
         bFirstTimeAudio = False
         Exit Sub
 errorHandler:

@@ -34,11 +34,17 @@ PropertyProcessing:
                 Dim AudioDevices As New dbPacket("AudioDevices")
                 Dim AudioDevice As New dbPacket("Device")
                 AudioDevice.Value("Type") = "IN"
-                AudioDevices.Append(AudioDevice)
+                AddAudioDevices(AudioDevices.Append(AudioDevice), True)
                 AudioDevice = New dbPacket("Device")
                 AudioDevice.Value("Type") = "OUT"
-                AudioDevices.Append(AudioDevice)
+                AddAudioDevices(AudioDevices.Append(AudioDevice), False)
                 Return AudioDevices
+            Case "AUDIOCONFIGURATION"
+                ' The audio dialog on this account's audio settings; its packet, or Nothing when cancelled.
+                Dim frmAudio As New frmConfigAudio With {.Config = m_AudioConfig, .m_Device = Me}
+                If frmAudio.ShowDialog() <> Windows.Forms.DialogResult.OK Then Return Nothing
+                SetProperty("Audio", frmAudio.Config)
+                Return frmAudio.Config
             Case "DEVICESELECT"
                 Dim frmSelect As New frmSelectDevice
                 ' The argument is split again at its next colon. "DeviceSelect:IN:Mic 1" passes

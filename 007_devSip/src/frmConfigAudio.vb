@@ -7,6 +7,8 @@ Friend Class frmConfigAudio
 	''' The caller fills this before showing the dialog and reads it after OK.
 	''' </summary>
 	Public Config As New UCClient.dbPacket
+	''' <summary>The account whose audio devices (AUDIODEVICES) are listed.</summary>
+	Public m_Device As Device
 	
 	Private Sub frmConfig_Load(ByVal eventSender As Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
 		' With Resume Next, a failing step is reported and loading goes on with the next
@@ -27,21 +29,21 @@ Friend Class frmConfigAudio
         cmbSpeaker.Items.Add(DevInfo)
         cmbRinger.Items.Add(DevInfo)
 
-        For Each Objx In (New Object).GetDevices
+        For Each Objx In m_Device.GetProperty("AUDIODEVICES").SubPacket(1).SubPackets("Device")
             DevInfo = New UCClient.dbPacket("Device")
             DevInfo.ToStringName = "Name"
-            DevInfo.Value("Id") = Objx.ProductName
-            DevInfo.Value("Name") = Objx.ProductName
+            DevInfo.Value("Id") = Objx("ProductName")
+            DevInfo.Value("Name") = Objx("ProductName")
 
             cmbMicrophone.Items.Add(DevInfo)
 
         Next
 
-        For Each Objx In (New Object).GetDevices
+        For Each Objx In m_Device.GetProperty("AUDIODEVICES").SubPacket(2).SubPackets("Device")
             DevInfo = New UCClient.dbPacket("Device")
             DevInfo.ToStringName = "Name"
-            DevInfo.Value("Id") = Objx.ProductName
-            DevInfo.Value("Name") = Objx.ProductName
+            DevInfo.Value("Id") = Objx("ProductName")
+            DevInfo.Value("Name") = Objx("ProductName")
 
             cmbSpeaker.Items.Add(DevInfo)
             cmbRinger.Items.Add(DevInfo)

@@ -40,6 +40,7 @@ Module ClientApp
         UCClientUI.UCClientUi.Device = gDevice
         UCClientUI.UCClientUi.gSession = New dbSession(xCombinedSettings.SubPacket("Policies", True))
         gDevice.SetProperty("Session", UCClientUI.UCClientUi.gSession)
+        gDevice.SetProperty("Audio", xUserSettings.SubPacket("Audio", True))
         Dim xResult As dbResult = gDevice.Load()
         If Not xResult.Success Then DealError(xResult.ErrorText & "  @  ClientApp.Start")
 

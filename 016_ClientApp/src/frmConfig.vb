@@ -8,6 +8,7 @@ Public Class frmConfig
     Public cmbmode As New ComboBox
     Public pnlAudio As New Panel
     Public WithEvents btnOK As New Button
+    Public WithEvents btnAudio As New Button
     Private m_Control As Control
 
     Public Sub New()
@@ -17,7 +18,9 @@ Public Class frmConfig
         cmbmode.SetBounds(8, 8, 240, 22)
         cmbmode.DropDownStyle = ComboBoxStyle.DropDownList
         pnlAudio.SetBounds(8, 400, 430, 30)
-        pnlAudio.Controls.Add(New Label With {.Text = QT("Audio devices"), .AutoSize = True})
+        btnAudio.SetBounds(0, 0, 160, 26)
+        btnAudio.Text = QT("Audio devices")
+        pnlAudio.Controls.Add(btnAudio)
         pnlAudio.Visible = False
         btnOK.SetBounds(450, 440, 80, 26)
         btnOK.Text = QT("OK")
@@ -31,6 +34,14 @@ Public Class frmConfig
 
     Public Sub ShowAudio(bShow As Boolean)
         pnlAudio.Visible = bShow
+    End Sub
+
+    ''' <summary>The dial account's audio dialog; what it returns is kept in the user's settings.</summary>
+    Private Sub btnAudio_Click(sender As Object, e As EventArgs) Handles btnAudio.Click
+        Dim xAudio As dbPacket = gDevice.GetProperty("AudioConfiguration")
+        If xAudio Is Nothing Then Exit Sub
+        xUserSettings.SubPacket("Audio", True) = xAudio
+        IO.File.WriteAllText(gSettingsFile, xCombinedSettings.OuterXml)
     End Sub
 
     Private Sub btnOK_Click(sender As Object, e As EventArgs) Handles btnOK.Click

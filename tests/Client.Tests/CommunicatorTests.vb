@@ -16,6 +16,7 @@ Public Class CommAccount
     Public Function GetPropertyC(s As String) As Object Implements IComponent.GetProperty
         If s = "ConfigurationControl" Then Return New CommConfigControl
         If s = "Configuration" Then Return New dbPacket("Configuration", "Server=old")
+        If s = "AudioConfiguration" Then Return New dbPacket("Audio", "CodecPCMA=1")
         Return GetProperty(s)
     End Function
 End Class
@@ -81,7 +82,7 @@ Public Class CommunicatorTests
     Public Sub StartLoadsTheAccountAndPutsUpTheTrayMenu()
         Assert.Equal("Phone Splash Screen", ClientApp.gfrmSplash.Text)
         Assert.True(ClientApp.gfrmSplash.IsHandleCreated)
-        Assert.Equal({"Init", "Branding", "Branding2", "Session", ""}, m_Account.Log.Take(5))
+        Assert.Equal({"Init", "Branding", "Branding2", "Session", "Audio", ""}, m_Account.Log.Take(6))
         Assert.Same(ClientApp.gDevice, UCClientUI.UCClientUi.Device)
         Dim oItems = basCommunicator.gTrayMenu.TrayIcon.ContextMenuStrip.Items.Cast(Of ToolStripItem)
         Assert.Equal("Exit Communicator", oItems.Last.Text)
@@ -227,9 +228,11 @@ Public Class CommunicatorTests
         Assert.Equal("Setup", frm.Text)
         Assert.Equal("old", frm.cmbmode.Items(0))
         Assert.True(frm.pnlAudio.Visible)
+        frm.btnAudio.PerformClick()
         frm.btnOK.PerformClick()
         Assert.Equal("Init", m_Account.Log.Last)
         Assert.Contains("<Server>new</Server>", IO.File.ReadAllText(m_File))
+        Assert.Contains("<Audio><CodecPCMA>1</CodecPCMA></Audio>", IO.File.ReadAllText(m_File))
     End Sub
 
     <Fact>

@@ -352,13 +352,14 @@ Public Class DevSipTests
         End Using
     End Sub
     ''' <summary>Runs a step that shows modal dialogs, answering each with OK; returns "Type:Title|" of each.</summary>
-    Private Function ClickThrough(a As Action) As String
+    Private Function ClickThrough(a As Action, Optional look As Action(Of Windows.Forms.Form) = Nothing) As String
         Dim sSeen As String = ""
         Dim t As New Windows.Forms.Timer With {.Interval = 100}
         AddHandler t.Tick, Sub()
                                For Each f As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToArray
                                    If Not f.Modal Then Continue For
                                    sSeen &= f.GetType.Name & ":" & f.Text & "|"
+                                   If look IsNot Nothing Then look(f)
                                    Dim ok As Windows.Forms.Button = f.Controls.OfType(Of Windows.Forms.Button).FirstOrDefault(Function(x) x.Text = "OK")
                                    If ok IsNot Nothing Then ok.PerformClick() Else f.Close()
                                Next
@@ -374,6 +375,30 @@ Public Class DevSipTests
         Dim sSelected As String = Nothing
         Assert.Equal("frmSelectDevice:|", ClickThrough(Sub() sSelected = m_Sip.GetProperty("DEVICESELECT:Microphone:Mic A; ;Mic B")))
         Assert.Equal("Mic A; Mic B", sSelected)
+    End Sub
+
+    <Fact>
+    Public Sub ConfiguresAudioFromTheDevicesOfTheAccount()
+        Registered()
+        PortSIPLib.RecordingDevices.Add("1- USB Headset")
+        Try
+            Dim sMics As String = "", xAudio As dbPacket = Nothing
+            ClickThrough(Sub() xAudio = m_Host.GetProperty("AudioConfiguration"),
+                         Sub(f)
+                             Dim cmb As Windows.Forms.ComboBox = f.Controls.Find("cmbMicrophone", True)(0)
+                             sMics = String.Join("|", cmb.Items.Cast(Of Object))
+                             cmb.Text = "USB Headset"
+                             CType(f.Controls.Find("LstCodecs", True)(0), Windows.Forms.CheckedListBox).SetItemChecked(4, True)
+                         End Sub)
+            Assert.Equal("(Default device)|USB Headset", sMics)
+            Assert.Equal("USB Headset", xAudio("Microphone"))
+            m_Sip.Unload()
+            Assert.True(m_Sip.LoadLine().Success)
+            Assert.Equal(AUDIOCODEC_TYPE.AUDIOCODEC_G723, Assert.Single(PortSIPLib.Current.Codecs))
+            Assert.Equal(PortSIPLib.RecordingDevices.IndexOf("1- USB Headset"), PortSIPLib.Current.RecordingDevice)
+        Finally
+            PortSIPLib.RecordingDevices.Remove("1- USB Headset")
+        End Try
     End Sub
 
     <Fact>
