@@ -16,6 +16,7 @@ Friend Class frmConfigAudio
 		On Error GoTo ErrorHandler
 		
         Dim Objx As Object
+        Dim AudioDevices As UCClient.dbPacket = m_Device.GetProperty("AUDIODEVICES")
 		Dim DevInfo As UCClient.dbPacket
 		Dim i As Integer
 		
@@ -29,7 +30,7 @@ Friend Class frmConfigAudio
         cmbSpeaker.Items.Add(DevInfo)
         cmbRinger.Items.Add(DevInfo)
 
-        For Each Objx In m_Device.GetProperty("AUDIODEVICES").SubPacket(1).SubPackets("Device")
+        For Each Objx In AudioDevices.SubPacket(1).SubPackets("Device")
             DevInfo = New UCClient.dbPacket("Device")
             DevInfo.ToStringName = "Name"
             DevInfo.Value("Id") = Objx("ProductName")
@@ -39,7 +40,7 @@ Friend Class frmConfigAudio
 
         Next
 
-        For Each Objx In m_Device.GetProperty("AUDIODEVICES").SubPacket(2).SubPackets("Device")
+        For Each Objx In AudioDevices.SubPacket(2).SubPackets("Device")
             DevInfo = New UCClient.dbPacket("Device")
             DevInfo.ToStringName = "Name"
             DevInfo.Value("Id") = Objx("ProductName")
