@@ -229,7 +229,6 @@ handler_end:
                 cache = DecodeText(cache)
                 cache = Left(cache, InStr(cache, ":#:") - 1)
                 oPacket = UCDatabase.StringToPacket(cache)
-                Return New UCClient.dbResult("SUCCESS", oPacket)
             Else
                 Return New UCClient.dbResult("FAILURE", "TIMEOUT", sError)
             End If

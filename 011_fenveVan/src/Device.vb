@@ -1041,7 +1041,6 @@ EndErrorHandler:
                 sFailedData = Common.DecodeText(sFailedData)
                 sFailedData = Left(sFailedData, InStr(sFailedData, ":#:") - 1)
                 oBasepacket = UCClient.UCDatabase.StringToPacket(sFailedData)
-                Return New dbResult("SUCCESS", oBasepacket)
             Else
                 Return New dbResult("FAILURE", "TIMEOUT", sError)
             End If

@@ -1,7 +1,7 @@
-' Stand-in for the product's licensing web service (servicecheck.ws), which the device accounts
+' Stand-in for the product's licensing web service (servicecheck.ws, validate.php), which the device accounts
 ' ask for a licence (Device.ServiceCheck) and the configuration screen asks to register a serial.
-' It listens on this machine only and refuses every request: the answer names the licence and
-' user that were asked for and allocates none. Run it (LicenceService.exe [port]) or start it in
+' It listens on this machine only and refuses every request: servicecheck.ws names the licence and
+' user that were asked for and allocates none; validate.php answers License NONE. Run it (LicenceService.exe [port]) or start it in
 ' a test; the accounts reach it through their LicensingUrl setting (http://127.0.0.1:8471/...).
 Imports System.Net
 
@@ -41,8 +41,12 @@ Public Class LicenceService
         End SyncLock
         Dim sLicense As String = If(f("License"), "NONE")
         Dim x As New Xml.XmlDocument
-        x.LoadXml("<Result><LicenseAllocated>NONE</LicenseAllocated><Errors><Error/></Errors></Result>")
-        x.SelectSingleNode("/Result/Errors/Error").InnerText = "No " & sLicense & " licence is available for user '" & f("UserId") & "' on server '" & f("Server") & "'"
+        If ctx.Request.Url.AbsolutePath.EndsWith("validate.php") Then
+            x.LoadXml("<Result><License>NONE</License></Result>")
+        Else
+            x.LoadXml("<Result><LicenseAllocated>NONE</LicenseAllocated><Errors><Error/></Errors></Result>")
+            x.SelectSingleNode("/Result/Errors/Error").InnerText = "No " & sLicense & " licence is available for user '" & f("UserId") & "' on server '" & f("Server") & "'"
+        End If
         Dim b() As Byte = Text.Encoding.UTF8.GetBytes(x.OuterXml)
         ctx.Response.ContentType = "text/xml"
         ctx.Response.OutputStream.Write(b, 0, b.Length)

@@ -83,23 +83,45 @@ Public Class DevEquipmentTests
     End Function
 
     <Fact>
-    Public Sub LoadConnectsAndReadyIsRefusedByTheLicenceService()
-        Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\EquTest").SetValue("Serial", "S-1")
+    Public Sub LoadIsRefusedByTheLicenceServiceWithOrWithoutASerial()
         Dim oService As New LicenceService
         oService.Start()
         Try
             ' The driver equBroadsoft3 is handed in as Load would create it (beside the program, which a test runner is not).
             GetType(devEquipment.Device).GetProperty("m_Equipment", F).SetValue(m_Dev, m_Pbx)
-            Dim r As dbResult = m_Dev.Load()
-            Assert.True(r.Pending, r.ToString)
-            Assert.Equal("Bob Jones", m_Dev.GetPeer("Dev202").Value("Name"))
-            Ev("Event=STATEUPDATE,State=NOLICENSE")
-            Assert.Contains("No", Ev("Event=ERROR")("Text"))
-            Assert.Equal("S-1", oService.Requests.Last()("Serial"))
+            For Each sSerial As String In {"", "S-1"}
+                Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\EquTest").SetValue("Serial", sSerial)
+                Assert.Equal("NOPERMISSION", m_Dev.Load().ErrorCode)
+                Assert.Equal(sSerial, oService.Requests.Last()("Serial"))
+            Next
             Assert.Equal("Disconnected", m_Pbx.GetProperty("Status"))
         Finally
             oService.Stop()
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub ReadyIsRefusedByTheLicenceServiceAndOfflineByItsCachedAnswer()
+        Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\EquTest").SetValue("Serial", "S-1")
+        Connected()
+        Dim oReady As New dbPacket("Packet", "Entity=EQUIPMENT,Event=READY,ShortName=201")
+        Dim oService As New LicenceService
+        oService.Start()
+        Try
+            GetType(devEquipment.Device).GetMethod("m_Equipment_EquipmentEvent", F).Invoke(m_Dev, {oReady})
+            Assert.Equal("S-1", oService.Requests.Last()("Serial"))
+        Finally
+            oService.Stop()
+        End Try
+        Ev("Event=STATEUPDATE,State=NOLICENSE")
+        Assert.Equal("Disconnected", m_Pbx.GetProperty("Status"))
+        ' The service is gone: the answer kept from its last reply refuses as the reply did.
+        m_Events.Clear()
+        m_Pbx.Connect()
+        GetType(devEquipment.Device).GetMethod("m_Equipment_EquipmentEvent", F).Invoke(m_Dev, {oReady})
+        Assert.Contains("No", Ev("Event=ERROR")("Text"))
+        Ev("Event=STATEUPDATE,State=NOLICENSE")
+        Assert.Equal("Disconnected", m_Pbx.GetProperty("Status"))
     End Sub
 
     <Fact>

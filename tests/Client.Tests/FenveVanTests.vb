@@ -90,7 +90,8 @@ Public Class FenveVanTests
     End Function
 
     <Fact>
-    Public Sub LoadIsRefusedByTheLicenceService()
+    Public Sub LoadIsRefusedByTheLicenceServiceWithOrWithoutASerialAndOffline()
+        Assert.Equal("NOPERMISSION", Account().Load().ErrorCode) ' no serial: validate.php refuses
         My.Computer.Registry.SetValue(AppKey, "Serial", "ABCDEFGH")
         Dim oDev As fenveVan.Device = Account()
         Dim r As dbResult = oDev.Load()
@@ -99,6 +100,9 @@ Public Class FenveVanTests
         Ev("Event=STATEUPDATE,State=FAILED")
         Assert.Equal("pbx.test", m_Services.LicenceRequests.Last()("Server"))
         Assert.False(CBool(oDev.GetProperty("LICENSED")))
+        ' The service is gone: the answer kept from its last reply refuses as the reply did.
+        m_Services.Stop()
+        Assert.Equal("NOPERMISSION", oDev.ServiceCheck().ErrorCode)
     End Sub
 
     <Fact>
