@@ -51,7 +51,7 @@ Public Class dbPacket
                 xRoot = xRoot.ParentNode
             End While
             Dim sParts() As String = Split(Mid(sPath, 2), "\", 2)
-            If XmlName(sParts(0)) <> xRoot.Name Then Return Nothing
+            If Not String.Equals(XmlName(sParts(0)), xRoot.Name, StringComparison.OrdinalIgnoreCase) Then Return Nothing
             If UBound(sParts) = 0 Then Return xRoot
             xNode = xRoot
             sPath = sParts(1)
@@ -71,12 +71,7 @@ Public Class dbPacket
                 If Not bCreate Then Return Nothing
             End If
             sName = XmlName(sName)
-            For Each xChild As XmlNode In xNode.ChildNodes
-                If TypeOf xChild Is XmlElement AndAlso xChild.Name = sName Then
-                    xNext = xChild
-                    Exit For
-                End If
-            Next
+            xNext = Child(xNode, sName)
             If xNext Is Nothing Then
                 If Not bCreate Then Return Nothing
                 xNext = xNode.OwnerDocument.CreateElement(sName)
@@ -85,6 +80,14 @@ Public Class dbPacket
             xNode = xNext
         Next
         Return xNode
+    End Function
+
+    ''' <summary>The first child element named sXmlName (as it stands in the XML), whatever its case.</summary>
+    Private Shared Function Child(ByVal xNode As XmlElement, ByVal sXmlName As String) As XmlElement
+        For Each xChild As XmlNode In xNode.ChildNodes
+            If TypeOf xChild Is XmlElement AndAlso String.Equals(xChild.Name, sXmlName, StringComparison.OrdinalIgnoreCase) Then Return xChild
+        Next
+        Return Nothing
     End Function
 
     ''' <summary>Any text can name a value: what XML does not take in a name is escaped (XmlConvert).</summary>
@@ -196,7 +199,7 @@ Public Class dbPacket
         Dim l As New List(Of dbPacket)
         If m_Element Is Nothing Then Return l
         For Each x As XmlNode In m_Element.ChildNodes
-            If TypeOf x Is XmlElement AndAlso (Len(sName) = 0 OrElse x.Name = XmlName(sName)) Then l.Add(New dbPacket(CType(x, XmlElement)))
+            If TypeOf x Is XmlElement AndAlso (Len(sName) = 0 OrElse String.Equals(x.Name, XmlName(sName), StringComparison.OrdinalIgnoreCase)) Then l.Add(New dbPacket(CType(x, XmlElement)))
         Next
         Return l
     End Function
@@ -233,7 +236,7 @@ Public Class dbPacket
             If Not TypeOf xNode Is XmlElement Then Continue For
             Dim bValue As Boolean = xNode.SelectSingleNode("*") Is Nothing
             If bValue AndAlso Len(xNode.InnerText) = 0 AndAlso Not bEmpty Then Continue For
-            Dim xChild As XmlElement = xTo.Item(xNode.Name)
+            Dim xChild As XmlElement = Child(xTo, xNode.Name)
             If xChild Is Nothing Then
                 xChild = xTo.OwnerDocument.CreateElement(xNode.Name)
                 xTo.AppendChild(xChild)

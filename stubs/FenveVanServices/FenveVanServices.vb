@@ -4,8 +4,8 @@
 ' - the CloudContacts REST API (cloudcontacts/api/v1/): POST access_token gives a token for a user name, and with
 '   "Authorization: Bearer <token>" the contacts of the token's partner are kept in memory: GET contacts/{id},
 '   GET contacts?number=<digits>, GET contacts?who=<words>, POST contacts (create), POST contacts/{id} (update),
-'   DELETE contacts/{id}. Answers are JSON {"Data":[{"Id","Name",...}]}, or {"Errors":[[text]]} with a 4xx status
-'   (names as the account reads them; requests carry them in lower case).
+'   DELETE contacts/{id}. Answers are JSON {"Data":[{"id","name",...}]} in the names the requests use, or
+'   {"Errors":[[text]]} with a 4xx status.
 ' The account reaches it through its settings ServiceCheckUrl, ValidateUrl and CloudContactsUrl.
 Imports System.Net
 Imports System.Web.Script.Serialization
@@ -106,7 +106,7 @@ Public Class FenveVanServices
                     Dim sWords() As String = (q.QueryString("who") & "").Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
                     oFound = oAll.Where(Function(c) sWords.All(Function(w) Fields.Any(Function(k) Text(c, k).IndexOf(w, StringComparison.OrdinalIgnoreCase) >= 0)))
                 End If
-                Return m_Json.Serialize(New Dictionary(Of String, Object) From {{"Data", oFound.Select(AddressOf Shown).ToList}})
+                Return m_Json.Serialize(New Dictionary(Of String, Object) From {{"Data", oFound.ToList}})
             Case "POST"
                 Dim oValues As Dictionary(Of String, Object) = Parse(sBody)
                 If Len(Text(oValues, "name")) = 0 AndAlso Len(Text(oValues, "company")) = 0 Then Return Fail(iStatus, 422, "A name or a company is required.")
@@ -118,7 +118,7 @@ Public Class FenveVanServices
                 For Each k As String In Fields
                     oContact(k) = Text(oValues, k)
                 Next
-                Return m_Json.Serialize(New Dictionary(Of String, Object) From {{"Data", {Shown(oContact)}}})
+                Return m_Json.Serialize(New Dictionary(Of String, Object) From {{"Data", {oContact}}})
             Case "DELETE"
                 If oContact Is Nothing Then Return Fail(iStatus, 405, "Name the contact to delete.")
                 oAll.Remove(oContact)
@@ -148,11 +148,6 @@ Public Class FenveVanServices
     Private Function Fail(ByRef iStatus As Integer, iCode As Integer, sText As String) As String
         iStatus = iCode
         Return m_Json.Serialize(New Dictionary(Of String, Object) From {{"Errors", {New String() {sText}}}})
-    End Function
-
-    ''' <summary>A contact as answered: each name with a capital first letter (Id, Name, Postal_code...).</summary>
-    Private Shared Function Shown(c As Dictionary(Of String, Object)) As Dictionary(Of String, Object)
-        Return c.ToDictionary(Function(p) UCase(Left(p.Key, 1)) & Mid(p.Key, 2), Function(p) p.Value)
     End Function
 
     Public Shared Sub Main(ByVal args() As String)

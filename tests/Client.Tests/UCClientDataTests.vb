@@ -53,6 +53,20 @@ Public Class UCClientDataTests
         Assert.Equal("{""A"":""1"",""B"":{""C"":""2""}}", xJson.ToJson(""))
     End Sub
 
+    ' One value, two spellings: 010's ConfigControl writes the server as IP, its device reads Ip; 007's frmContact
+    ' reads Address\Main\Postalcode. A name matches whatever its case, and a missing one is made as it is given.
+    <Fact>
+    Public Sub NamesMatchWhateverTheirCase()
+        Dim xConfig As New dbPacket("Account", "Ip=old,Address\Main\PostalCode=1011")
+        xConfig.Value("IP", True) = "10.0.0.1"
+        Assert.Equal("10.0.0.1", xConfig("Ip"))
+        Assert.Single(xConfig.SubPackets("ip"))
+        Assert.Equal("1011", xConfig.SubPacket("address").Value("\ACCOUNT\Address\Main\Postalcode"))
+        xConfig.Merge(New dbPacket("Update", "IP=10.0.0.2,NoShow=1"))
+        Assert.Equal("<Account><Ip>10.0.0.2</Ip><Address><Main><PostalCode>1011</PostalCode></Main></Address><NoShow>1</NoShow></Account>", xConfig.OuterXml)
+        Assert.Equal("1", xConfig("noshow"))
+    End Sub
+
     <Fact>
     Public Sub StringToPacketRoundTripAndBadText()
         Dim xContacts As New dbPacket("Contacts")
