@@ -1,9 +1,10 @@
 ' Stand-in for the PortSIP VoIP SDK (its managed wrapper PortSIPLib, the enums and the
 ' SIPCallbackEvents interface, plus the native SDK DLL behind it), which is not to be had here.
 ' Only the members devSip calls. It keeps sessions, returns the SDK's codes and calls back, on
-' its own thread and in order, as a SIP network would: a registrar that accepts a user with a
-' password, a far end that rings and answers (or is busy, see Busy), REFERs that are accepted,
-' and incoming calls placed through PlaceIncoming. Sound devices are the machine's ALSA devices.
+' its own thread and in order, as a SIP network would: a registrar that accepts the users and
+' passwords of SipUsers.xml beside devSip.dll (401 to others), a far end that rings and answers
+' (or is busy, see Busy), REFERs that are accepted, and incoming calls placed through
+' PlaceIncoming. Sound devices are the machine's ALSA devices.
 Imports System.Collections.Concurrent
 Imports System.Text
 
@@ -133,7 +134,7 @@ Namespace PortSIP
         Private m_Worker As Threading.Thread
         Private m_NextSid As Integer = 1
         Private m_Initialized As Boolean
-        Private m_User, m_Display, m_Password, m_Domain, m_Server As String
+        Private m_User, m_Auth, m_Display, m_Password, m_Domain, m_Server As String
         Private m_Port As Integer
         Private m_SendSignaling As Boolean
         Private ReadOnly m_Codecs As New List(Of AUDIOCODEC_TYPE)
@@ -178,7 +179,7 @@ Namespace PortSIP
         Public Function setUser(userName As String, displayName As String, authName As String, password As String, localIP As String, localSipPort As Integer, userDomain As String, sipServer As String, sipServerPort As Integer, stunServer As String, stunPort As Integer, outboundServer As String, outboundPort As Integer) As Integer
             If Not m_Initialized Then Return PortSIP_Errors.PortSIP_Error.ECoreNotInitialized
             If String.IsNullOrEmpty(userName) OrElse String.IsNullOrEmpty(sipServer) Then Return PortSIP_Errors.PortSIP_Error.ECoreArgumentNull
-            m_User = userName : m_Display = displayName : m_Password = password : m_Domain = userDomain
+            m_User = userName : m_Auth = If(String.IsNullOrEmpty(authName), userName, authName) : m_Display = displayName : m_Password = password : m_Domain = userDomain
             m_Server = sipServer : m_Port = If(sipServerPort > 0, sipServerPort, 5060)
             Return 0
         End Function
@@ -223,10 +224,16 @@ Namespace PortSIP
             End Get
         End Property
 
-        ''' <summary>The registrar accepts a user that gives a password (200 OK) and refuses one without (401).</summary>
+        ''' <summary>The registrar accepts a user (its auth name, else its user name) with the password that SipUsers.xml
+        ''' beside this library gives it (200 OK) and refuses a wrong or unknown one (401).</summary>
         Public Function registerServer(expires As Integer, retryTimes As Integer) As Integer
             If m_User Is Nothing Then Return PortSIP_Errors.PortSIP_Error.ECoreUserNotSet
-            Dim sUser As String = m_User, bOk As Boolean = Len(m_Password) > 0
+            Dim sUser As String = m_User, bOk As Boolean = False
+            Dim xUsers As New Xml.XmlDocument
+            xUsers.Load(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(PortSIPLib).Assembly.Location), "SipUsers.xml"))
+            For Each x As Xml.XmlElement In xUsers.DocumentElement.SelectNodes("User")
+                If x("Id").InnerText = m_Auth AndAlso x("Password").InnerText = m_Password Then bOk = True
+            Next
             Post(Sub()
                      Signal(0, "REGISTER sip:" & m_Domain & " SIP/2.0", sUser)
                      If bOk Then

@@ -122,6 +122,14 @@ Public Class DevSipTests
     End Sub
 
     <Fact>
+    Public Sub AWrongPasswordIsRefusedByTheRegistrar()
+        m_Sip.GetProperty("CONFIGURATION").Value("Password") = Common.EncodeText("wrong")
+        Assert.True(m_Sip.LoadLine().Success)
+        WaitEvent("Event=STATEUPDATE,State=FAILED")
+        Assert.Contains("Registration failed: 401", m_Sip.GetProperty("LOG").OuterXml)
+    End Sub
+
+    <Fact>
     Public Sub PlacesACallThroughTheDialPlan()
         Registered()
         Dim r As dbResult = m_Sip.MakeCall("020 7946 0000")
