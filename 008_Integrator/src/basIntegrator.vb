@@ -138,6 +138,8 @@ ehError:
 
             Case "CLICK"
             Case "DIAL", "DIALUI", "MAKECALL"
+                ' The tray's "Make Call..." (no number) asks for the number, as the Communicator does.
+                If sVerb = "MAKECALL" And sText = ")" Then Call New frmMakeCall().ShowMakeCall(sText) : Exit Sub
                 If sVerb = "DIALUI" Then Win32.SetForegroundWindow(ClientApp.gfrmSplash.Handle)
                 If Left(sText, 1) = "[" Then sText = "+" & Mid(sText, 2)
                 sCustom = Mid(sText, InStr(sText & ",", ",") + 1)
@@ -777,7 +779,8 @@ ehError:
             ElseIf InStr(sReq, "/DoAction", vbTextCompare) > 0 Then
                 sAction = Mid(sReq, InStr(sReq, "/DoAction", vbTextCompare) + 10)
                 sAction = Replace(sAction, "/ShowContact", "", , , vbTextCompare)
-                ClientApp.gDevice.DoAction("ShowContact", sAction)
+                ' The account builds the contact form: on the UI thread, as Configure.
+                ClientApp.gfrmSplash.BeginInvoke(New Func(Of String, String, dbResult)(AddressOf ClientApp.gDevice.DoAction), "ShowContact", sAction)
 
             ElseIf InStr(sReq, "/timeline", vbTextCompare) > 0 Then
 
@@ -927,12 +930,15 @@ ehError:
     Function DisplayName(xContact As Object) As String
 
         Dim sName As String
+        Dim sContact As String
 
         On Error GoTo ehError
 
-        sName = xContact("CompanyName")
-        sName &= IIf(Len(sName) > 0 And Len(xContact("ContactName")) > 0, ", ", "")
-        sName &= xContact("ContactName")
+        ' As the accounts name a contact: CompanyName, else Company; ContactName, else Contact.
+        sName = xContact("CompanyName", xContact("Company"))
+        sContact = xContact("ContactName", xContact("Contact"))
+        sName &= IIf(Len(sName) > 0 And Len(sContact) > 0, ", ", "")
+        sName &= sContact
 
         Return System.Web.HttpUtility.HtmlEncode(sName)
 

@@ -15,12 +15,12 @@ Public Class IntAccount
     Private Function Contacts() As List(Of dbPacket)
         Dim l As New List(Of dbPacket)
         If Id = "I1" Then
-            l.Add(New dbPacket("Contact", "Id=c1,DisplayName=Ann Smith,ContactName=Ann Smith,CompanyName=Acme,Email=ann@acme.test,Web=acme.test,Photo=p1"))
+            l.Add(New dbPacket("Contact", "Id=c1,DisplayName=Ann Smith,Contact=Ann Smith,Company=Acme,Email=ann@acme.test,Web=acme.test,Photo=p1"))
             l.Last.SubPacket("Telephone", True).Value("Work") = "0201"
-            l.Add(New dbPacket("Contact", "Id=c2,DisplayName=Bob Jones,ContactName=Bob Jones,Email=bob@jones.test"))
+            l.Add(New dbPacket("Contact", "Id=c2,DisplayName=Bob Jones,Contact=Bob Jones,Email=bob@jones.test"))
             l.Last.SubPacket("Telephone", True).Value("Mobile") = "0777"
         Else
-            l.Add(New dbPacket("Contact", "Id=c3,DisplayName=Cat Smith,ContactName=Cat Smith,Email=cat@b.test"))
+            l.Add(New dbPacket("Contact", "Id=c3,DisplayName=Cat Smith,Contact=Cat Smith,Email=cat@b.test"))
             l.Last.SubPacket("Telephone", True).Value("Work") = "0300"
         End If
         Return l
@@ -40,7 +40,7 @@ Public Class IntAccount
         Return Found(Contacts.Where(Function(c) f.SubPackets.All(Function(v)
                                                                      Select Case v.XmlElement.Name
                                                                          Case "MaxRows" : Return True
-                                                                         Case "Who" : Return InStr(c.Value("ContactName"), v.InnerText, CompareMethod.Text) > 0
+                                                                         Case "Who" : Return InStr(c.Value("Contact"), v.InnerText, CompareMethod.Text) > 0
                                                                          Case "Telephone" : Return c.SubPacket("Telephone").InnerText = v.InnerText
                                                                          Case Else : Return c.Value(v.XmlElement.Name) = v.InnerText
                                                                      End Select
@@ -195,6 +195,14 @@ Public Class IntegratorTests
     End Sub
 
     <Fact>
+    Public Sub BuildPutsTheFenveVanAccountBesideTheProgram()
+        ' With branding Device=FENVEVAN the program loads fenveVan.dll from its own folder (the build's, not the tests').
+        Dim sDir As String = Replace(Path.GetDirectoryName(GetType(Contacts).Assembly.Location), Path.Combine("tests", "Client.Tests"), Path.Combine("008_Integrator", "src"))
+        Assert.True(File.Exists(Path.Combine(sDir, "Integrator.exe")))
+        Assert.True(File.Exists(Path.Combine(sDir, "fenveVan.dll")))
+    End Sub
+
+    <Fact>
     Public Sub TrayVerbsReachTheAccount()
         Act("Phone") : Act("DoubleClick")
         Act("Dial([4420 1234,custom=x)") : Act("MakeCall(201)")
@@ -205,6 +213,16 @@ Public Class IntegratorTests
         Assert.Equal("tel:201", LyncClient.GetAutomation().Conversations.Last.Participants.Single)
         Act("Settings()", New dbPacket("Values", "Caption=Setup"))
         Assert.Equal("Setup", Open(Of frmConfig).Text)
+    End Sub
+
+    <Fact>
+    Public Sub TrayMakeCallAsksForTheNumber()
+        Act("MakeCall()")
+        Dim frm As frmMakeCall = Open(Of frmMakeCall)()
+        Assert.Empty(m_Account.Log)
+        frm.txtNumber.Text = "0201"
+        frm.btnOK.PerformClick()
+        Assert.Equal({"MakeCall 0201|"}, m_Account.Log)
     End Sub
 
     <Fact>
@@ -280,6 +298,13 @@ Public Class IntegratorTests
     End Sub
 
     <Fact>
+    Public Sub HttpPagesNameContactsAsTheAccountsDo()
+        ' The accounts set Company and Contact: "Company, Contact".
+        Assert.Contains(">Acme, Ann Smith</a>", Body(Http("GET", "/v1/sugarCRM/?Text=smith")))
+        Assert.Contains("<b>Acme, Ann Smith</b>", Body(Http("POST", "/v1/sugarCRM/Contacts/timeline", "{""context"":{""phoneNumbers"":""0201""}}")))
+    End Sub
+
+    <Fact>
     Public Sub HttpImages()
         Dim Png = Function(sPath As String) New Drawing.Bitmap(New MemoryStream(Http("GET", sPath).Item3)).Size
         Assert.Equal(New Drawing.Size(2, 3), Png("/v1/sugarCRM/images/I1"))
@@ -289,15 +314,23 @@ Public Class IntegratorTests
     End Sub
 
     <Fact>
-    Public Sub HttpTimelineContextAndShowContact()
+    Public Sub HttpTimelineAndContext()
         Dim s As String = Body(Http("POST", "/v1/sugarCRM/Contacts/timeline", "{""context"":{""phoneNumbers"":""0201"",""emails"":""ann@acme.test""}}"))
         Dim j = Newtonsoft.Json.Linq.JObject.Parse(s)
         Assert.Equal({"DoAction/c1", "m1"}, j("items").Select(Function(i) CStr(i("id"))))
         Assert.Equal("http://acme.test", CStr(j("items")(0)("url")))
         s = Body(Http("POST", "/v1/sugarCRM/Contacts/context", "{""context"":{""emails"":""bob@jones.test""}}"))
         Assert.Equal("{ ""emails"":[ ""bob@jones.test"" ],""names"":[ ""Bob Jones"" ]}", s)
+    End Sub
+
+    <Fact>
+    Public Sub ShowContactRunsOnTheUiThread()
+        ' The account builds the contact form: the HTTP listener and the IPC call queue it for the splash form's thread.
         Http("POST", "/v1/sugarCRM/DoAction/c2/ShowContact", "{}")
-        Assert.Equal("ShowContact c2", m_Account.Log.Last)
+        Assert.Contains("SUCCESS", NewContacts(True).DoAction("ShowContact", "c1", "<Values/>"))
+        Assert.Empty(m_Account.Log)
+        Application.DoEvents()
+        Assert.Equal({"ShowContact c2", "ShowContact c1"}, m_Account.Log)
     End Sub
 
     <Fact>
@@ -331,8 +364,8 @@ Public Class IntegratorTests
     Public Sub IpcBooksSearchPicturesActions()
         Dim c As Contacts = NewContacts(True)
         Assert.Equal("<Result Result=""SUCCESS""><Packet><AddressBooks><AddressBook><Id>I1</Id><Name>Name</Name></AddressBook><AddressBook><Id>I2</Id><Name>Name</Name></AddressBook></AddressBooks></Packet></Result>", c.GetAddressBooks())
-        Assert.Contains("<ContactName>Cat Smith</ContactName>", c.Search("I2", "<Filter><Who>Smith</Who></Filter>"))
-        Assert.Contains("<ContactName>Bob Jones</ContactName>", c.Search("", "<Filter><Who>Jones</Who></Filter>"))
+        Assert.Contains("<Contact>Cat Smith</Contact>", c.Search("I2", "<Filter><Who>Smith</Who></Filter>"))
+        Assert.Contains("<Contact>Bob Jones</Contact>", c.Search("", "<Filter><Who>Jones</Who></Filter>"))
         Assert.Contains("NOTAVAILABLE", c.Search("X9", "<Filter/>"))
         Assert.Equal(New Drawing.Size(2, 3), New Drawing.Bitmap(New MemoryStream(Convert.FromBase64String(c.GetPicture(3, "p1")))).Size)
         Assert.Equal("", c.GetPicture(1, "zz"))
