@@ -199,6 +199,10 @@ EH_Continue:
                 ' does not wait for it.
                 ClientApp.gfrmSplash.BeginInvoke(New ClientApp.Delegate_Async_Configure(AddressOf ClientApp.Async_Configure), xValues)
 
+            Case "HELP"
+                ' What the windows' help button does, with page 0 (the page of a window without its own).
+                gfrmPhone.btnHelp_Click(New Button With {.Tag = 0}, Nothing)
+
             ' Order matters: the tray icon is hidden and the device unloaded before End terminates
             ' the process. SystemEvents events are static, so the handlers are detached here.
             Case "QUIT"

@@ -372,8 +372,10 @@ Public Class Device
         Return Forward(Of IDevice)(Function(a) a.AgentChangeState(sAgent, sState))
     End Function
 
+    ''' <summary>"Contact(ConnectionId=5,Destination=201)" goes to the account holding ConnectionId (without one, the dial account).</summary>
     Public Function ConnectionCommand(ByVal sCommand As String, ByVal sDestination As String) As dbResult Implements IDevice.ConnectionCommand
-        Return Forward(Of IDevice)(Function(a) a.ConnectionCommand(sCommand, sDestination))
+        Dim sArgs As String = Replace(Mid(sCommand, InStr(sCommand & "(", "(") + 1), ")", "")
+        Return OnConnection(New dbPacket("Param", sArgs).Value("ConnectionId"), ActiveStates, Function(a, c) a.ConnectionCommand(sCommand, sDestination))
     End Function
 
     Public Function GetActions(ByVal oEntity As dbPacket, ByVal sEntityType As String) As dbPacket Implements IDevice.GetActions

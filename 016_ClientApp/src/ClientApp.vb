@@ -10,7 +10,7 @@ Module ClientApp
     Public Delegate Sub Delegate_Async_Configure(xValues As dbPacket)
 
     Public gfrmSplash As frmSplash
-    Public gDevice As UCClient.Device
+    Public WithEvents gDevice As UCClient.Device
     ''' <summary>The settings file: Program\DisplayName, User (the user's settings), Branding, Policies, Accounts (one Account per device, with Dll, Class and Id).</summary>
     Public gSettingsFile As String = ""
     Private m_Translate As UCClient.Translation = Nothing
@@ -46,6 +46,7 @@ Module ClientApp
 
         gTrayMenu = New UCClientUI.TrayMenu
         LoadTray()
+        If Not xResult.Success Then gTrayMenu.ShowHint("Error", xResult.ErrorText)
 #If INTEGRATOR Then
         InitHttp()
         InitRpcContacts()
@@ -53,6 +54,11 @@ Module ClientApp
         AddHandler SystemEvents.DisplaySettingsChanged, AddressOf DisplaySessionOrPowerChanged
         AddHandler SystemEvents.PowerModeChanged, AddressOf DisplaySessionOrPowerChanged
         AddHandler SystemEvents.SessionSwitch, AddressOf DisplaySessionOrPowerChanged
+    End Sub
+
+    ''' <summary>An account's error event is shown as a balloon on the tray icon (on the splash window's thread).</summary>
+    Private Sub gDevice_DeviceEvent(Packet As dbPacket) Handles gDevice.DeviceEvent
+        If UCase(Packet.Value("Event")) = "ERROR" Then gfrmSplash.BeginInvoke(New MethodInvoker(Sub() gTrayMenu.ShowHint("Error", Packet.Value("Text"))))
     End Sub
 
     ''' <summary>After a resume or a return to the session, the accounts connect again.</summary>
@@ -107,9 +113,10 @@ errHandler:
         Resume Next
     End Function
 
-    ''' <summary>Sends sDigits on the active call and leaves the keypad open for more.</summary>
+    ''' <summary>Sends sDigits on the active call and leaves the keypad open for more (the open keypad, if there is one).</summary>
     Public Sub ShowDtmf(sDigits As String, frmOwner As Form)
-        Dim frm As New frmDtmf
+        Dim frm As frmDtmf = Application.OpenForms("frmDtmf")
+        If frm Is Nothing Then frm = New frmDtmf
         frm.Show(frmOwner)
         frm.Send(sDigits)
     End Sub

@@ -97,7 +97,13 @@ Public Class ctlABResults
             Dim xResult As dbResult = oAccount.Search("Contact", xFilter)
             If xResult Is Nothing OrElse Not xResult.Success Then Continue For
             For Each xContact As dbPacket In xResult.Entities
-                Items.Add(New ListViewItem({xContact.Value("DisplayName", xContact.Value("Name")), xContact.Value("Telephone", xContact.Value("DisplayTel"))}))
+                ' A Telephone packet holds a number in each child: they are shown apart.
+                Dim sTel As String = ""
+                For Each xPhone As dbPacket In xContact.SubPacket("Telephone")
+                    If Len(xPhone.InnerText) > 0 Then sTel &= IIf(Len(sTel) > 0, ", ", "") & xPhone.InnerText
+                Next
+                If Len(sTel) = 0 Then sTel = xContact.Value("Telephone", xContact.Value("DisplayTel"))
+                Items.Add(New ListViewItem({xContact.Value("DisplayName", xContact.Value("Name")), sTel}))
             Next
         Next
     End Sub

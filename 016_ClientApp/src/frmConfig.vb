@@ -29,7 +29,8 @@ Public Class frmConfig
         If m_Control Is Nothing Then Exit Sub
         m_Control.SetBounds(8, 36, 530, 360)
         Controls.Add(m_Control)
-        CObj(m_Control).SetValues(gDevice.GetProperty("Configuration"))
+        ' The control fills its lists asynchronously (BeginInvoke), which takes its handle.
+        AddHandler m_Control.HandleCreated, Sub() CObj(m_Control).SetValues(gDevice.GetProperty("Configuration"))
     End Sub
 
     Public Sub ShowAudio(bShow As Boolean)

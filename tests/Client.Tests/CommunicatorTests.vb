@@ -5,10 +5,10 @@ Imports UCClient
 Imports UCClient.Interfaces
 Imports Communicator
 
-''' <summary>A FakeAccount that also logs the custom data of a call and offers a configuration control.</summary>
+''' <summary>A FakeAccount that also logs the custom data of a call, offers a configuration control and finds a contact with two numbers.</summary>
 Public Class CommAccount
     Inherits FakeAccount
-    Implements IDevice
+    Implements IDevice, UCClientUI.IList
 
     Public Function MakeCallC(n As String, Optional c As String = "") As dbResult Implements IDevice.MakeCall
         Log.Add("MakeCall " & n & "|" & c) : Return New dbResult("SUCCESS")
@@ -19,13 +19,21 @@ Public Class CommAccount
         If s = "AudioConfiguration" Then Return New dbPacket("Audio", "CodecPCMA=1")
         Return GetProperty(s)
     End Function
+    Public Function SearchC(t As String, f As dbPacket) As dbResult Implements UCClientUI.IList.Search
+        Log.Add(t)
+        Dim x As New dbPacket("Packet")
+        x("Entities\Contact\DisplayName") = "Ann"
+        x("Entities\Contact\Telephone\Work") = "+1 212 555 0100" : x("Entities\Contact\Telephone\Mobile") = "0777 123456"
+        Return New dbResult("SUCCESS", x)
+    End Function
 End Class
 
 ''' <summary>A configuration control as the accounts write them: it reaches cmbmode and ShowAudio through ParentForm.</summary>
 Public Class CommConfigControl
     Inherits UserControl
     Public Sub SetValues(x As dbPacket)
-        CObj(ParentForm).cmbmode.Items.Add(x.Value("Server"))
+        ' As the accounts' controls fill their lists: asynchronously, on the control's handle.
+        BeginInvoke(New MethodInvoker(Sub() CObj(ParentForm).cmbmode.Items.Add(x.Value("Server"))))
         CObj(ParentForm).ShowAudio(True)
     End Sub
     Public Function GetValues() As dbPacket
@@ -89,6 +97,25 @@ Public Class CommunicatorTests
         ' The Softphone item (action SoftPhone()) shows the phone.
         oItems.First(Function(i) i.Text = "Softphone").PerformClick()
         Assert.True(gfrmPhone.Visible)
+        ' Help shows its page in a message box, as the windows' help button does.
+        Dim sBox As String = ""
+        Dim t As New Timer With {.Interval = 100}
+        AddHandler t.Tick, Sub()
+                               For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Modal).ToArray
+                                   sBox &= f.GetType.Name : f.Close()
+                               Next
+                           End Sub
+        t.Start()
+        oItems.First(Function(i) i.Text = "Help").PerformClick()
+        t.Dispose()
+        Assert.Equal("MessageBoxForm", sBox)
+    End Sub
+
+    <Fact>
+    Public Sub AnAccountsErrorIsShownAsABalloon()
+        m_Account.Fire(New dbPacket("Device", "Event=ERROR,Text=No licence"))
+        Application.DoEvents()
+        Assert.Equal("No licence", Application.OpenForms.Cast(Of Form).Single(Function(f) f.GetType.Name = "BalloonWindow").Text)
     End Sub
 
     <Fact>
@@ -136,6 +163,8 @@ Public Class CommunicatorTests
         Act("SendDigits(digits=123)")
         Assert.Equal("c1 123", m_Account.Log.Single)
         Assert.Equal("123", Open(Of frmDtmf).txtDigits.Text)
+        Act("SendDigits(4)")
+        Assert.Equal("1234", Application.OpenForms.OfType(Of frmDtmf).Single.txtDigits.Text)
     End Sub
 
     <Fact>
@@ -181,6 +210,7 @@ Public Class CommunicatorTests
         Assert.True(frm.pnlAdvanced.Visible)
         Assert.Equal("F1", CType(frm.cmbDevice.SelectedItem, dbPacket).Id)
         Assert.Equal("Contact", m_Account.Log.Single)
+        Assert.Equal("+1 212 555 0100, 0777 123456", frm.ABResults.Items(0).SubItems(1).Text)
         frm.SetBounds(40, 50, 400, 300)
         frm.Close()
         Act("Contacts(x)")

@@ -162,6 +162,11 @@ Public Class UCClientDeviceTests
             host.Unhold("*") : Assert.Equal("9", a2.Log.Last)
             a2.Conns.Remove("7")
             Assert.Equal("NOENTITY", host.Answer("*").ErrorCode)
+            ' A connection command goes to the account holding its ConnectionId, one without to the dial account.
+            host.ConnectionCommand("Contact(ConnectionId=9,Destination=303)", "303")
+            Assert.Equal("Contact(ConnectionId=9,Destination=303) 303", a2.Log.Last)
+            host.ConnectionCommand("Pickup()", "204")
+            Assert.Equal("Pickup() 204", a1.Log.Last)
 
             ' The programs' SETDATA: the active call's id and account, then Save to that account.
             Dim sId As String = ""
