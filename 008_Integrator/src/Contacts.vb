@@ -263,13 +263,9 @@ L0:
 
         Dim xParams As dbPacket = UCDatabase.StringToPacket(sOptionalValues)
 
-        ' ShowContact: the account builds the contact form, so on the UI thread, as Configure (SUCCESS: queued).
-        If UCase(sAction) = "SHOWCONTACT" Then
-            gfrmSplash.BeginInvoke(New Func(Of String, String, dbPacket, dbResult)(AddressOf gDevice.DoAction), sAction, sContactId, xParams)
-            Return New dbResult("SUCCESS").OuterXml
-        End If
-        ' The device's result is passed back to the host unchanged.
-        Dim xResult As dbResult = gDevice.DoAction(sAction, sContactId, xParams)
+        ' The device's result is passed back to the host unchanged. The action may open the
+        ' account's forms, so it runs on the splash form's UI thread, which this call waits for.
+        Dim xResult As dbResult = gfrmSplash.Invoke(New Func(Of String, String, dbPacket, dbResult)(AddressOf gDevice.DoAction), sAction, sContactId, xParams)
 
         DoAction = xResult.OuterXml
         Exit Function

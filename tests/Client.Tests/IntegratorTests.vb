@@ -11,6 +11,7 @@ Imports Microsoft.Lync.Model
 Public Class IntAccount
     Inherits FakeAccount
     Implements IDevice, UCClientUI.IList, IDeviceAll
+    Public ActionOnUiThread As Boolean
 
     Private Function Contacts() As List(Of dbPacket)
         Dim l As New List(Of dbPacket)
@@ -53,6 +54,7 @@ Public Class IntAccount
     End Function
 
     Public Function DoActionI(a As String, i As String, v As dbPacket) As dbResult Implements IDeviceAll.DoAction
+        ActionOnUiThread = Not ClientApp.gfrmSplash.InvokeRequired
         Log.Add(a & " " & i) : Return New dbResult("SUCCESS", New dbPacket("Done", "Action=" & a))
     End Function
 
@@ -325,12 +327,16 @@ Public Class IntegratorTests
 
     <Fact>
     Public Sub ShowContactRunsOnTheUiThread()
-        ' The account builds the contact form: the HTTP listener and the IPC call queue it for the splash form's thread.
+        ' The account builds the contact form: the HTTP listener queues it for the splash form's thread, and an IPC call
+        ' (on a thread of its own) waits there for the account's answer.
         Http("POST", "/v1/sugarCRM/DoAction/c2/ShowContact", "{}")
-        Assert.Contains("SUCCESS", NewContacts(True).DoAction("ShowContact", "c1", "<Values/>"))
         Assert.Empty(m_Account.Log)
         Application.DoEvents()
+        Dim t = Threading.Tasks.Task.Run(Function() NewContacts(True).DoAction("ShowContact", "c1", "<Values/>"))
+        While Not t.Wait(10) : Application.DoEvents() : End While
+        Assert.Equal("<Result Result=""SUCCESS""><Done><Action>ShowContact</Action></Done></Result>", t.Result)
         Assert.Equal({"ShowContact c2", "ShowContact c1"}, m_Account.Log)
+        Assert.True(m_Account.ActionOnUiThread)
     End Sub
 
     <Fact>
