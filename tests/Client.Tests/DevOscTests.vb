@@ -4,31 +4,9 @@ Imports UCClient
 ' 006_devOSC: the host's part (basOSC's branding and TempVars, frmConfig opened) done in-process.
 Public Class DevOscTests
 
-    Private Class Branding
-        Implements Interfaces.IBranding
-        Public PartnerId As String
-        Public ReadOnly Property Id As String Implements Interfaces.IBranding.Id
-            Get
-                Return "TEST"
-            End Get
-        End Property
-        Public Function GetText(sName As String, Optional sDefault As String = "") As String Implements Interfaces.IBranding.GetText
-            Return If(sName = "PartnerId", PartnerId, sDefault)
-        End Function
-        Public Function GetInteger(sName As String, Optional iDefault As Integer = 0) As Integer Implements Interfaces.IBranding.GetInteger
-            Return iDefault
-        End Function
-        Public Function GetImage(sName As String) As Drawing.Image Implements Interfaces.IBranding.GetImage
-            Return Nothing
-        End Function
-        Public Function GetProperty(sName As String) As Object Implements Interfaces.IBranding.GetProperty
-            Return Nothing
-        End Function
-    End Class
-
     ' The providers the control offers under a branding, as "Name=Id" (Branding Nothing when sPartner is Nothing).
     Private Shared Function Providers(sPartner As String) As String
-        devOSC.basOSC.Branding = If(sPartner Is Nothing, Nothing, New Branding With {.PartnerId = sPartner})
+        devOSC.basOSC.Branding = If(sPartner Is Nothing, Nothing, New Integrator.Branding(New dbPacket("Branding", "PartnerId=" & sPartner)))
         Using c As New devOSC.ConfigControl
             c.SetValues(Nothing)
             Return String.Join(",", c.cmbProvider.Items.Cast(Of dbPacket).Select(Function(p) p("Name") & "=" & p.Id))
@@ -37,7 +15,7 @@ Public Class DevOscTests
 
     <Fact>
     Public Sub ChosenProviderUserAndPasswordComeBackFromTheDialog()
-        devOSC.basOSC.Branding = New Branding With {.PartnerId = ""}
+        devOSC.basOSC.Branding = New Integrator.Branding(New dbPacket("Branding"))
         devOSC.basOSC.TempVars = New dbPacket("Packet", "Provider=Xing.OSCProvider,Username=anna,Password=old")
         Using f As New devOSC.frmConfig
             f.Show()
