@@ -194,7 +194,10 @@ public class ValtaNixCommonTests : IDisposable
         Assert.True(appt.UpdateStatus(next));
         Assert.Equal(next, dp.GetAppointmentByID(1).Status_id);
 
-        Assert.Throws<DatabaseLockedException>(() => dp.GetAppointmentByID(2).UpdateStatus(1));
+        var locked = dp.GetAppointmentByID(2);
+        byte stored = locked.Status_id;
+        Assert.Throws<DatabaseLockedException>(() => locked.UpdateStatus(1));
+        Assert.Equal(stored, locked.Status_id);
         Assert.Throws<InvalidAppointmentStatusIDException>(() => dp.GetAppointmentByID(1).UpdateStatus(99));
         Assert.Throws<InvalidAppointmentStatusIDException>(() => dp.GetAppointmentByID(1).UpdateStatus((byte)EStatus.Any));
         var missing = dp.GetAppointmentByID(999);

@@ -407,11 +407,6 @@ namespace ValtaNix.Common.Classes
             if (_status_id != _appointment.Status_id)
             {
 
-                // The in-memory status is set before validation. So if a check below throws, this
-                // object still holds the rejected status even though the database was never
-                // updated.
-                _appointment.Status_id = _status_id;
-
                 #region Data Presence Check
                 if (Appointment_id == 0)
                 {
