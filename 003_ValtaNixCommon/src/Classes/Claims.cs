@@ -118,10 +118,9 @@ namespace ValtaNix.Common.Classes
             }
             catch (Exception)
             {
-                // If the lookup throws, the fields keep their initial values (string.Empty, or
-                // default for DateTime and byte). The getter still sets isSubscriberInfoLoaded
-                // afterwards, so the lookup is not tried again for this instance.
-                return;
+                // If the lookup throws, the exception reaches the caller and the getter does not
+                // set isSubscriberInfoLoaded, so a later read tries the lookup again.
+                throw;
             }
 
             this.Subscriber_Lastname = rec.Subscriber_lastname;
@@ -138,8 +137,8 @@ namespace ValtaNix.Common.Classes
         }
 
         /// <summary>
-        /// These start as string.Empty, so a failed subscriber load returns empty strings rather
-        /// than null.
+        /// These start as string.Empty, so they hold empty strings rather than null until a
+        /// subscriber load assigns them.
         /// </summary>
         string Subscriber_Lastname = string.Empty;
         string Subscriber_Firstname = string.Empty;
