@@ -47,7 +47,7 @@ namespace Rallato.Persist.Core
         public KeyAttribute(string column) { Column = column; }
     }
 
-    public class Connection
+    public class Connection : IDisposable
     {
         readonly string _conStr;
         readonly OdbcConnection _db;
@@ -55,6 +55,7 @@ namespace Rallato.Persist.Core
 
         public void Open() { _db.Open(); }
         public void Close() { _db.Close(); }
+        public void Dispose() { _db.Dispose(); }
         public IDbCommand CreateCommand() { return _db.CreateCommand(); }
 
         public string GenerateBaseSelectStatementStringForAdhocQuery<T>() { return "select * from " + Persistent.Table(typeof(T)); }

@@ -75,10 +75,12 @@ namespace ValtaNix.Common.Classes
                 {
                     Manager m = new Manager();
                     // Each first read opens its own connection.
-                    Connection connection = m.CreateConnection();
-                    v_DEF_Specialty newSpec = (v_DEF_Specialty)connection.GetEntity<v_DEF_Specialty>(SpecialtyID);
-                    // Trim strips any padding around the stored description before it is cached.
-                    _specialtyText = newSpec.Description.Trim();
+                    using (Connection connection = m.CreateConnection())
+                    {
+                        v_DEF_Specialty newSpec = (v_DEF_Specialty)connection.GetEntity<v_DEF_Specialty>(SpecialtyID);
+                        // Trim strips any padding around the stored description before it is cached.
+                        _specialtyText = newSpec.Description.Trim();
+                    }
                 }
                 return _specialtyText;
             }
