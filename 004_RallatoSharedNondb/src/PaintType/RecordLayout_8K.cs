@@ -35,9 +35,11 @@ namespace Rallato.Shared.Nondb.PaintType
 		/// </summary>
 		public static RecordLayout_8K FromBinaryReaderBlock(BinaryReader br)
 		{
-			// ReadBytes can return fewer bytes than asked at end of stream; the pinned buffer is
-			// then shorter than the structure being mapped onto it.
+			// ReadBytes can return fewer bytes than asked at end of stream; such a short buffer
+			// is rejected before it is mapped onto the structure.
 			byte[] buffer = br.ReadBytes(TSSize.Size);
+			if (buffer.Length < TSSize.Size)
+				throw new EndOfStreamException();
 
 			// The buffer must stay pinned while PtrToStructure reads from its address, or the GC
 			// could move it mid-copy.
@@ -70,8 +72,9 @@ namespace Rallato.Shared.Nondb.PaintType
 
 			// FileStream.Read may return fewer bytes than requested, so the loop keeps reading
 			// until the full record size is filled.
-			for (int bytesRead = 0; bytesRead < buffer.Length;
-				bytesRead += fs.Read(buffer, bytesRead, buffer.Length - bytesRead));
+			for (int bytesRead = 0, n; bytesRead < buffer.Length; bytesRead += n)
+				if ((n = fs.Read(buffer, bytesRead, buffer.Length - bytesRead)) == 0)
+					throw new EndOfStreamException();
 
 			GCHandle gch = GCHandle.Alloc(buffer, GCHandleType.Pinned);
 			RecordLayout_8K recordLayout = (RecordLayout_8K)Marshal.PtrToStructure(gch.AddrOfPinnedObject(), typeof(RecordLayout_8K));
