@@ -99,7 +99,15 @@ namespace Rallato.Shared.Nondb
         {
             if (this.m_Proxy != null)
             {
-                (m_Proxy as IChannel).Close();
+                IChannel channel = m_Proxy as IChannel;
+                try
+                {
+                    channel.Close();
+                }
+                catch
+                {
+                    channel.Abort();
+                }
             }
 
             this.m_Proxy = default(T);
