@@ -222,12 +222,12 @@ namespace Rallato.Shared.Nondb
 
 			try
 			{
-				// Opened writable, and only under HKEY_CURRENT_USER. DeleteSubKey throws if the
-				// subkey has children, and that exception is caught into strLastError.
+				// Opened writable, and only under HKEY_CURRENT_USER. DeleteSubKeyTree removes the
+				// subkey with its children; any exception is caught into strLastError.
 				using (Microsoft.Win32.RegistryKey rRegKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(PELNERO_SUBKEYPATH + strSection, true))
 				{
 					if (rRegKey != null)
-						rRegKey.DeleteSubKey(subKey);
+						rRegKey.DeleteSubKeyTree(subKey);
 				}
 			}
 			catch(Exception exc)

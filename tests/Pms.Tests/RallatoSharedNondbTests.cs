@@ -102,6 +102,9 @@ namespace Pms.Tests
             Assert.Equal("red", RegFuncs.GetAppSettingsString(_section, "Color", "none"));
             RegFuncs.DeleteRegistryObject(_section, "Color");
             Assert.Equal("green", RegFuncs.GetAppSettingsString(_section, "Color", "none"));
+            RegFuncs.WriteAppSettings(_section + @"\Old\Child", "Color", "grey");
+            RegFuncs.DeleteSubKeyTree(_section, "Old");
+            Assert.Null(Registry.CurrentUser.OpenSubKey(PelneroKey + _section + @"\Old"));
 
             RegFuncs.WriteInfValue("General", "4", "Appt");
             RegFuncs.WriteInfValue("General", "TutorMode", 1);
