@@ -77,9 +77,9 @@ namespace Rallato.Shared.Nondb
 		private const string DEFAULTDEVICEID = "DEFAULT";
 		public static string GetCurrentSigningDeviceId()
 		{
-			// The key is opened writable, so a caller without write access to the machine hive may
-			// fail here even though it only reads. A missing key or value yields "DEFAULT".
-			RegistryKey registryKey = Registry.LocalMachine.OpenSubKey(SELECTEDEVICE, true);
+			// The key is opened read-only, so a caller without write access to the machine hive can
+			// still read it. A missing key or value yields "DEFAULT".
+			RegistryKey registryKey = Registry.LocalMachine.OpenSubKey(SELECTEDEVICE, false);
 
 			if(registryKey != null)
 				return (string) registryKey.GetValue("SelectedDeviceId", DEFAULTDEVICEID);
@@ -108,7 +108,7 @@ namespace Rallato.Shared.Nondb
 		/// </summary>
 		public static string GetSigningDeviceDllPath(string DeviceID)
 		{
-			RegistryKey Key = Registry.LocalMachine.OpenSubKey(DEVICELOCATION , true);
+			RegistryKey Key = Registry.LocalMachine.OpenSubKey(DEVICELOCATION , false);
 			if (Key != null)
 			{
 				//if key for device id exists return it
@@ -131,7 +131,7 @@ namespace Rallato.Shared.Nondb
 			string[] SubKeys;
 			ArrayList BuildArray = new ArrayList();
 
-			Key = Registry.LocalMachine.OpenSubKey(DEVICELOCATION , true);
+			Key = Registry.LocalMachine.OpenSubKey(DEVICELOCATION , false);
 			if (Key != null)
 			{
 				SubKeys = Key.GetSubKeyNames();
