@@ -22,7 +22,8 @@ namespace ValtaNix.Common.Classes
         }
         public Provider(String provID)
         {
-            _provider = new Manager().CreateConnection().GetEntity<v_Provider>(provID);
+            using (Connection connection = new Manager().CreateConnection())
+                _provider = connection.GetEntity<v_Provider>(provID);
         }
 
        /// <summary>
