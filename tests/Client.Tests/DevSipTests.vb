@@ -268,7 +268,7 @@ Public Class DevSipTests
         Assert.Equal(2, m_Sip.GetProperty("AUDIODEVICES").Count)
     End Sub
 
-    ' ---- Dial-plan data, call history, personal contacts and the screens (issue 9) ----
+    ' ---- Dial-plan data, call history, personal contacts and the screens ----
 
     <Fact>
     Public Sub LocatesNumbersAndAppliesTheDialPlan()
