@@ -270,7 +270,7 @@ ehError:
                         Dim xEvent As New dbPacket("Event")
                         xEvent.Value("Number") = DigitsOnly(Packet.Value("Number"), True)
                         Contacts.PostEvent(Contacts.EventType.MakeCall, xEvent)
-                        xEvent.Value("Event") = 5 & ""
+                        xEvent.Value("Event") = CInt(Contacts.EventType.MakeCall) & ""
                         wsEvent(xEvent)
                 End Select
         End Select
