@@ -223,10 +223,7 @@ L0:
 
         Dim memoryStream As New MemoryStream()
         xImage.Save(memoryStream, System.Drawing.Imaging.ImageFormat.Png)
-        Dim byteImage As Byte() = memoryStream.ToArray()
-
-        Dim base64String As String = Convert.ToBase64String(byteImage)
-        Return base64String
+        Return Convert.ToBase64String(memoryStream.ToArray())
         Exit Function
 L0:
         Common.DealError(Err.Description & "  @  Integrator.Contacts.GetPicture")

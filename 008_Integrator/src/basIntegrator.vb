@@ -438,7 +438,7 @@ ehError:
     End Sub
     Function ProcessHttpRequest2(sReq As String, Request As System.Net.HttpListenerRequest, Response As System.Net.HttpListenerResponse) As Byte()
 
-        Dim httpReq As HttpWebRequest = System.Net.WebRequest.Create(GetSetting("Integrator\CrmUrl", "https://crmhost.example") & Request.Url.PathAndQuery.ToString)
+        Dim httpReq As HttpWebRequest = System.Net.WebRequest.Create(GetSetting("Integrator\CrmUrl", "https://crmhost.example") & Request.Url.PathAndQuery)
         Dim httpRes As HttpWebResponse = Nothing
         Dim rStream As System.IO.Stream = Nothing
 

@@ -31,10 +31,7 @@ Start:
     Dim config As UCClient.dbPacket = UCClient.UCDatabase.StringToPacket(sPacket)
     Dim x As New clsInteract(hWnd, config)
 
-    Dim sResult As String
-    sResult = x.Activate(config)
-
-    Return sResult
+    Return x.Activate(config)
 
   End Function
 
@@ -54,7 +51,7 @@ Start:
     Dim packet As UCClient.dbPacket = x.Interrogate()
     If packet Is Nothing Then Return ""
 
-    Return packet.OuterXml.ToString
+    Return packet.OuterXml
 
   End Function
 
@@ -446,8 +443,7 @@ Start:
     Dim lProcessId As Integer
     Dim varStr As String = DialText(sender)
 
-    Dim strText As String = "Phone Splash Screen"
-    lHandle = FindWindow(Nothing, strText)
+    lHandle = FindWindow(Nothing, "Phone Splash Screen")
 
     ' Nothing is sent when the softphone window or its process id cannot be found.
     If lHandle = 0 Then Exit Sub
