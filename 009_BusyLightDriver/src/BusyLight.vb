@@ -72,12 +72,12 @@ errl:
             Exit Sub
         End If
 
-        Dim myPeon As Byte() = Nothing
-        Array.Resize(myPeon, MyHid.Capabilities.OutputReportByteLength)
+        Dim outputReport As Byte() = Nothing
+        Array.Resize(outputReport, MyHid.Capabilities.OutputReportByteLength)
         'SetCurrentTime would put current LED status into permanent storage of device
-        myPeon(1) = Convert.ToByte(&H8F) 'ReadCurrentLEDState , use to query color currently displayed
+        outputReport(1) = Convert.ToByte(&H8F) 'ReadCurrentLEDState , use to query color currently displayed
 
-        Call WriteToBusyLight(myPeon)
+        Call WriteToBusyLight(outputReport)
 
         Exit Sub
 errl:
@@ -147,81 +147,81 @@ errl:
 
         StopPulse()    'stop any running pulsing routine
 
-        Dim myPeon As Byte() = Nothing
+        Dim outputReport As Byte() = Nothing
         ' Each step takes 8 bytes, and step n (zero-based) starts at byte 1 + 8n. The byte after
         ' each step's 0x80 is the first byte of the following step, and it holds that step's
         ' zero-based index plus one.
-        Array.Resize(myPeon, MyHid.Capabilities.OutputReportByteLength)
+        Array.Resize(outputReport, MyHid.Capabilities.OutputReportByteLength)
 
         'step one Color 1 2 seconds
-        myPeon(1) = Convert.ToByte(&H1)
-        myPeon(3) = Convert.ToByte(Color1.R)
-        myPeon(4) = Convert.ToByte(Color1.G)
-        myPeon(5) = Convert.ToByte(Color1.B)
-        myPeon(6) = Convert.ToByte(&H1)
-        myPeon(8) = Convert.ToByte(&H80) 'play sound
-        myPeon(9) = Convert.ToByte(&H2) 'next step
+        outputReport(1) = Convert.ToByte(&H1)
+        outputReport(3) = Convert.ToByte(Color1.R)
+        outputReport(4) = Convert.ToByte(Color1.G)
+        outputReport(5) = Convert.ToByte(Color1.B)
+        outputReport(6) = Convert.ToByte(&H1)
+        outputReport(8) = Convert.ToByte(&H80) 'play sound
+        outputReport(9) = Convert.ToByte(&H2) 'next step
 
         'step two Color 2 for 2 seconds
         If Color2 <> Nothing Then
-            myPeon(11) = Convert.ToByte(Color2.R)
-            myPeon(12) = Convert.ToByte(Color2.G)
-            myPeon(13) = Convert.ToByte(Color2.B)
+            outputReport(11) = Convert.ToByte(Color2.R)
+            outputReport(12) = Convert.ToByte(Color2.G)
+            outputReport(13) = Convert.ToByte(Color2.B)
         End If
-        myPeon(14) = Convert.ToByte(&H1)
-        myPeon(16) = Convert.ToByte(&H80)
-        myPeon(17) = Convert.ToByte(&H3)
+        outputReport(14) = Convert.ToByte(&H1)
+        outputReport(16) = Convert.ToByte(&H80)
+        outputReport(17) = Convert.ToByte(&H3)
 
         'step three Color 3 2 seconds
         If Color3 <> Nothing Then
-            myPeon(19) = Convert.ToByte(Color3.R)
-            myPeon(20) = Convert.ToByte(Color3.G)
-            myPeon(21) = Convert.ToByte(Color3.B)
+            outputReport(19) = Convert.ToByte(Color3.R)
+            outputReport(20) = Convert.ToByte(Color3.G)
+            outputReport(21) = Convert.ToByte(Color3.B)
         End If
-        myPeon(22) = Convert.ToByte(&H1)
-        myPeon(24) = Convert.ToByte(&H80)
-        myPeon(25) = Convert.ToByte(&H4)
+        outputReport(22) = Convert.ToByte(&H1)
+        outputReport(24) = Convert.ToByte(&H80)
+        outputReport(25) = Convert.ToByte(&H4)
 
         'step 4 Color 4 2 seconds
         If Color4 <> Nothing Then
-            myPeon(27) = Convert.ToByte(Color4.R)
-            myPeon(28) = Convert.ToByte(Color4.G)
-            myPeon(29) = Convert.ToByte(Color4.B)
+            outputReport(27) = Convert.ToByte(Color4.R)
+            outputReport(28) = Convert.ToByte(Color4.G)
+            outputReport(29) = Convert.ToByte(Color4.B)
         End If
-        myPeon(30) = Convert.ToByte(&H1)
-        myPeon(32) = Convert.ToByte(&H80)
-        myPeon(33) = Convert.ToByte(&H5)
+        outputReport(30) = Convert.ToByte(&H1)
+        outputReport(32) = Convert.ToByte(&H80)
+        outputReport(33) = Convert.ToByte(&H5)
 
         'step 5 Color 5 2 seconds
         If Color5 <> Nothing Then
-            myPeon(35) = Convert.ToByte(Color5.R)
-            myPeon(36) = Convert.ToByte(Color5.G)
-            myPeon(37) = Convert.ToByte(Color5.B)
+            outputReport(35) = Convert.ToByte(Color5.R)
+            outputReport(36) = Convert.ToByte(Color5.G)
+            outputReport(37) = Convert.ToByte(Color5.B)
         End If
-        myPeon(38) = Convert.ToByte(&H1)
-        myPeon(40) = Convert.ToByte(&H80)
-        myPeon(41) = Convert.ToByte(&H6)
+        outputReport(38) = Convert.ToByte(&H1)
+        outputReport(40) = Convert.ToByte(&H80)
+        outputReport(41) = Convert.ToByte(&H6)
 
         'step 6 Color 6
         If Color6 <> Nothing Then
-            myPeon(43) = Convert.ToByte(Color6.R)
-            myPeon(44) = Convert.ToByte(Color6.G)
-            myPeon(45) = Convert.ToByte(Color6.B)
+            outputReport(43) = Convert.ToByte(Color6.R)
+            outputReport(44) = Convert.ToByte(Color6.G)
+            outputReport(45) = Convert.ToByte(Color6.B)
         End If
-        myPeon(46) = Convert.ToByte(&H1)
-        myPeon(48) = Convert.ToByte(&H80)
-        myPeon(49) = Convert.ToByte(&H7)
+        outputReport(46) = Convert.ToByte(&H1)
+        outputReport(48) = Convert.ToByte(&H80)
+        outputReport(49) = Convert.ToByte(&H7)
 
         'step 7 Color 7 2 seconds
         If Color7 <> Nothing Then
-            myPeon(51) = Convert.ToByte(Color7.R)
-            myPeon(52) = Convert.ToByte(Color7.G)
-            myPeon(53) = Convert.ToByte(Color7.B)
+            outputReport(51) = Convert.ToByte(Color7.R)
+            outputReport(52) = Convert.ToByte(Color7.G)
+            outputReport(53) = Convert.ToByte(Color7.B)
         End If
-        myPeon(54) = Convert.ToByte(&H1)
-        myPeon(56) = Convert.ToByte(&H80)
+        outputReport(54) = Convert.ToByte(&H1)
+        outputReport(56) = Convert.ToByte(&H80)
 
-        Call WriteToBusyLight(myPeon)
+        Call WriteToBusyLight(outputReport)
 
         Exit Sub
 errl:
@@ -234,64 +234,64 @@ errl:
 
         StopPulse()    'stop any running pulsing routine
 
-        Dim myPeon As Byte() = Nothing
-        Array.Resize(myPeon, MyHid.Capabilities.OutputReportByteLength)
+        Dim outputReport As Byte() = Nothing
+        Array.Resize(outputReport, MyHid.Capabilities.OutputReportByteLength)
 
         ' Same 8-byte step layout as Pulse1. Each added step rewrites the first byte of the step
         ' before it from 0x10 to 0x10 plus its own zero-based index. The last step written keeps
         ' 0x10, for example 0x11 at byte 1 and 0x10 at byte 9 for two colors.
-        myPeon(1) = Convert.ToByte(&H10)
-        myPeon(2) = Convert.ToByte(&H1)
-        myPeon(3) = Convert.ToByte(Color1.R)
-        myPeon(4) = Convert.ToByte(Color1.G)
-        myPeon(5) = Convert.ToByte(Color1.B)
-        myPeon(6) = Convert.ToByte(&H2)
-        myPeon(7) = Convert.ToByte(&H0)
-        myPeon(8) = Convert.ToByte(&H80)
+        outputReport(1) = Convert.ToByte(&H10)
+        outputReport(2) = Convert.ToByte(&H1)
+        outputReport(3) = Convert.ToByte(Color1.R)
+        outputReport(4) = Convert.ToByte(Color1.G)
+        outputReport(5) = Convert.ToByte(Color1.B)
+        outputReport(6) = Convert.ToByte(&H2)
+        outputReport(7) = Convert.ToByte(&H0)
+        outputReport(8) = Convert.ToByte(&H80)
         ' The sequence ends at the first color left as Nothing, and any colors after it are
         ' ignored. Only Color1 to Color4 are ever written.
         If Color2 <> Nothing Then
-            myPeon(1) = Convert.ToByte(&H11)
-            myPeon(9) = Convert.ToByte(&H10)
-            myPeon(10) = Convert.ToByte(&H1)
-            myPeon(11) = Convert.ToByte(Color2.R)
-            myPeon(12) = Convert.ToByte(Color2.G)
-            myPeon(13) = Convert.ToByte(Color2.B)
-            myPeon(14) = Convert.ToByte(&H2)
-            myPeon(15) = Convert.ToByte(&H0)
-            myPeon(16) = Convert.ToByte(&H80)
+            outputReport(1) = Convert.ToByte(&H11)
+            outputReport(9) = Convert.ToByte(&H10)
+            outputReport(10) = Convert.ToByte(&H1)
+            outputReport(11) = Convert.ToByte(Color2.R)
+            outputReport(12) = Convert.ToByte(Color2.G)
+            outputReport(13) = Convert.ToByte(Color2.B)
+            outputReport(14) = Convert.ToByte(&H2)
+            outputReport(15) = Convert.ToByte(&H0)
+            outputReport(16) = Convert.ToByte(&H80)
         Else
             GoTo Done
         End If
         If Color3 <> Nothing Then
-            myPeon(9) = Convert.ToByte(&H12)
-            myPeon(17) = Convert.ToByte(&H10)
-            myPeon(18) = Convert.ToByte(&H1)
-            myPeon(19) = Convert.ToByte(Color3.R)
-            myPeon(20) = Convert.ToByte(Color3.G)
-            myPeon(21) = Convert.ToByte(Color3.B)
-            myPeon(22) = Convert.ToByte(&H2)
-            myPeon(23) = Convert.ToByte(&H0)
-            myPeon(24) = Convert.ToByte(&H80)
+            outputReport(9) = Convert.ToByte(&H12)
+            outputReport(17) = Convert.ToByte(&H10)
+            outputReport(18) = Convert.ToByte(&H1)
+            outputReport(19) = Convert.ToByte(Color3.R)
+            outputReport(20) = Convert.ToByte(Color3.G)
+            outputReport(21) = Convert.ToByte(Color3.B)
+            outputReport(22) = Convert.ToByte(&H2)
+            outputReport(23) = Convert.ToByte(&H0)
+            outputReport(24) = Convert.ToByte(&H80)
         Else
             GoTo Done
         End If
         If Color4 <> Nothing Then
-            myPeon(17) = Convert.ToByte(&H13)
-            myPeon(25) = Convert.ToByte(&H10)
-            myPeon(26) = Convert.ToByte(&H1)
-            myPeon(27) = Convert.ToByte(Color4.R)
-            myPeon(28) = Convert.ToByte(Color4.G)
-            myPeon(29) = Convert.ToByte(Color4.B)
-            myPeon(30) = Convert.ToByte(&H2)
-            myPeon(31) = Convert.ToByte(&H0)
-            myPeon(32) = Convert.ToByte(&H80)
+            outputReport(17) = Convert.ToByte(&H13)
+            outputReport(25) = Convert.ToByte(&H10)
+            outputReport(26) = Convert.ToByte(&H1)
+            outputReport(27) = Convert.ToByte(Color4.R)
+            outputReport(28) = Convert.ToByte(Color4.G)
+            outputReport(29) = Convert.ToByte(Color4.B)
+            outputReport(30) = Convert.ToByte(&H2)
+            outputReport(31) = Convert.ToByte(&H0)
+            outputReport(32) = Convert.ToByte(&H80)
         Else
             GoTo Done
         End If
         'Write to the Device
 Done:
-        Call WriteToBusyLight(myPeon)
+        Call WriteToBusyLight(outputReport)
 
         Exit Sub
 errl:
@@ -329,21 +329,21 @@ errl:
         On Error GoTo errl
 
 
-        Dim myPeon As Byte() = Nothing
+        Dim outputReport As Byte() = Nothing
         ' The report size comes from the capabilities read in Connect. Before a successful
         ' Connect, indexing into this array fails and the error goes to DealError.
-        Array.Resize(myPeon, MyHid.Capabilities.OutputReportByteLength)
+        Array.Resize(outputReport, MyHid.Capabilities.OutputReportByteLength)
 
-        myPeon(1) = Convert.ToByte(&H10)
-        myPeon(2) = Convert.ToByte(&H1)
-        myPeon(3) = Convert.ToByte(myColor.R)
-        myPeon(4) = Convert.ToByte(myColor.G)
-        myPeon(5) = Convert.ToByte(myColor.B)
-        myPeon(6) = Convert.ToByte(&H1)
-        myPeon(7) = Convert.ToByte(0)
-        myPeon(8) = Convert.ToByte(&H80)
+        outputReport(1) = Convert.ToByte(&H10)
+        outputReport(2) = Convert.ToByte(&H1)
+        outputReport(3) = Convert.ToByte(myColor.R)
+        outputReport(4) = Convert.ToByte(myColor.G)
+        outputReport(5) = Convert.ToByte(myColor.B)
+        outputReport(6) = Convert.ToByte(&H1)
+        outputReport(7) = Convert.ToByte(0)
+        outputReport(8) = Convert.ToByte(&H80)
 
-        Call WriteToBusyLight(myPeon)
+        Call WriteToBusyLight(outputReport)
         Exit Sub
 errl:
         Call DealError(Err.Description & "  @  BusyLightDriver.SendColor")
