@@ -338,17 +338,17 @@ succeeded:
 
         ' Corners are tested before edges, and the top strip before the caption, so overlapping
         ' areas resolve to the resize hit.
-        Dim rcCaption1 As Rectangle = RectangleToScreen(New Rectangle(0, 0, dwmMargins.Left, dwmMargins.Left))
-        If rcCaption1.Contains(p) Then Return New IntPtr(HTTOPLEFT)
+        Dim rcTopLeft As Rectangle = RectangleToScreen(New Rectangle(0, 0, dwmMargins.Left, dwmMargins.Left))
+        If rcTopLeft.Contains(p) Then Return New IntPtr(HTTOPLEFT)
 
-        Dim rcCaption2 As Rectangle = RectangleToScreen(New Rectangle(Me.Width - dwmMargins.Right, 0, dwmMargins.Right, dwmMargins.Right))
-        If rcCaption2.Contains(p) Then Return New IntPtr(HTTOPRIGHT)
+        Dim rcTopRight As Rectangle = RectangleToScreen(New Rectangle(Me.Width - dwmMargins.Right, 0, dwmMargins.Right, dwmMargins.Right))
+        If rcTopRight.Contains(p) Then Return New IntPtr(HTTOPRIGHT)
 
-        Dim rcBottom1 As Rectangle = RectangleToScreen(New Rectangle(0, Me.Height - dwmMargins.Bottom, dwmMargins.Left, dwmMargins.Bottom))
-        If rcBottom1.Contains(p) Then Return New IntPtr(HTBOTTOMLEFT)
+        Dim rcBottomLeft As Rectangle = RectangleToScreen(New Rectangle(0, Me.Height - dwmMargins.Bottom, dwmMargins.Left, dwmMargins.Bottom))
+        If rcBottomLeft.Contains(p) Then Return New IntPtr(HTBOTTOMLEFT)
 
-        Dim rcBottom2 As Rectangle = RectangleToScreen(New Rectangle(Me.Width - dwmMargins.Right, Me.Height - dwmMargins.Bottom, dwmMargins.Right, dwmMargins.Bottom))
-        If rcBottom2.Contains(p) Then Return New IntPtr(HTBOTTOMRIGHT)
+        Dim rcBottomRight As Rectangle = RectangleToScreen(New Rectangle(Me.Width - dwmMargins.Right, Me.Height - dwmMargins.Bottom, dwmMargins.Right, dwmMargins.Bottom))
+        If rcBottomRight.Contains(p) Then Return New IntPtr(HTBOTTOMRIGHT)
 
         ' The top resize strip uses the side thickness as its height. For example, Left 8 and Top
         ' 31 give a strip of rows 0 to 7 and a caption of rows 8 to 30.
