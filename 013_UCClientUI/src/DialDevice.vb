@@ -24,7 +24,7 @@ L1:
 
 
         Items.Clear()
-        Dim bExpectedDevices As Integer
+        Dim iDevices As Integer
         For Each C As UCClient.Interfaces.IDeviceTelephony In New UCClient.AccountManagement("IDeviceTelephony")
             Dim vItem As New UCClient.dbPacket("Device")
             vItem.Value("Id") = C.Id
@@ -41,12 +41,12 @@ L1:
             ' The combo shows each item by its "Name" value.
             vItem.ToStringName = "Name"
             Items.Add(vItem)
-            bExpectedDevices += 1
+            iDevices += 1
         Next
         SetComboId(Me, sId)
 
         ' With fewer than two devices there is nothing to choose, so the combo stays hidden.
-        Me.Visible = bExpectedDevices >= 2
+        Me.Visible = iDevices >= 2
     End Sub
 #End Region
 

@@ -226,7 +226,7 @@ L1:
         VolumeBall.Capture = True
     End Sub
 
-    Dim bInTick As Boolean
+    Dim bInMove As Boolean
 
     Private Sub VolumeBall_MouseMove(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles VolumeBall.MouseMove
         On Error GoTo L0
@@ -238,15 +238,15 @@ L1:
         If Not m_Dragging Then Exit Sub
         ' Ignores a move that arrives while the previous one is still redrawing or raising
         ' VolumeChanged.
-        If bInTick Then Exit Sub
+        If bInMove Then Exit Sub
 
-        bInTick = True
+        bInMove = True
         Timer5.Enabled = False
         Timer5.Enabled = True
         m_Value = Cursor.Position.X - m_LastX
         m_Value = Math.Max(Math.Min(m_Value, Range), 0)
         RedrawLeft()
-        bInTick = False
+        bInMove = False
     End Sub
 
     Private Sub VolumeBall_MouseUp(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles VolumeBall.MouseUp
