@@ -612,7 +612,7 @@ eh:     DealError(Err.Description & "  @  RouteResponseToDevice") : Resume Next
 
             If Len(Request.QueryString("Text")) = 0 Then
                 ' search whole world
-                Dim snipIds As Integer
+                Dim iMatches As Integer
                 Dim xFilter As dbFilter
                 Dim xResult As dbResult
 
@@ -626,7 +626,7 @@ eh:     DealError(Err.Description & "  @  RouteResponseToDevice") : Resume Next
                         xResult = xContact.Search("Contact", xFilter)
                     End If
 
-                    snipIds = 0
+                    iMatches = 0
 
                     If xResult.Success Then
 
@@ -646,7 +646,7 @@ eh:     DealError(Err.Description & "  @  RouteResponseToDevice") : Resume Next
                             xMsgFilter.Value("Type") = "TEXT"
                             xMsgFilter.Value("From") = xPacket.Value("Email")
 
-                            snipIds = 0
+                            iMatches = 0
 
                             xResult = ClientApp.gDevice.GetMessages(xMsgFilter, 25)
 
@@ -666,13 +666,13 @@ eh:     DealError(Err.Description & "  @  RouteResponseToDevice") : Resume Next
                                                     "</div>"
 
                                     szResult += "</div>"
-                                    snipIds += 1
+                                    iMatches += 1
 
                                 Next
 
                             End If
 
-                            If snipIds = 0 Then
+                            If iMatches = 0 Then
                                 szResult += "<div class='no-matches'>" + "No matches found" + "</div>"
                             End If
 
@@ -686,7 +686,7 @@ eh:     DealError(Err.Description & "  @  RouteResponseToDevice") : Resume Next
 
             Else
 
-                Dim snipIds As Integer
+                Dim iMatches As Integer
                 Dim xFilter As dbFilter
                 Dim xResult As dbResult
 
@@ -709,7 +709,7 @@ eh:     DealError(Err.Description & "  @  RouteResponseToDevice") : Resume Next
                         xResult = xContact.Search("Contact", xFilter)
                     End If
 
-                    snipIds = 0
+                    iMatches = 0
 
                     If xResult.Success Then
 
@@ -728,7 +728,7 @@ eh:     DealError(Err.Description & "  @  RouteResponseToDevice") : Resume Next
                                                 "</div>"
 
                                 szResult += "</div>"
-                                snipIds += 1
+                                iMatches += 1
                             Next
 
                         Next
@@ -736,7 +736,7 @@ eh:     DealError(Err.Description & "  @  RouteResponseToDevice") : Resume Next
 
                     End If
 
-                    If snipIds = 0 Then
+                    If iMatches = 0 Then
                         szResult += "<div class='no-matches'>" + "No matches found" + "</div>"
                     End If
 
