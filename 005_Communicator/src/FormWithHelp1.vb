@@ -256,8 +256,7 @@ succeeded:
 
         If ShowIcon Then e.Graphics.DrawIcon(Icon, New Rectangle(10, 8, 16, 16))
 
-        Dim sizefOri = e.Graphics.MeasureString(Me.Text, fntCaption, 1000)
-        iWidth = sizefOri.Width
+        iWidth = e.Graphics.MeasureString(Me.Text, fntCaption, 1000).Width
 
         e.Graphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.AntiAliasGridFit
         ' Centred on the window width. For example, Width 400 and text 120 wide give x = 140.
