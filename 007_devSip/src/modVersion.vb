@@ -7,7 +7,6 @@ Public Module modVersion
     ' When adding a new function, raise MINOR (middle number)
     '
     Public Function GetVersion() As String
-        ' The literal "2.5" is used here, not Major. Result: "2.5.37.16302".
-        Return "2.5" + "." + CStr(Minor) + "." + CStr(Revision)
+        Return Major + "." + CStr(Minor) + "." + CStr(Revision)
     End Function
 End Module
