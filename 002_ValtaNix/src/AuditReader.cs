@@ -81,7 +81,7 @@ namespace ValtaNix
                         }
                         while (*numPtr != 0);
                     }
-                    if (((long)(numPtr - provlist)) > 0)
+                    if ((numPtr - provlist) > 0)
                     {
                         // Offset 0x1d is the user field that ConvertEntry also reads; the
                         // comparison ignores case.
