@@ -21,14 +21,14 @@ namespace ValtaNix
             List<AuditRec> entries = new List<AuditRec>();
             AuditReader reader = new AuditReader();
             AUDIT_REC* pAuditRec = null;
-            IntPtr provlist = Marshal.StringToHGlobalAnsi(userId);
+            IntPtr userIdAnsi = Marshal.StringToHGlobalAnsi(userId);
             try
             {
                 if (ReadFirstAuditEntry(sdate, &pAuditRec))
                 {
                     do
                     {
-                        if (MeetsFilter(sdate, edate, (sbyte*)provlist, type, pAuditRec))
+                        if (MeetsFilter(sdate, edate, (sbyte*)userIdAnsi, type, pAuditRec))
                         {
                             entries.Add(reader.ConvertEntry(pAuditRec));
                         }
@@ -38,7 +38,7 @@ namespace ValtaNix
             }
             finally
             {
-                Marshal.FreeHGlobal(provlist);
+                Marshal.FreeHGlobal(userIdAnsi);
             }
             return entries.ToArray();
         }
@@ -62,30 +62,30 @@ namespace ValtaNix
 
         /// <summary>
         /// An entry passes when its date lies in [sdate, edate] inclusive, its user matches
-        /// provlist and its type matches; type -1 accepts every type.
+        /// userIdAnsi and its type matches; type -1 accepts every type.
         /// </summary>
-        private static unsafe bool MeetsFilter(int sdate, int edate, sbyte* provlist, int type, AUDIT_REC* pAuditRec)
+        private static unsafe bool MeetsFilter(int sdate, int edate, sbyte* userIdAnsi, int type, AUDIT_REC* pAuditRec)
         {
             if ((pAuditRec->DateStamp >= sdate) && (pAuditRec->DateStamp <= edate))
             {
-                sbyte* numPtr;
-                // A null or empty provlist skips the user check, so every user passes.
-                if (provlist != null)
+                sbyte* userIdEnd;
+                // A null or empty userIdAnsi skips the user check, so every user passes.
+                if (userIdAnsi != null)
                 {
-                    numPtr = provlist;
-                    if (*provlist != 0)
+                    userIdEnd = userIdAnsi;
+                    if (*userIdAnsi != 0)
                     {
                         do
                         {
-                            numPtr++;
+                            userIdEnd++;
                         }
-                        while (*numPtr != 0);
+                        while (*userIdEnd != 0);
                     }
-                    if ((numPtr - provlist) > 0)
+                    if ((userIdEnd - userIdAnsi) > 0)
                     {
                         // Offset 0x1d is the user field that ConvertEntry also reads; the
                         // comparison ignores case.
-                        if (Module1.strcmpi((sbyte*)pAuditRec + 0x1d, provlist) != 0)
+                        if (Module1.strcmpi((sbyte*)pAuditRec + 0x1d, userIdAnsi) != 0)
                         {
                             return false;
                         }
