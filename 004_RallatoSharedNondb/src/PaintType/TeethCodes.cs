@@ -164,63 +164,63 @@ namespace Rallato.Shared.Nondb.PaintType
 		{
 			data =new Hashtable();
 			
-			data.Add((ERallatoToothNumber)     1,(int) 1);
-			data.Add((ERallatoToothNumber)     2,(int) 2);
-			data.Add((ERallatoToothNumber)     3,(int) 3);
-			data.Add((ERallatoToothNumber)     4,(int) 4);
-			data.Add((ERallatoToothNumber)     5,(int) 5);
-			data.Add((ERallatoToothNumber)     6,(int) 6);
-			data.Add((ERallatoToothNumber)     7,(int) 7);
-			data.Add((ERallatoToothNumber)     8,(int) 8);
-			data.Add((ERallatoToothNumber)     9,(int) 9);
-			data.Add((ERallatoToothNumber)    10,(int) 10);
+			data.Add((ERallatoToothNumber)     1, 1);
+			data.Add((ERallatoToothNumber)     2, 2);
+			data.Add((ERallatoToothNumber)     3, 3);
+			data.Add((ERallatoToothNumber)     4, 4);
+			data.Add((ERallatoToothNumber)     5, 5);
+			data.Add((ERallatoToothNumber)     6, 6);
+			data.Add((ERallatoToothNumber)     7, 7);
+			data.Add((ERallatoToothNumber)     8, 8);
+			data.Add((ERallatoToothNumber)     9, 9);
+			data.Add((ERallatoToothNumber)    10, 10);
 			
-			data.Add((ERallatoToothNumber)    11,(int) 11);
-			data.Add((ERallatoToothNumber)    12,(int) 12);
-			data.Add((ERallatoToothNumber)    13,(int) 13);
-			data.Add((ERallatoToothNumber)    14,(int) 14);
-			data.Add((ERallatoToothNumber)    15,(int) 15);
-			data.Add((ERallatoToothNumber)    16,(int) 16);
-			data.Add((ERallatoToothNumber)    17,(int) 17);
-			data.Add((ERallatoToothNumber)    18,(int) 18);
-			data.Add((ERallatoToothNumber)    19,(int) 19);
-			data.Add((ERallatoToothNumber)    20,(int) 20);
+			data.Add((ERallatoToothNumber)    11, 11);
+			data.Add((ERallatoToothNumber)    12, 12);
+			data.Add((ERallatoToothNumber)    13, 13);
+			data.Add((ERallatoToothNumber)    14, 14);
+			data.Add((ERallatoToothNumber)    15, 15);
+			data.Add((ERallatoToothNumber)    16, 16);
+			data.Add((ERallatoToothNumber)    17, 17);
+			data.Add((ERallatoToothNumber)    18, 18);
+			data.Add((ERallatoToothNumber)    19, 19);
+			data.Add((ERallatoToothNumber)    20, 20);
 			
-			data.Add((ERallatoToothNumber)    21,(int) 21);
-			data.Add((ERallatoToothNumber)    22,(int) 22);
-			data.Add((ERallatoToothNumber)    23,(int) 23);
-			data.Add((ERallatoToothNumber)    24,(int) 24);
-			data.Add((ERallatoToothNumber)    25,(int) 25);
-			data.Add((ERallatoToothNumber)    26,(int) 26);
-			data.Add((ERallatoToothNumber)    27,(int) 27);
-			data.Add((ERallatoToothNumber)    28,(int) 28);
-			data.Add((ERallatoToothNumber)    29,(int) 29);
-			data.Add((ERallatoToothNumber)    30,(int) 30);
+			data.Add((ERallatoToothNumber)    21, 21);
+			data.Add((ERallatoToothNumber)    22, 22);
+			data.Add((ERallatoToothNumber)    23, 23);
+			data.Add((ERallatoToothNumber)    24, 24);
+			data.Add((ERallatoToothNumber)    25, 25);
+			data.Add((ERallatoToothNumber)    26, 26);
+			data.Add((ERallatoToothNumber)    27, 27);
+			data.Add((ERallatoToothNumber)    28, 28);
+			data.Add((ERallatoToothNumber)    29, 29);
+			data.Add((ERallatoToothNumber)    30, 30);
 			
-			data.Add((ERallatoToothNumber)    31,(int) 31);
-			data.Add((ERallatoToothNumber)    32,(int) 32);
-			data.Add((ERallatoToothNumber)    33,(int) 33);
-			data.Add((ERallatoToothNumber)    34,(int) 34);
-			data.Add((ERallatoToothNumber)    35,(int) 35);
-			data.Add((ERallatoToothNumber)    36,(int) 36);
-			data.Add((ERallatoToothNumber)    37,(int) 37);
-			data.Add((ERallatoToothNumber)    38,(int) 38);
-			data.Add((ERallatoToothNumber)    39,(int) 39);
-			data.Add((ERallatoToothNumber)    40,(int) 40);
+			data.Add((ERallatoToothNumber)    31, 31);
+			data.Add((ERallatoToothNumber)    32, 32);
+			data.Add((ERallatoToothNumber)    33, 33);
+			data.Add((ERallatoToothNumber)    34, 34);
+			data.Add((ERallatoToothNumber)    35, 35);
+			data.Add((ERallatoToothNumber)    36, 36);
+			data.Add((ERallatoToothNumber)    37, 37);
+			data.Add((ERallatoToothNumber)    38, 38);
+			data.Add((ERallatoToothNumber)    39, 39);
+			data.Add((ERallatoToothNumber)    40, 40);
 			
-			data.Add((ERallatoToothNumber)    41,(int) 41);
-			data.Add((ERallatoToothNumber)    42,(int) 42);
-			data.Add((ERallatoToothNumber)    43,(int) 43);
-			data.Add((ERallatoToothNumber)    44,(int) 44);
-			data.Add((ERallatoToothNumber)    45,(int) 45);
-			data.Add((ERallatoToothNumber)    46,(int) 46);
-			data.Add((ERallatoToothNumber)    47,(int) 47);
-			data.Add((ERallatoToothNumber)    48,(int) 48);
-			data.Add((ERallatoToothNumber)    49,(int) 49);
-			data.Add((ERallatoToothNumber)    50,(int) 50);
+			data.Add((ERallatoToothNumber)    41, 41);
+			data.Add((ERallatoToothNumber)    42, 42);
+			data.Add((ERallatoToothNumber)    43, 43);
+			data.Add((ERallatoToothNumber)    44, 44);
+			data.Add((ERallatoToothNumber)    45, 45);
+			data.Add((ERallatoToothNumber)    46, 46);
+			data.Add((ERallatoToothNumber)    47, 47);
+			data.Add((ERallatoToothNumber)    48, 48);
+			data.Add((ERallatoToothNumber)    49, 49);
+			data.Add((ERallatoToothNumber)    50, 50);
 			
-			data.Add((ERallatoToothNumber)    51,(int) 51);
-			data.Add((ERallatoToothNumber)    52,(int) 52);
+			data.Add((ERallatoToothNumber)    51, 51);
+			data.Add((ERallatoToothNumber)    52, 52);
 			
 			
 			// FileMode.Create truncates an existing file, so the table written here fully replaces
