@@ -51,7 +51,7 @@ namespace ValtaNix
         {
             OdbcConnection DCon = new OdbcConnection();
             DCon.ConnectionString = connectionString;
-            bool log = false;
+            bool isValid = false;
             try
             {
                 if (Module1.RALLATO_InitializeDB() != 0)
@@ -62,7 +62,7 @@ namespace ValtaNix
                     // An empty result still counts as success, since the return value of Read is
                     // ignored.
                     DReader.Read();
-                    log = true;
+                    isValid = true;
                     DReader.Close();
                 }
             }
@@ -73,7 +73,7 @@ namespace ValtaNix
             // Runs on the success path and after an ODBC error, so a caught failure still closes
             // the connection.
             DCon.Close();
-            return log;
+            return isValid;
         }
     }
 }
