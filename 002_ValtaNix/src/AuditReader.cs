@@ -49,7 +49,7 @@ namespace ValtaNix
         /// </summary>
         private static unsafe bool ReadFirstAuditEntry(int datestart, AUDIT_REC** pAuditRec)
         {
-            return (Module1.RALLATO_GetFirstAuditVRec(pAuditRec, datestart) != 0);
+            return (NativeMethods.RALLATO_GetFirstAuditVRec(pAuditRec, datestart) != 0);
         }
 
         /// <summary>
@@ -57,7 +57,7 @@ namespace ValtaNix
         /// </summary>
         private static unsafe bool ReadNextAudit(AUDIT_REC** pAuditRec)
         {
-            return (Module1.RALLATO_GetNextAuditVRec(pAuditRec) != 0);
+            return (NativeMethods.RALLATO_GetNextAuditVRec(pAuditRec) != 0);
         }
 
         /// <summary>
@@ -85,7 +85,7 @@ namespace ValtaNix
                     {
                         // Offset 0x1d is the user field that ConvertEntry also reads; the
                         // comparison ignores case.
-                        if (Module1.strcmpi((sbyte*)pAuditRec + 0x1d, userIdAnsi) != 0)
+                        if (NativeMethods.strcmpi((sbyte*)pAuditRec + 0x1d, userIdAnsi) != 0)
                         {
                             return false;
                         }

@@ -26,7 +26,7 @@ namespace ValtaNix
             try
             {
                 // The native database layer is initialized before the patient lookup by GUID.
-                Module1.RALLATO_InitializeDB();
+                NativeMethods.RALLATO_InitializeDB();
                 if (String.IsNullOrWhiteSpace(GUID) == false)
                 {
                     Rallato.PORep.FamilyFile.SmallPatientRecord patrec = Rallato.PORep.FamilyFile.SmallPatientRecord.LoadByGUID(GUID);
@@ -54,7 +54,7 @@ namespace ValtaNix
             bool isValid = false;
             try
             {
-                if (Module1.RALLATO_InitializeDB() != 0)
+                if (NativeMethods.RALLATO_InitializeDB() != 0)
                 {
                     DCon.Open();
                     OdbcCommand DCommand = new OdbcCommand("Select * from admin.Options where optionkey = 'DatabaseGUID'", DCon);

@@ -20,7 +20,7 @@ namespace ValtaNix
     /// The native functions the files call: the host's native DLL (database layer, audit cursor) and
     /// the C runtime.
     /// </summary>
-    internal static unsafe class Module1
+    internal static unsafe class NativeMethods
     {
         [DllImport("Rallato32.DLL")]
         internal static extern int RALLATO_InitializeDB();
