@@ -1027,19 +1027,19 @@ namespace Rallato.Shared.Nondb.PaintType
 		public void WriteAllData(string sourceFolder)
 		{
 			// Streams
-			Stream stream1 = new FileStream(GetInstallDir() + @"PaintTypesBitmap.dat", 
+			Stream dataStream = new FileStream(GetInstallDir() + @"PaintTypesBitmap.dat", 
 				FileMode.Create,FileAccess.Write,FileShare.None);
-			Stream stream2 = new FileStream(GetInstallDir() + @"PaintTypesBitmap.idx", 
+			Stream indexStream = new FileStream(GetInstallDir() + @"PaintTypesBitmap.idx", 
 				FileMode.Create,FileAccess.Write,FileShare.None);
 			Hashtable paintTypeDI = new Hashtable();
 			
 			uint recNo = 0;
 			uint offSet = 0;
-			// stream1 is written through each record's Write call, not through binWriter.
+			// dataStream is written through each record's Write call, not through binWriter.
 			// binWriter is only closed at the end.
-			BinaryWriter binWriter = new BinaryWriter(stream1, System.Text.Encoding.Default);
+			BinaryWriter binWriter = new BinaryWriter(dataStream, System.Text.Encoding.Default);
 
-			if (stream1 == null)
+			if (dataStream == null)
 				throw new Exception ("Cannot call write on closed PaintTypeUtility.Write()");
 
 			// Read all file names
@@ -1108,7 +1108,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							// RecToNextPtr holds the running offset just past this record, which
 							// is where the next record's slot begins.
 							recLayout.RecToNextPtr = offSet;
-							recLayout.Write(stream1, newIndexValue.offset);
+							recLayout.Write(dataStream, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _1K && 
 								binReader.BaseStream.Length <= _3K)
@@ -1119,7 +1119,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Length = (uint)outBuf.Length;
 							offSet = offSet + recLayout.ObjectSize;
 							recLayout.RecToNextPtr = offSet;
-							recLayout.Write(stream1, newIndexValue.offset);
+							recLayout.Write(dataStream, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _3K && 
 								binReader.BaseStream.Length <= _4K)
@@ -1130,7 +1130,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Length = (uint)outBuf.Length;
 							offSet = offSet + recLayout.ObjectSize;
 							recLayout.RecToNextPtr = offSet;
-							recLayout.Write(stream1, newIndexValue.offset);
+							recLayout.Write(dataStream, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _4K && 
 								binReader.BaseStream.Length <= _5K)
@@ -1141,7 +1141,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Length = (uint)outBuf.Length;
 							offSet = offSet + recLayout.ObjectSize;
 							recLayout.RecToNextPtr = offSet;
-							recLayout.Write(stream1, newIndexValue.offset);
+							recLayout.Write(dataStream, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _5K && 
 								binReader.BaseStream.Length <= _7K)
@@ -1152,7 +1152,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Length = (uint)outBuf.Length;
 							offSet = offSet + recLayout.ObjectSize;
 							recLayout.RecToNextPtr = offSet;
-							recLayout.Write(stream1, newIndexValue.offset);
+							recLayout.Write(dataStream, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _7K && 
 								binReader.BaseStream.Length <= _8K)
@@ -1163,7 +1163,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Length = (uint)outBuf.Length;
 							offSet = offSet + recLayout.ObjectSize;
 							recLayout.RecToNextPtr = offSet;
-							recLayout.Write(stream1, newIndexValue.offset);
+							recLayout.Write(dataStream, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _8K && 
 								binReader.BaseStream.Length <= _15K)
@@ -1174,7 +1174,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Length = (uint)outBuf.Length;
 							offSet = offSet + recLayout.ObjectSize;
 							recLayout.RecToNextPtr = offSet;
-							recLayout.Write(stream1, newIndexValue.offset);
+							recLayout.Write(dataStream, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _15K && 
 								binReader.BaseStream.Length <= _17K)
@@ -1185,7 +1185,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Length = (uint)outBuf.Length;
 							offSet = offSet + recLayout.ObjectSize;
 							recLayout.RecToNextPtr = offSet;
-							recLayout.Write(stream1, newIndexValue.offset);
+							recLayout.Write(dataStream, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _17K && 
 								binReader.BaseStream.Length <= _18K)
@@ -1196,7 +1196,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Length = (uint)outBuf.Length;
 							offSet = offSet + recLayout.ObjectSize;
 							recLayout.RecToNextPtr = offSet;
-							recLayout.Write(stream1, newIndexValue.offset);
+							recLayout.Write(dataStream, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _18K && 
 								binReader.BaseStream.Length <= _19K)
@@ -1207,7 +1207,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Length = (uint)outBuf.Length;
 							offSet = offSet + recLayout.ObjectSize;
 							recLayout.RecToNextPtr = offSet;
-							recLayout.Write(stream1, newIndexValue.offset);
+							recLayout.Write(dataStream, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _19K && 
 								binReader.BaseStream.Length <= _20K)
@@ -1218,7 +1218,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Length = (uint)outBuf.Length;
 							offSet = offSet + recLayout.ObjectSize;
 							recLayout.RecToNextPtr = offSet;
-							recLayout.Write(stream1, newIndexValue.offset);
+							recLayout.Write(dataStream, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _20K && 
 								binReader.BaseStream.Length <= _21K)
@@ -1229,7 +1229,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Length = (uint)outBuf.Length;
 							offSet = offSet + recLayout.ObjectSize;
 							recLayout.RecToNextPtr = offSet;
-							recLayout.Write(stream1, newIndexValue.offset);
+							recLayout.Write(dataStream, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _21K && 
 								binReader.BaseStream.Length <= _22K)
@@ -1240,7 +1240,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Length = (uint)outBuf.Length;
 							offSet = offSet + recLayout.ObjectSize;
 							recLayout.RecToNextPtr = offSet;
-							recLayout.Write(stream1, newIndexValue.offset);
+							recLayout.Write(dataStream, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _22K && 
 								binReader.BaseStream.Length <= _23K)
@@ -1251,7 +1251,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Length = (uint)outBuf.Length;
 							offSet = offSet + recLayout.ObjectSize;
 							recLayout.RecToNextPtr = offSet;
-							recLayout.Write(stream1, newIndexValue.offset);
+							recLayout.Write(dataStream, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _23K && 
 								binReader.BaseStream.Length <= _24K)
@@ -1262,7 +1262,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Length = (uint)outBuf.Length;
 							offSet = offSet + recLayout.ObjectSize;
 							recLayout.RecToNextPtr = offSet;
-							recLayout.Write(stream1, newIndexValue.offset);
+							recLayout.Write(dataStream, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _24K && 
 								binReader.BaseStream.Length <= _25K)
@@ -1273,7 +1273,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Length = (uint)outBuf.Length;
 							offSet = offSet + recLayout.ObjectSize;
 							recLayout.RecToNextPtr = offSet;
-							recLayout.Write(stream1, newIndexValue.offset);
+							recLayout.Write(dataStream, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _25K && 
 								binReader.BaseStream.Length <= _26K)
@@ -1284,7 +1284,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Length = (uint)outBuf.Length;
 							offSet = offSet + recLayout.ObjectSize;
 							recLayout.RecToNextPtr = offSet;
-							recLayout.Write(stream1, newIndexValue.offset);
+							recLayout.Write(dataStream, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _26K && 
 								binReader.BaseStream.Length <= _27K)
@@ -1295,7 +1295,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Length = (uint)outBuf.Length;
 							offSet = offSet + recLayout.ObjectSize;
 							recLayout.RecToNextPtr = offSet;
-							recLayout.Write(stream1, newIndexValue.offset);
+							recLayout.Write(dataStream, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _27K && 
 								binReader.BaseStream.Length <= _35K)
@@ -1306,7 +1306,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Length = (uint)outBuf.Length;
 							offSet = offSet + recLayout.ObjectSize;
 							recLayout.RecToNextPtr = offSet;
-							recLayout.Write(stream1, newIndexValue.offset);
+							recLayout.Write(dataStream, newIndexValue.offset);
 						}
 						else if (binReader.BaseStream.Length > _35K && 
 								binReader.BaseStream.Length <= _37K)
@@ -1317,7 +1317,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							recLayout.Length = (uint)outBuf.Length;
 							offSet = offSet + recLayout.ObjectSize;
 							recLayout.RecToNextPtr = offSet;
-							recLayout.Write(stream1, newIndexValue.offset);
+							recLayout.Write(dataStream, newIndexValue.offset);
 						}
 
 						binReader.Close();
@@ -1331,20 +1331,20 @@ namespace Rallato.Shared.Nondb.PaintType
 			{
 				// The index is written only after every data record, so its offsets match the
 				// finished data file.
-				binFormatter.Serialize(stream2, paintTypeDI);
+				binFormatter.Serialize(indexStream, paintTypeDI);
 			}
 			catch(SerializationException ex)
 			{
 				throw;
 			}
 			binWriter.Close();
-			if (stream1 != null)
+			if (dataStream != null)
 			{
-				stream1.Close();
+				dataStream.Close();
 			}
-			if (stream2 != null)
+			if (indexStream != null)
 			{
-				stream2.Close();
+				indexStream.Close();
 			}
 		}
 
