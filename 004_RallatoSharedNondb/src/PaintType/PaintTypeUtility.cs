@@ -348,11 +348,11 @@ namespace Rallato.Shared.Nondb.PaintType
 			int strLength = (filename.Length) - start;
 			string fName = filename.Substring(start,strLength);
 
-			string[] fNameArr1 = fName.Split(',');
-			string fNameArr2 = fNameArr1[0];
-			string[] tooth = fNameArr2.Split('_');
-			string fNameArr3 = fNameArr1[2];
-			string[] modifiers = fNameArr3.Split('-');
+			string[] nameFields = fName.Split(',');
+			string toothField = nameFields[0];
+			string[] tooth = toothField.Split('_');
+			string modifierField = nameFields[2];
+			string[] modifiers = modifierField.Split('-');
 
 			// Every position in a group maps to one representative tooth code. Lookups later map
 			// each real tooth to the same representative, so both switches must agree.
@@ -406,7 +406,7 @@ namespace Rallato.Shared.Nondb.PaintType
 					return false;
 			}
 
-			string paintType = fNameArr1[1];
+			string paintType = nameFields[1];
 			
 			// These are substring tests tried in order, so a longer name must come before any name
 			// it contains. "34CROWNHATCHED" and "34CROWNOUTLINE" are tested before "34CROWN", and
@@ -490,10 +490,10 @@ namespace Rallato.Shared.Nondb.PaintType
 			if (indexKey.painttype == (int)m_pCodes[EPaintType.ptNone])
 			{
 				// Do not consider third element as part of the paint type, it may contain a pit# or cusp#
-				paintType = fNameArr1[1];
+				paintType = nameFields[1];
 			}else
 			{
-				paintType = fNameArr1[2];
+				paintType = nameFields[2];
 			}
 			
 			if (!IsPitOrCusp(paintType))
