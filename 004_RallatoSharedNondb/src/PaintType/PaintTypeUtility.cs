@@ -991,19 +991,19 @@ namespace Rallato.Shared.Nondb.PaintType
 		private string GetInstallDir()
 		{ 
 			//Get registry value for pelnero path
-			string rallatoCommonPath = RegFuncs.GetPelneroExePath();
+			string installDir = RegFuncs.GetPelneroExePath();
 			//if directory path doesn't exist, default to "c:\MmfFiles\"
-			if(rallatoCommonPath.Length == 0)
+			if(installDir.Length == 0)
 			{
-				rallatoCommonPath = @"c:\MmfFiles\";
+				installDir = @"c:\MmfFiles\";
 			}
 			//if directory is not there, create it
-			if (!Directory.Exists(rallatoCommonPath))
+			if (!Directory.Exists(installDir))
 			{
-				Directory.CreateDirectory(rallatoCommonPath);
+				Directory.CreateDirectory(installDir);
 			}
 
-			return rallatoCommonPath;
+			return installDir;
 		}
 
 		/// <summary>
