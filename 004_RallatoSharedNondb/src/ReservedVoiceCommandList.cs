@@ -17,7 +17,7 @@ namespace Rallato.Shared.Nondb
         {
         }
 
-        private static string gotList = null;
+        private static string loadedContext = null;
 
         private static List<string> ReservedList;
         /// <summary>
@@ -56,11 +56,11 @@ namespace Rallato.Shared.Nondb
         {
             string newString = newCommand.Trim();
 
-            if (gotList != context)
+            if (loadedContext != context)
             {
-                gotList = null;
+                loadedContext = null;
                 if (GetReservedListFromXML(context, out ReservedList))
-                    gotList = context;
+                    loadedContext = context;
             }
 
             if (ReservedList == null) return false;
@@ -69,9 +69,9 @@ namespace Rallato.Shared.Nondb
             {
                 if (String.Compare(s, newString, true) == 0)
                 {
-                    string sMask = "The Voice Command entered  \"";
-                    sMask += newCommand + "\"  is already in use. \r\nPlease enter a unique Voice Command for " + context.Replace('_', ' ') + ".";
-                    MessageBox.Show(sMask, PELNERO_DENTAL_SYSTEMS, MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
+                    string sMessage = "The Voice Command entered  \"";
+                    sMessage += newCommand + "\"  is already in use. \r\nPlease enter a unique Voice Command for " + context.Replace('_', ' ') + ".";
+                    MessageBox.Show(sMessage, PELNERO_DENTAL_SYSTEMS, MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
                     return true;
                 }
             }
