@@ -577,7 +577,7 @@ namespace ValtaNix.Common.Classes
 
             ValidateConnectionAvailable();
             IDbCommand cmd = _connection.CreateCommand();
-            ConnectionState _isopen = cmd.Connection.State;
+            ConnectionState connectionState = cmd.Connection.State;
             if (cmd.Connection.State == ConnectionState.Closed)
                 cmd.Connection.Open();
 
@@ -607,7 +607,7 @@ namespace ValtaNix.Common.Classes
             {
                 if (r != null)
                     r.Close();
-                if (_isopen == ConnectionState.Closed)
+                if (connectionState == ConnectionState.Closed)
                     cmd.Connection.Close();
                 if (cmd != null)
                     cmd.Dispose();
@@ -814,7 +814,7 @@ namespace ValtaNix.Common.Classes
 
             ValidateConnectionAvailable();
             IDbCommand cmd = _connection.CreateCommand();
-            ConnectionState _isopen = cmd.Connection.State;
+            ConnectionState connectionState = cmd.Connection.State;
             if (cmd.Connection.State == ConnectionState.Closed)
                 cmd.Connection.Open();
 
@@ -838,13 +838,13 @@ namespace ValtaNix.Common.Classes
                 if (r != null)
                     r.Close();
 
-                if (_isopen == ConnectionState.Closed)
+                if (connectionState == ConnectionState.Closed)
                     cmd.Connection.Close();
                 cmd.Dispose();
 
                 cmd = _connection.CreateCommand();
-                _isopen = cmd.Connection.State;
-                if (_isopen == ConnectionState.Closed)
+                connectionState = cmd.Connection.State;
+                if (connectionState == ConnectionState.Closed)
                     cmd.Connection.Open();
                 try
                 {
@@ -872,7 +872,7 @@ namespace ValtaNix.Common.Classes
                 if (r != null)
                     r.Close();
 
-                if (_isopen == ConnectionState.Closed)
+                if (connectionState == ConnectionState.Closed)
                     cmd.Connection.Close();
             }
             return success;
@@ -894,8 +894,8 @@ namespace ValtaNix.Common.Classes
 
             ValidateConnectionAvailable();
             IDbCommand cmd = _connection.CreateCommand();
-            ConnectionState _isopen = cmd.Connection.State;
-            if (_isopen == ConnectionState.Closed)
+            ConnectionState connectionState = cmd.Connection.State;
+            if (connectionState == ConnectionState.Closed)
                 cmd.Connection.Open();
 
             cmd.CommandText = "call admin.sp_addpatientofficejournal(?, ?, ?, ?, ?, ?, ?)";
@@ -919,7 +919,7 @@ namespace ValtaNix.Common.Classes
             {
                 if (r != null)
                     r.Close();
-                if (_isopen == ConnectionState.Closed)
+                if (connectionState == ConnectionState.Closed)
                     cmd.Connection.Close();
                 cmd.Dispose();
             }
@@ -937,8 +937,8 @@ namespace ValtaNix.Common.Classes
 
             ValidateConnectionAvailable();
             IDbCommand cmd = _connection.CreateCommand();
-            ConnectionState _isopen = cmd.Connection.State;
-            if (_isopen == ConnectionState.Closed)
+            ConnectionState connectionState = cmd.Connection.State;
+            if (connectionState == ConnectionState.Closed)
                 cmd.Connection.Open();
 
             cmd.CommandText = "Call admin.sp_createpatient(?, ?, ?, ?)";
@@ -976,7 +976,7 @@ namespace ValtaNix.Common.Classes
                 r.Dispose();
             }
 
-            if (_isopen == ConnectionState.Closed)
+            if (connectionState == ConnectionState.Closed)
                 cmd.Connection.Close();
             cmd.Dispose();
             return npat;
@@ -992,8 +992,8 @@ namespace ValtaNix.Common.Classes
 
             ValidateConnectionAvailable();
             IDbCommand cmd = _connection.CreateCommand();
-            ConnectionState _isopen = cmd.Connection.State;
-            if (_isopen == ConnectionState.Closed)
+            ConnectionState connectionState = cmd.Connection.State;
+            if (connectionState == ConnectionState.Closed)
                 cmd.Connection.Open();
 
             cmd.CommandText = "Call admin.sp_createpatientfromappt(?, ?)";
@@ -1025,7 +1025,7 @@ namespace ValtaNix.Common.Classes
                 r.Dispose();
             }
 
-            if (_isopen == ConnectionState.Closed)
+            if (connectionState == ConnectionState.Closed)
                 cmd.Connection.Close();
             cmd.Dispose();
             return npat;
