@@ -61,14 +61,14 @@ namespace Rallato.Shared.Nondb
 			string returned_value = pDefault;
 			// Values longer than 299 characters are truncated, because the API writes at most 300
 			// bytes including the terminator.
-			byte[] temp = new byte[300]; 
+			byte[] buffer = new byte[300]; 
 			// The return value is the number of characters copied, not counting the terminator, so
 			// only that prefix of the buffer is decoded.
-			int i = GetPrivateProfileString(pSection, pKey, pDefault, temp, 300,IniFilename); 
+			int i = GetPrivateProfileString(pSection, pKey, pDefault, buffer, 300,IniFilename); 
 			// Decoded as Windows-1252 because the ANSI API returns single-byte characters.
-			string temp2 = System.Text.Encoding.GetEncoding(1252).GetString(temp, 0, i);
+			string text = System.Text.Encoding.GetEncoding(1252).GetString(buffer, 0, i);
       char[] rTrimChar = new char[1] {'\x000'}; // Workaround for unicode NULL char not being trimmed
-			returned_value = temp2.TrimEnd(rTrimChar); 
+			returned_value = text.TrimEnd(rTrimChar); 
 			return returned_value;
 		}
 
