@@ -28,8 +28,7 @@ namespace Rallato.Shared.Nondb
 			// The completion message is shown only when the dialog returns a positive value.
 			if (SpellingCheckerEngine.CheckCtrlDlg(hOwnerDialog,hControl,false) > 0)
 			{
-				string spellError = "The spelling check is complete.";
-				MessageBox.Show(spellError, "Check Spelling", MessageBoxButtons.OK, MessageBoxIcon.Information);
+				MessageBox.Show("The spelling check is complete.", "Check Spelling", MessageBoxButtons.OK, MessageBoxIcon.Information);
 			}
 		}
 
