@@ -392,10 +392,7 @@ namespace ValtaNix.Common
                 {
                     rec = new eDexCategoryRecord();
                 }
-                var re = new eDexCategory(rec);
-
-
-                return re;
+                return new eDexCategory(rec);
             }
             catch (Exception ex)
             {
@@ -556,8 +553,7 @@ namespace ValtaNix.Common
         {
             // This call has no try/catch, so connection errors are not repaired here and reach the
             // caller directly.
-            var myProc = new ProcedureRec(new v_ProcedureRec(id));
-            return myProc;
+            return new ProcedureRec(new v_ProcedureRec(id));
         }
         /// <summary>
         /// Get a claim by its Pelnero ID
