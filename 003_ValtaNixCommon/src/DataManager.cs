@@ -46,8 +46,7 @@ namespace ValtaNix.Common
             result = FDD_GetDecryptedConString(user, password, encryptedConString, sb, 512);
             if (result != -1)
             {
-                string rallatoConStr = sb.ToString();
-                return new RallatoDataProvider(rallatoConStr);
+                return new RallatoDataProvider(sb.ToString());
             }
             else
             {
