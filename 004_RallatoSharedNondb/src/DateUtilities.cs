@@ -29,10 +29,9 @@ namespace Rallato.Shared.Nondb
             {
                 if (format == null)
                 {
-                    IFormatProvider format1 = DateTimeFormatInfo.CurrentInfo;
-                    DateTimeFormatInfo info = (DateTimeFormatInfo)format1;
+                    DateTimeFormatInfo info = DateTimeFormatInfo.CurrentInfo;
 
-                    s = date.ToString(info.ShortDatePattern, format1);
+                    s = date.ToString(info.ShortDatePattern, info);
                 }
                 else
                 {
@@ -50,9 +49,7 @@ namespace Rallato.Shared.Nondb
                         }
                     }
 
-                    IFormatProvider format1 = DateTimeFormatInfo.CurrentInfo;
-
-                    s = date.ToString(format, format1);
+                    s = date.ToString(format, DateTimeFormatInfo.CurrentInfo);
                 }
             }
 
