@@ -125,9 +125,8 @@ namespace ValtaNix
                     tAppKey.Close();
                 }
             }
-            catch (Exception exp)
+            catch (Exception)
             {
-                Object data = exp.Message;
             }
 
             return null;
