@@ -26,7 +26,7 @@ namespace ValtaNix
             try
             {
                 // The native database layer is initialized before the patient lookup by GUID.
-                Module1.RALLATO_InitializeDB();
+                NativeMethods.RALLATO_InitializeDB();
                 if (String.IsNullOrWhiteSpace(GUID) == false)
                 {
                     Rallato.PORep.FamilyFile.SmallPatientRecord patrec = Rallato.PORep.FamilyFile.SmallPatientRecord.LoadByGUID(GUID);
@@ -51,10 +51,10 @@ namespace ValtaNix
         {
             OdbcConnection DCon = new OdbcConnection();
             DCon.ConnectionString = connectionString;
-            bool log = false;
+            bool isValid = false;
             try
             {
-                if (Module1.RALLATO_InitializeDB() != 0)
+                if (NativeMethods.RALLATO_InitializeDB() != 0)
                 {
                     DCon.Open();
                     OdbcCommand DCommand = new OdbcCommand("Select * from admin.Options where optionkey = 'DatabaseGUID'", DCon);
@@ -62,7 +62,7 @@ namespace ValtaNix
                     // An empty result still counts as success, since the return value of Read is
                     // ignored.
                     DReader.Read();
-                    log = true;
+                    isValid = true;
                     DReader.Close();
                 }
             }
@@ -73,7 +73,7 @@ namespace ValtaNix
             // Runs on the success path and after an ODBC error, so a caught failure still closes
             // the connection.
             DCon.Close();
-            return log;
+            return isValid;
         }
     }
 }
