@@ -200,7 +200,7 @@ StartLoad:
         m_CurrentCall = 1
         m_sdkLib = New devSip.PortSIP.PortSIPLib(0, 0, Me)
         m_sdkLib.createCallbackHandlers()
-        Dim res As PortSIP.PortSIP_Errors.PortSIP_Error = m_sdkLib.initialize(PortSIP.TRANSPORT_TYPE.TRANSPORT_UDP, PortSIP.PORTSIP_LOG_LEVEL.PORTSIP_LOG_ERROR, My.Computer.FileSystem.SpecialDirectories.Temp, 5, "SIP Softphone", 0, 0)
+        Dim res As PortSIP.PortSIP_Errors.PortSIP_Error = m_sdkLib.initialize(PortSIP.TRANSPORT_TYPE.TRANSPORT_UDP, PortSIP.PORTSIP_LOG_LEVEL.PORTSIP_LOG_ERROR, My.Computer.FileSystem.SpecialDirectories.Temp, MAX_LINES, "SIP Softphone", 0, 0)
 
         ' Failures here only release the callbacks. Later failures also uninitialize first, and
         ' that order is kept.
