@@ -78,13 +78,13 @@ PropertyProcessing:
                 Return res
             Case "LOCALINFORMATION"
                 If (m_DevUc IsNot Nothing) Then
-                    Return CType(CType(m_DevUc, UCClient.Interfaces.IComponent), UCClient.Interfaces.IComponent).GetProperty(sProperty)
+                    Return CType(m_DevUc, UCClient.Interfaces.IComponent).GetProperty(sProperty)
                 End If
                 Dim res As New dbPacket("LocalInformation")
                 Return res
             Case "FEATURES"
                 If (m_DevUc IsNot Nothing) Then
-                    Return CType(CType(m_DevUc, UCClient.Interfaces.IComponent), UCClient.Interfaces.IComponent).GetProperty(sProperty)
+                    Return CType(m_DevUc, UCClient.Interfaces.IComponent).GetProperty(sProperty)
                 End If
                 Dim res As New dbPacket("Features")
                 Return res
@@ -93,7 +93,7 @@ PropertyProcessing:
                 If (m_DevUc IsNot Nothing) Then
                     ' The wrapped device supplies the base capabilities, and only Deflect, Dtmf
                     ' and Conference are overridden.
-                    Features = CType(CType(CType(m_DevUc, UCClient.Interfaces.IComponent), UCClient.Interfaces.IComponent).GetProperty(sProperty), dbPacket)
+                    Features = CType(CType(m_DevUc, UCClient.Interfaces.IComponent).GetProperty(sProperty), dbPacket)
                     Features.Value("Deflect") = IIf(m_CanDeflect, "Yes", "No")
                     Features.Value("Dtmf") = "Yes"
                     Features.Value("Conference") = "No"
@@ -128,7 +128,7 @@ PropertyProcessing:
                 Return Features
             Case "PEERTYPES"
                 If (m_DevUc IsNot Nothing) Then
-                    Return CType(CType(m_DevUc, UCClient.Interfaces.IComponent), UCClient.Interfaces.IComponent).GetProperty(sProperty)
+                    Return CType(m_DevUc, UCClient.Interfaces.IComponent).GetProperty(sProperty)
                 End If
                 Dim types As New dbPacket("PeerTypes")
                 types.Value("PeerType1\ShortName") = "Extension"
@@ -136,7 +136,7 @@ PropertyProcessing:
                 Return types
             Case "SESSION"
                 If (m_DevUc IsNot Nothing) Then
-                    Return CType(CType(m_DevUc, UCClient.Interfaces.IComponent), UCClient.Interfaces.IComponent).GetProperty(sProperty)
+                    Return CType(m_DevUc, UCClient.Interfaces.IComponent).GetProperty(sProperty)
                 End If
                 Return Nothing
             Case "LOG"
@@ -165,7 +165,7 @@ PropertyProcessing:
                 Return "Contacts"
             Case "DISPLAYNAME"
                 If (m_DevUc IsNot Nothing) Then
-                    Return CType(CType(m_DevUc, UCClient.Interfaces.IComponent), UCClient.Interfaces.IComponent).GetProperty(sProperty)
+                    Return CType(m_DevUc, UCClient.Interfaces.IComponent).GetProperty(sProperty)
                 End If
                 ' A paired softphone reports the translated word "Softphone" instead of its own
                 ' name.
@@ -178,7 +178,7 @@ PropertyProcessing:
                 Return m_Error
             Case "DATA"
                 If (m_DevUc IsNot Nothing) Then
-                    Return CType(CType(m_DevUc, UCClient.Interfaces.IComponent), UCClient.Interfaces.IComponent).GetProperty(sProperty)
+                    Return CType(m_DevUc, UCClient.Interfaces.IComponent).GetProperty(sProperty)
                 End If
                 m_LocalData.Value("State") = m_State
                 Return m_LocalData
@@ -249,7 +249,7 @@ PropertyProcessing:
                 Return m_Location.Clone("Location")
             Case Else
                 If (m_DevUc IsNot Nothing) Then
-                    Return CType(CType(m_DevUc, UCClient.Interfaces.IComponent), UCClient.Interfaces.IComponent).GetProperty(sProperty)
+                    Return CType(m_DevUc, UCClient.Interfaces.IComponent).GetProperty(sProperty)
                 End If
                 If Not (m_LocalData Is Nothing) Then
                     ' Here the full, unmodified key is used, including any colon suffix and its
