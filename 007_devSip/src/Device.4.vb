@@ -224,7 +224,7 @@ ErrorHandler:
         idxFoundOut = 0
         For idxFrom = 0 To WaveOut.DeviceCount - 1
             Dim waveOutCapabilities As WaveOutCapabilities = WaveOut.GetCapabilities(idxFrom)
-            num = InStr(m_SpeakerName, NiceDevice(waveOutCapabilities.ProductName.ToString), CompareMethod.Text)
+            num = InStr(m_SpeakerName, NiceDevice(waveOutCapabilities.ProductName), CompareMethod.Text)
             If num <> 0 And (idxFoundOut = 0 Or num < idxFoundOut) Then
                 idxDeviceOut = idxFrom
                 idxFoundOut = num
@@ -235,7 +235,7 @@ ErrorHandler:
         For idxFrom = 0 To WaveOut.DeviceCount - 1
             Dim waveOutCapabilities As WaveOutCapabilities = WaveOut.GetCapabilities(idxFrom)
             ' Ringer names are matched as reported, without going through NiceDevice.
-            num = InStr(m_RingerName, waveOutCapabilities.ProductName.ToString, CompareMethod.Text)
+            num = InStr(m_RingerName, waveOutCapabilities.ProductName, CompareMethod.Text)
             If num <> 0 And (idxFoundOut = 0 Or num < idxFoundOut) Then
                 idxDeviceRing = idxFrom
                 idxFoundOut = num
