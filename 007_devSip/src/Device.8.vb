@@ -209,9 +209,7 @@ Partial Public Class Device
         RaiseDeviceEvent(Vars)
         Exit Sub
 Errorhandler:
-        Dim errorLabel
-        errorLabel = Err.Description & " @ PostConnectionEvent"
-        Common.DealError(errorLabel)
+        Common.DealError(Err.Description & " @ PostConnectionEvent")
         Resume Next
     End Sub
     Friend Sub RaiseDeviceEvent(Vars As UCClient.dbPacket)
@@ -221,9 +219,7 @@ Errorhandler:
         End SyncLock
         Exit Sub
 Errorhandler:
-        Dim errorLabel
-        errorLabel = Err.Description & " @ RaiseDeviceEvent"
-        Common.DealError(errorLabel)
+        Common.DealError(Err.Description & " @ RaiseDeviceEvent")
         Resume Next
     End Sub
     ''' <summary>
@@ -355,9 +351,7 @@ Errorhandler:
         xPacket.SubPacket("Actions", False) = xActions
         Exit Sub
 Errorhandler:
-        Dim errorLabel
-        errorLabel = Err.Description & " @ Device.AddCallActions"
-        Common.DealError(errorLabel)
+        Common.DealError(Err.Description & " @ Device.AddCallActions")
         Resume Next
     End Sub
     Private Sub PostPendingEvent(sPendingId As String, Optional Result As UCClient.dbResult = Nothing)
@@ -374,9 +368,7 @@ Errorhandler:
 
         Exit Sub
 Errorhandler:
-        Dim errorLabel
-        errorLabel = Err.Description & " @ PostPendingEvent"
-        Common.DealError(errorLabel)
+        Common.DealError(Err.Description & " @ PostPendingEvent")
         Resume Next
     End Sub
 
@@ -419,9 +411,7 @@ Errorhandler:
         If Len(m_ActiveConnectionId) = 0 Then m_ActiveConnectionId = m_HeldConnectionId
         Exit Sub
 Errorhandler:
-        Dim errorLabel
-        errorLabel = Err.Description & "  @  Device.SetActiveConnection"
-        Common.DealError(errorLabel)
+        Common.DealError(Err.Description & "  @  Device.SetActiveConnection")
         Resume Next
     End Sub
 
@@ -436,9 +426,7 @@ Errorhandler:
         m_Log.Append(row)
         Exit Sub
 Errorhandler:
-        Dim errorLabel
-        errorLabel = Err.Description & "  @  Device.AppendLog"
-        Common.DealError(errorLabel)
+        Common.DealError(Err.Description & "  @  Device.AppendLog")
         Resume Next
     End Sub
 
