@@ -50,8 +50,7 @@ PropertyProcessing:
                 ' The argument is split again at its next colon. "DeviceSelect:IN:Mic 1" passes
                 ' "IN" and "Mic 1", and any further colons stay in the second part.
                 sProperty = Mid(sProperty, InStr(sProperty & ":", ":") + 1)
-                Dim sSelected As String = frmSelect.SelectDevices(Left(sProperty, InStr(sProperty & ":", ":") - 1), Mid(sProperty, InStr(sProperty & ":", ":") + 1))
-                Return sSelected
+                Return frmSelect.SelectDevices(Left(sProperty, InStr(sProperty & ":", ":") - 1), Mid(sProperty, InStr(sProperty & ":", ":") + 1))
             Case "ACTIONPICTURE"
                 Return "Contact16"
             Case "CONFIGURATION"
@@ -74,20 +73,17 @@ PropertyProcessing:
                     Return New ConfigControl With {.m_Device = Me}
                 End If
             Case "SETTINGS"
-                Dim res As New dbPacket("Settings")
-                Return res
+                Return New dbPacket("Settings")
             Case "LOCALINFORMATION"
                 If (m_DevUc IsNot Nothing) Then
                     Return CType(m_DevUc, UCClient.Interfaces.IComponent).GetProperty(sProperty)
                 End If
-                Dim res As New dbPacket("LocalInformation")
-                Return res
+                Return New dbPacket("LocalInformation")
             Case "FEATURES"
                 If (m_DevUc IsNot Nothing) Then
                     Return CType(m_DevUc, UCClient.Interfaces.IComponent).GetProperty(sProperty)
                 End If
-                Dim res As New dbPacket("Features")
-                Return res
+                Return New dbPacket("Features")
             Case "CAPABILITIES"
                 Dim Features As dbPacket
                 If (m_DevUc IsNot Nothing) Then

@@ -397,8 +397,7 @@ EndSub:
         ' Results are returned sorted by DisplayName, which is set on each clone just above.
         xRows.Sort("DisplayName", True)
 
-        result = New UCClient.dbResult("SUCCESS", xResult)
-        Return result
+        Return New UCClient.dbResult("SUCCESS", xResult)
     End Function
 
 
