@@ -348,13 +348,11 @@ PropertyProcessing:
     End Function
     Public Function MakeCall(sOrigNumber As String, Optional sCustom As String = "") As UCClient.dbResult Implements UCClient.Interfaces.IDeviceTelephony.MakeCall
         Dim CallId As Integer
-        Dim sTmp As String = ""
         Dim Tel As String
         On Error GoTo ErrorHandler
         GoTo PropertyProcessing
 ErrorHandler:
-        sTmp = Err.Description
-        DealError(sTmp & " @ devSIP.MakeCall(" & sOrigNumber & ")")
+        DealError(Err.Description & " @ devSIP.MakeCall(" & sOrigNumber & ")")
         Resume Next
 PropertyProcessing:
         ' An empty result fails with NODESTINATION before the SDK is called.

@@ -242,14 +242,12 @@ DateCode:
     ''' </summary>
     Public Function Feature(ByVal sCode As String, ByVal sState As String) As dbResult Implements IDeviceTelephony.Feature
 
-        Dim sDuration As String = ""
         On Error GoTo ErrHandler
         GoTo Proceed
 
 ErrHandler:
 
-        sDuration = Err.Description
-        DealError(sDuration & " @ devSIP.Feature(" & sCode & ")")
+        DealError(Err.Description & " @ devSIP.Feature(" & sCode & ")")
         Resume Next
 Proceed:
 
