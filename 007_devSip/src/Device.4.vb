@@ -30,8 +30,8 @@ Partial Public Class Device
         ' DMS becomes the default method only when the branding device is DEVEQUIPMENT. Any
         ' other method skips provisioning and returns success, leaving the SIP fields
         ' unchanged.
-        Dim UserAgent As Boolean = UCase(m_Branding2.GetText("Device", "")) = "DEVEQUIPMENT"
-        Dim sProvisioningMethod As String = m_Branding2.GetText("ProvisioningMethod", IIf(UserAgent, "DMS", ""))
+        Dim bEquipmentBranding As Boolean = UCase(m_Branding2.GetText("Device", "")) = "DEVEQUIPMENT"
+        Dim sProvisioningMethod As String = m_Branding2.GetText("ProvisioningMethod", IIf(bEquipmentBranding, "DMS", ""))
         Select Case sProvisioningMethod
             Case "DMS"
                 Dim sUrl As String = m_Branding2.GetText("ProvisioningUrl", "")
@@ -39,7 +39,7 @@ Partial Public Class Device
                 Dim sPass As String = ""
                 Dim bSoftphone As Boolean = False
                 Dim Response As dbPacket
-                Dim sTmp As dbPacket
+                Dim xAccessDevice As dbPacket
                 If Len(m_Config.Value("User", m_Config.Value("Username"))) = 0 Then
                     Return New dbResult("FAILURE", "INVALIDUSER")
                 End If
@@ -62,29 +62,29 @@ Partial Public Class Device
                 ' PC entries are used only if no URL has been set yet, while the other two
                 ' types always overwrite. The last matching entry of those types therefore
                 ' wins.
-                For Each sTmp In Response.SubPackets("accessDevice")
-                    Select Case sTmp.Value("deviceType")
+                For Each xAccessDevice In Response.SubPackets("accessDevice")
+                    Select Case xAccessDevice.Value("deviceType")
                         Case "Business Communicator - PC"
                             ' This flag is set whenever a PC entry exists, even if another
                             ' entry supplied the URL, and it decides which profile paths are
                             ' read.
                             bSoftphone = True
                             If Len(sUrl) = 0 Then
-                                gUserAgent = sTmp.Value("deviceType")
-                                sUrl = sTmp.Value("deviceTypeUrl")
-                                sUser = sTmp.Value("deviceUserNamePassword\userName")
-                                sPass = sTmp.Value("deviceUserNamePassword\password")
+                                gUserAgent = xAccessDevice.Value("deviceType")
+                                sUrl = xAccessDevice.Value("deviceTypeUrl")
+                                sUser = xAccessDevice.Value("deviceUserNamePassword\userName")
+                                sPass = xAccessDevice.Value("deviceUserNamePassword\password")
                             End If
                         Case "Softphone"
-                            gUserAgent = sTmp.Value("deviceType")
-                            sUrl = sTmp.Value("deviceTypeUrl")
-                            sUser = sTmp.Value("deviceUserNamePassword\userName")
-                            sPass = sTmp.Value("deviceUserNamePassword\password")
+                            gUserAgent = xAccessDevice.Value("deviceType")
+                            sUrl = xAccessDevice.Value("deviceTypeUrl")
+                            sUser = xAccessDevice.Value("deviceUserNamePassword\userName")
+                            sPass = xAccessDevice.Value("deviceUserNamePassword\password")
                         Case "Galnotec Communicator - PC"
-                            gUserAgent = sTmp.Value("deviceType")
-                            sUrl = sTmp.Value("deviceTypeUrl")
-                            sUser = sTmp.Value("deviceUserNamePassword\userName")
-                            sPass = sTmp.Value("deviceUserNamePassword\password")
+                            gUserAgent = xAccessDevice.Value("deviceType")
+                            sUrl = xAccessDevice.Value("deviceTypeUrl")
+                            sUser = xAccessDevice.Value("deviceUserNamePassword\userName")
+                            sPass = xAccessDevice.Value("deviceUserNamePassword\password")
                     End Select
                 Next
                 If Len(sUrl) = 0 Then
