@@ -659,7 +659,7 @@ EndSub:
 
     Dim oAreas As Mono.Data.Sqlite.SqliteCommand
     Dim oArea As Mono.Data.Sqlite.SqliteDataReader
-    Dim sLocalName, sName As String
+    Dim sAreaCode, sCountryCode As String
     Dim oLocation As New UCClient.dbPacket("Loc" & iLocationId)
 
     If iLocationId = 0 Then Return Nothing
@@ -687,8 +687,8 @@ EndSub:
     oAreas.Dispose()
 
     If oArea.Read Then
-      sLocalName = oArea("Code")
-      oLocation("LocalArea") = sLocalName
+      sAreaCode = oArea("Code")
+      oLocation("LocalArea") = sAreaCode
       ' Field ordinals are zero-based, hence I - 1.
       For I As Integer = 1 To oArea.FieldCount
         oLocation("Area\" & oArea.GetName(I - 1)) = oArea.GetValue(I - 1)
@@ -701,8 +701,8 @@ EndSub:
       oAreas.Dispose()
 
       If oArea.Read Then
-        sName = oArea("Code")
-        oLocation("Country") = sName
+        sCountryCode = oArea("Code")
+        oLocation("Country") = sCountryCode
         For I As Integer = 1 To oArea.FieldCount
           oLocation("Country\" & oArea.GetName(I - 1)) = oArea.GetValue(I - 1)
         Next
