@@ -18,7 +18,7 @@ L1:
         Dim lBusiness As Boolean
         Dim lGroup As Boolean
         Dim lPersonal As Boolean
-        Dim lSuccess As Boolean
+        Dim lEditable As Boolean
         Dim lControl As Object
         Dim lSubControl As Object
         Dim lPacket As dbPacket
@@ -37,7 +37,7 @@ L1:
         lPersonal = UCase(Packet.Value("Source")) = "PERSONAL"
         ' Only a contact from none of the directory sources is fully editable. Personal contacts
         ' stay saveable but keep the reduced layout.
-        lSuccess = Not (lBusiness Or lGroup Or lPersonal)
+        lEditable = Not (lBusiness Or lGroup Or lPersonal)
 
         inpType.Items.Clear()
         If Not m_Translate Is Nothing Then m_Translate.TranslateComponent(Me)
@@ -95,18 +95,18 @@ L1:
         txtEmail.Text = Packet.Value("Email")
         txtNotes.Text = Packet.Value("Notes")
 
-        pnlAddress.Visible = lSuccess
-        pnlCompany.Visible = lSuccess
+        pnlAddress.Visible = lEditable
+        pnlCompany.Visible = lEditable
         pnlDepartment.Visible = lGroup
-        pnlEmail.Visible = lSuccess Or lGroup
-        pnlNotes.Visible = lSuccess
+        pnlEmail.Visible = lEditable Or lGroup
+        pnlNotes.Visible = lEditable
         pnlPhone2.Visible = lGroup
         pnlPhone3.Visible = lGroup
-        pnlPostcode.Visible = lSuccess
-        pnlTown.Visible = lSuccess
-        inpType.Enabled = lSuccess
+        pnlPostcode.Visible = lEditable
+        pnlTown.Visible = lEditable
+        inpType.Enabled = lEditable
         pnlUserId.Visible = lGroup
-        pnlWeb.Visible = lSuccess
+        pnlWeb.Visible = lEditable
 
         ' BottomLabel is the last Top-docked control, so its Top equals the summed height of the
         ' visible rows. With every row shown that is 468. The extra 100 leaves room for the
@@ -114,7 +114,7 @@ L1:
         pnlDock.Height = BottomLabel.Top
         Me.Height = pnlDock.Height + 100
 
-        If Not (lSuccess Or lPersonal) Then
+        If Not (lEditable Or lPersonal) Then
 
             btnSave.Visible = False
             btnDelete.Visible = False
