@@ -169,13 +169,13 @@ Proceed:
                                 Case "D"
                                     ' The jump only leaves the Select, so the trunk prefix below
                                     ' is still added.
-                                    GoTo DateCode
+                                    GoTo EndTenDigit
                                 Case Else
                                     sDest = "1" & sDest
                             End Select
 
                         End If
-DateCode:
+EndTenDigit:
                     End If
 
                 ElseIf (m_CountryCode = "7") Then
