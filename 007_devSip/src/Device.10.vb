@@ -9,7 +9,7 @@ Partial Public Class Device
     Public Sub New()
         m_Started = New ManualResetEvent(False)
         m_mrLoad = New ManualResetEvent(False)
-        mrConn = New Object
+        syncConnection = New Object
         syncDeviceEvent = New Object
         ReDim Connections(0)
         m_LocalData = New dbPacket("LocalData")

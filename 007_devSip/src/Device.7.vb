@@ -227,7 +227,7 @@ PROC_ERR:
 
         ' Tone ownership checks and the event post run under one lock, so two updates cannot
         ' interleave.
-        SyncLock mrConn
+        SyncLock syncConnection
             sCaller = GetTel(sCaller)
             sCalled = GetTel(sCalled)
 

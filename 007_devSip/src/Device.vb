@@ -535,7 +535,7 @@ EndSub:
 
 #Region "Framework methods and properties"
 
-    Private mrConn As Object
+    Private syncConnection As Object
 
 #End Region
 
