@@ -134,7 +134,7 @@ EndSub:
         If gContactCache Is Nothing Then Exit Sub
         If iDuration <= 2 Then Exit Sub
 
-        Dim dt As Mono.Data.Sqlite.SqliteCommand
+        Dim cmInsert As Mono.Data.Sqlite.SqliteCommand
         Dim iRes As Integer
 
         Dim xPacket As UCClient.dbPacket
@@ -147,17 +147,17 @@ EndSub:
 
         ' OLE DB parameters are bound by position, not by name. The AddWithValue calls must stay
         ' in the same order as the placeholders in the insert.
-        dt = New Mono.Data.Sqlite.SqliteCommand("insert into [Calls] ([Start], [Duration], [CallerTel], [CalledTel], [Direction], [Missed],[Recorded]) values (@Start, @Duration, @CallerTel, @CalledTel, @Direction, @Missed, @Recorded)", gContactCache)
-        dt.Parameters.AddWithValue("@Start", dStart)
-        dt.Parameters.AddWithValue("@Duration", iDuration)
+        cmInsert = New Mono.Data.Sqlite.SqliteCommand("insert into [Calls] ([Start], [Duration], [CallerTel], [CalledTel], [Direction], [Missed],[Recorded]) values (@Start, @Duration, @CallerTel, @CalledTel, @Direction, @Missed, @Recorded)", gContactCache)
+        cmInsert.Parameters.AddWithValue("@Start", dStart)
+        cmInsert.Parameters.AddWithValue("@Duration", iDuration)
         ' Numbers are cut to 25 characters, and Direction to its first letter ("IN" becomes "I").
         ' Missed and Recorded default to "1" when the call has no value.
-        dt.Parameters.AddWithValue("@CallerTel", Left(xCall.Value("Call\CallerContact\Tel", Nothing), 25))
-        dt.Parameters.AddWithValue("@CalledTel", Left(xCall.Value("Call\CalledContact\Tel", Nothing), 25))
-        dt.Parameters.AddWithValue("@Direction", Left(xCall.Value("Direction", Nothing), 1))
-        dt.Parameters.AddWithValue("@Missed", xCall.Value("Missed", "1"))
-        dt.Parameters.AddWithValue("@Recorded", xCall.Value("Recorded", "1"))
-        iRes = dt.ExecuteNonQuery
+        cmInsert.Parameters.AddWithValue("@CallerTel", Left(xCall.Value("Call\CallerContact\Tel", Nothing), 25))
+        cmInsert.Parameters.AddWithValue("@CalledTel", Left(xCall.Value("Call\CalledContact\Tel", Nothing), 25))
+        cmInsert.Parameters.AddWithValue("@Direction", Left(xCall.Value("Direction", Nothing), 1))
+        cmInsert.Parameters.AddWithValue("@Missed", xCall.Value("Missed", "1"))
+        cmInsert.Parameters.AddWithValue("@Recorded", xCall.Value("Recorded", "1"))
+        iRes = cmInsert.ExecuteNonQuery
 
         'Post event to notify everyone
         xEvent = New UCClient.dbPacket("ConnectionHistory")
@@ -294,8 +294,8 @@ OnError:
         Resume Next
 EndSub:
 
-        Dim x As New frmContact
-        x.m_Translate = m_Translate
+        Dim frmC As New frmContact
+        frmC.m_Translate = m_Translate
 
 
         Select Case UCase(sAction)
@@ -303,29 +303,29 @@ EndSub:
                 ' Showing a contact needs an id. Creating one works with or without starting
                 ' values.
                 If Len(sContactId) = 0 Then Return New UCClient.dbResult("FAILURE", "MISSINGPARAMETER")
-                x.m_device = Me
-                x.Id = sContactId
-                x.Packet = xValues
+                frmC.m_device = Me
+                frmC.Id = sContactId
+                frmC.Packet = xValues
             Case "CREATECONTACT"
-                x.Packet = xValues
+                frmC.Packet = xValues
                 If xValues IsNot Nothing Then
                     ' Phone1 takes DisplayTel when present, else Tel.
-                    x.Packet.Value("Telephone\Phone1") = xValues.Value("DisplayTel", xValues.Value("Tel"))
+                    frmC.Packet.Value("Telephone\Phone1") = xValues.Value("DisplayTel", xValues.Value("Tel"))
                     ' The town is filled in only when the number's area is not marked
                     ' non-geographic.
                     If Common.IsFalse(xValues.Value("Location\Area\NonGeographic")) Then
-                        x.Packet.Value("Address\Main\Town") = xValues.Value("Location\Area\Name", xValues.Value("Town"))
+                        frmC.Packet.Value("Address\Main\Town") = xValues.Value("Location\Area\Name", xValues.Value("Town"))
                     End If
                 End If
-                x.m_device = Me
+                frmC.m_device = Me
             Case Else
                 Return New UCClient.dbResult("FAILURE", "COMMANDNOTSUPPORTED")
         End Select
 
-        x.Show()
+        frmC.Show()
         ' Toggling TopMost lifts the new window above other applications and then lets it fall
         ' back into normal z-order.
-        x.TopMost = True : x.TopMost = False : x.BringToFront()
+        frmC.TopMost = True : frmC.TopMost = False : frmC.BringToFront()
 
         Return New UCClient.dbResult("SUCCESS")
     End Function
