@@ -323,19 +323,19 @@ Partial Public Class Device
 
 #Region "Contacts (IList, IEdit, IDeviceTelephony)"
     Public Function Search(sType As String, Filter As dbPacket) As dbResult Implements UCClientUI.IList.Search
-        Return Search1(sType, Filter)
+        Return SearchLocal(sType, Filter)
     End Function
 
     Public Function Save(sType As String, sEntityId As String, xValues As dbPacket) As dbResult Implements UCClientUI.IEdit.Save
-        Return Save1(sType, sEntityId, xValues)
+        Return SaveLocal(sType, sEntityId, xValues)
     End Function
 
     Public Function Delete(sType As String, sEntityId As String) As dbResult Implements UCClientUI.IList.Delete
-        Return Delete1(sType, sEntityId)
+        Return DeleteLocal(sType, sEntityId)
     End Function
 
     Public Function GetContactData(sType As String, sId As String) As dbResult Implements IDeviceTelephony.GetContactData
-        Return GetContactData1(sType, sId)
+        Return GetLocalContactData(sType, sId)
     End Function
 
     Public Function DoAction(sAction As String, sContactId As String, Optional xValues As dbPacket = Nothing) As dbResult

@@ -50,7 +50,7 @@ L0:
         ' the method still runs.
         Resume Next
     End Function
-    Private Function Save1(sType As String, sEntityId As String, xValues As dbPacket)
+    Private Function SaveLocal(sType As String, sEntityId As String, xValues As dbPacket)
         'xValues contains the new contact data
         'save the contact into the xml file
         On Error GoTo L0
@@ -75,7 +75,7 @@ L0:
         End If
         xValues.Value("Id") = sEntityId
 
-        ' This uses the same "Id" key that GetContactData1 reads, so saving an existing id
+        ' This uses the same "Id" key that GetLocalContactData reads, so saving an existing id
         ' replaces that entry.
         m_Contacts.SubPacket("Id" & sEntityId, True) = xValues.Clone("")
         ' The whole contact set is written on every save, and the file is overwritten rather than
@@ -97,22 +97,22 @@ L0:
 
         Return New dbResult("SUCCESS", xValues)
 L0:
-        DealError(Err.Description & " @ Save1")
+        DealError(Err.Description & " @ SaveLocal")
         Resume Next
     End Function
-    Private Function GetContactData1(sType As String, sContactId As String) As dbResult
+    Private Function GetLocalContactData(sType As String, sContactId As String) As dbResult
         On Error GoTo L0
         Dim xPacket As dbPacket
         xPacket = m_Contacts.SubPacket("Id" & sContactId).Clone("")
         ' An empty packet counts as no data, just like a missing one.
         If xPacket Is Nothing OrElse xPacket.Count = 0 Then
-            GetContactData1 = New dbResult("FAILURE", "NODATA")
+            GetLocalContactData = New dbResult("FAILURE", "NODATA")
             Exit Function
         End If
-        GetContactData1 = New dbResult("SUCCESS", xPacket)
+        GetLocalContactData = New dbResult("SUCCESS", xPacket)
         Exit Function
 L0:
-        DealError(Err.Description & " @ GetContactData1")
+        DealError(Err.Description & " @ GetLocalContactData")
         Resume Next
     End Function
     Private Sub AddContact1(xPacket As dbPacket, sType As String)

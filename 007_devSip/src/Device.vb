@@ -201,7 +201,7 @@ EndSub:
                         xPacket.Value("CallHistory\CalledTel") = m_Device
                         xContact = m_Directory.SubPacket("Dev" & xPacket.Value("CallHistory\CallerTel"))
                         If xContact.Valid Then xPacket.Value("CallerContact\Name") = xContact.Value("Name")
-                        Dim r = Search1("Contact", New UCClient.dbFilter("Telephone", xPacket.Value("CallHistory\CallerTel")))
+                        Dim r = SearchLocal("Contact", New UCClient.dbFilter("Telephone", xPacket.Value("CallHistory\CallerTel")))
                         If r.Success Then
                             xPacket.Value("CallerContact\Name") = r.FirstEntity.Value("DisplayName")
                             xPacket.Value("CallerContact\ForeignId") = r.FirstEntity.Id
@@ -210,7 +210,7 @@ EndSub:
                         xPacket.Value("CallHistory\CallerTel") = m_Device
                         xContact = m_Directory.SubPacket("Dev" & xPacket.Value("CallHistory\CalledTel"))
                         If xContact.Valid Then xPacket.Value("CalledContact\Name") = xContact.Value("Name")
-                        Dim r = Search1("Contact", New UCClient.dbFilter("Telephone", xPacket.Value("CallHistory\CalledTel")))
+                        Dim r = SearchLocal("Contact", New UCClient.dbFilter("Telephone", xPacket.Value("CallHistory\CalledTel")))
                         If r.Success Then
                             xPacket.Value("CalledContact\Name") = r.FirstEntity.Value("DisplayName")
                             xPacket.Value("CalledContact\ForeignId") = r.FirstEntity.Id
@@ -256,7 +256,7 @@ EndSub:
                 ' matches, replaces the directory name.
                 Dim xContact As UCClient.dbPacket = m_Directory.SubPacket("Dev" & dr("CallerTel"))
                 xRow.Value("CallerContact\Name") = xContact.Value("Name")
-                Dim r = Search1("Contact", New UCClient.dbFilter("Telephone", dr("CallerTel")))
+                Dim r = SearchLocal("Contact", New UCClient.dbFilter("Telephone", dr("CallerTel")))
                 If r.Success Then
                     xRow.Value("CallerContact\Name") = r.FirstEntity.Value("DisplayName")
                     xRow.Value("CallerContact\ForeignId") = r.FirstEntity.Id
@@ -265,7 +265,7 @@ EndSub:
                 xRow.Value("CallHistory\CalledTel") = dr("CalledTel")
                 xContact = m_Directory.SubPacket("Dev" & dr("CalledTel"))
                 xRow.Value("CalledContact\Name") = xContact.Value("Name")
-                r = Search1("Contact", New UCClient.dbFilter("Telephone", dr("CalledTel")))
+                r = SearchLocal("Contact", New UCClient.dbFilter("Telephone", dr("CalledTel")))
                 If r.Success Then
                     xRow.Value("CalledContact\Name") = r.FirstEntity.Value("DisplayName")
                     xRow.Value("CalledContact\ForeignId") = r.FirstEntity.Id
@@ -331,11 +331,11 @@ EndSub:
     End Function
 
 
-    Private Function Search1(sType As String, Filter As UCClient.dbPacket) As UCClient.dbResult
+    Private Function SearchLocal(sType As String, Filter As UCClient.dbPacket) As UCClient.dbResult
         On Error GoTo OnError
         GoTo EndSub
 OnError:
-        Common.DealError(Err.Description & "  @  Search1")
+        Common.DealError(Err.Description & "  @  SearchLocal")
         Resume Next
 EndSub:
         Dim bContinue As Boolean
@@ -401,11 +401,11 @@ EndSub:
     End Function
 
 
-    Private Function Delete1(sType As String, sEntityId As String) As UCClient.dbResult
+    Private Function DeleteLocal(sType As String, sEntityId As String) As UCClient.dbResult
         On Error GoTo OnError
         GoTo EndSub
 OnError:
-        Common.DealError(Err.Description & " @ Delete1")
+        Common.DealError(Err.Description & " @ DeleteLocal")
         Resume Next
 EndSub:
 
