@@ -134,7 +134,7 @@ EndSub:
         If gContactCache Is Nothing Then Exit Sub
         If iDuration <= 2 Then Exit Sub
 
-        Dim dt As Mono.Data.Sqlite.SqliteCommand
+        Dim cmInsert As Mono.Data.Sqlite.SqliteCommand
         Dim iRes As Integer
 
         Dim xPacket As UCClient.dbPacket
@@ -147,17 +147,17 @@ EndSub:
 
         ' OLE DB parameters are bound by position, not by name. The AddWithValue calls must stay
         ' in the same order as the placeholders in the insert.
-        dt = New Mono.Data.Sqlite.SqliteCommand("insert into [Calls] ([Start], [Duration], [CallerTel], [CalledTel], [Direction], [Missed],[Recorded]) values (@Start, @Duration, @CallerTel, @CalledTel, @Direction, @Missed, @Recorded)", gContactCache)
-        dt.Parameters.AddWithValue("@Start", dStart)
-        dt.Parameters.AddWithValue("@Duration", iDuration)
+        cmInsert = New Mono.Data.Sqlite.SqliteCommand("insert into [Calls] ([Start], [Duration], [CallerTel], [CalledTel], [Direction], [Missed],[Recorded]) values (@Start, @Duration, @CallerTel, @CalledTel, @Direction, @Missed, @Recorded)", gContactCache)
+        cmInsert.Parameters.AddWithValue("@Start", dStart)
+        cmInsert.Parameters.AddWithValue("@Duration", iDuration)
         ' Numbers are cut to 25 characters, and Direction to its first letter ("IN" becomes "I").
         ' Missed and Recorded default to "1" when the call has no value.
-        dt.Parameters.AddWithValue("@CallerTel", Left(xCall.Value("Call\CallerContact\Tel", Nothing), 25))
-        dt.Parameters.AddWithValue("@CalledTel", Left(xCall.Value("Call\CalledContact\Tel", Nothing), 25))
-        dt.Parameters.AddWithValue("@Direction", Left(xCall.Value("Direction", Nothing), 1))
-        dt.Parameters.AddWithValue("@Missed", xCall.Value("Missed", "1"))
-        dt.Parameters.AddWithValue("@Recorded", xCall.Value("Recorded", "1"))
-        iRes = dt.ExecuteNonQuery
+        cmInsert.Parameters.AddWithValue("@CallerTel", Left(xCall.Value("Call\CallerContact\Tel", Nothing), 25))
+        cmInsert.Parameters.AddWithValue("@CalledTel", Left(xCall.Value("Call\CalledContact\Tel", Nothing), 25))
+        cmInsert.Parameters.AddWithValue("@Direction", Left(xCall.Value("Direction", Nothing), 1))
+        cmInsert.Parameters.AddWithValue("@Missed", xCall.Value("Missed", "1"))
+        cmInsert.Parameters.AddWithValue("@Recorded", xCall.Value("Recorded", "1"))
+        iRes = cmInsert.ExecuteNonQuery
 
         'Post event to notify everyone
         xEvent = New UCClient.dbPacket("ConnectionHistory")
@@ -201,7 +201,7 @@ EndSub:
                         xPacket.Value("CallHistory\CalledTel") = m_Device
                         xContact = m_Directory.SubPacket("Dev" & xPacket.Value("CallHistory\CallerTel"))
                         If xContact.Valid Then xPacket.Value("CallerContact\Name") = xContact.Value("Name")
-                        Dim r = Search1("Contact", New UCClient.dbFilter("Telephone", xPacket.Value("CallHistory\CallerTel")))
+                        Dim r = SearchLocal("Contact", New UCClient.dbFilter("Telephone", xPacket.Value("CallHistory\CallerTel")))
                         If r.Success Then
                             xPacket.Value("CallerContact\Name") = r.FirstEntity.Value("DisplayName")
                             xPacket.Value("CallerContact\ForeignId") = r.FirstEntity.Id
@@ -210,7 +210,7 @@ EndSub:
                         xPacket.Value("CallHistory\CallerTel") = m_Device
                         xContact = m_Directory.SubPacket("Dev" & xPacket.Value("CallHistory\CalledTel"))
                         If xContact.Valid Then xPacket.Value("CalledContact\Name") = xContact.Value("Name")
-                        Dim r = Search1("Contact", New UCClient.dbFilter("Telephone", xPacket.Value("CallHistory\CalledTel")))
+                        Dim r = SearchLocal("Contact", New UCClient.dbFilter("Telephone", xPacket.Value("CallHistory\CalledTel")))
                         If r.Success Then
                             xPacket.Value("CalledContact\Name") = r.FirstEntity.Value("DisplayName")
                             xPacket.Value("CalledContact\ForeignId") = r.FirstEntity.Id
@@ -256,7 +256,7 @@ EndSub:
                 ' matches, replaces the directory name.
                 Dim xContact As UCClient.dbPacket = m_Directory.SubPacket("Dev" & dr("CallerTel"))
                 xRow.Value("CallerContact\Name") = xContact.Value("Name")
-                Dim r = Search1("Contact", New UCClient.dbFilter("Telephone", dr("CallerTel")))
+                Dim r = SearchLocal("Contact", New UCClient.dbFilter("Telephone", dr("CallerTel")))
                 If r.Success Then
                     xRow.Value("CallerContact\Name") = r.FirstEntity.Value("DisplayName")
                     xRow.Value("CallerContact\ForeignId") = r.FirstEntity.Id
@@ -265,7 +265,7 @@ EndSub:
                 xRow.Value("CallHistory\CalledTel") = dr("CalledTel")
                 xContact = m_Directory.SubPacket("Dev" & dr("CalledTel"))
                 xRow.Value("CalledContact\Name") = xContact.Value("Name")
-                r = Search1("Contact", New UCClient.dbFilter("Telephone", dr("CalledTel")))
+                r = SearchLocal("Contact", New UCClient.dbFilter("Telephone", dr("CalledTel")))
                 If r.Success Then
                     xRow.Value("CalledContact\Name") = r.FirstEntity.Value("DisplayName")
                     xRow.Value("CalledContact\ForeignId") = r.FirstEntity.Id
@@ -294,8 +294,8 @@ OnError:
         Resume Next
 EndSub:
 
-        Dim x As New frmContact
-        x.m_Translate = m_Translate
+        Dim frmC As New frmContact
+        frmC.m_Translate = m_Translate
 
 
         Select Case UCase(sAction)
@@ -303,39 +303,39 @@ EndSub:
                 ' Showing a contact needs an id. Creating one works with or without starting
                 ' values.
                 If Len(sContactId) = 0 Then Return New UCClient.dbResult("FAILURE", "MISSINGPARAMETER")
-                x.m_device = Me
-                x.Id = sContactId
-                x.Packet = xValues
+                frmC.m_device = Me
+                frmC.Id = sContactId
+                frmC.Packet = xValues
             Case "CREATECONTACT"
-                x.Packet = xValues
+                frmC.Packet = xValues
                 If xValues IsNot Nothing Then
                     ' Phone1 takes DisplayTel when present, else Tel.
-                    x.Packet.Value("Telephone\Phone1") = xValues.Value("DisplayTel", xValues.Value("Tel"))
+                    frmC.Packet.Value("Telephone\Phone1") = xValues.Value("DisplayTel", xValues.Value("Tel"))
                     ' The town is filled in only when the number's area is not marked
                     ' non-geographic.
                     If Common.IsFalse(xValues.Value("Location\Area\NonGeographic")) Then
-                        x.Packet.Value("Address\Main\Town") = xValues.Value("Location\Area\Name", xValues.Value("Town"))
+                        frmC.Packet.Value("Address\Main\Town") = xValues.Value("Location\Area\Name", xValues.Value("Town"))
                     End If
                 End If
-                x.m_device = Me
+                frmC.m_device = Me
             Case Else
                 Return New UCClient.dbResult("FAILURE", "COMMANDNOTSUPPORTED")
         End Select
 
-        x.Show()
+        frmC.Show()
         ' Toggling TopMost lifts the new window above other applications and then lets it fall
         ' back into normal z-order.
-        x.TopMost = True : x.TopMost = False : x.BringToFront()
+        frmC.TopMost = True : frmC.TopMost = False : frmC.BringToFront()
 
         Return New UCClient.dbResult("SUCCESS")
     End Function
 
 
-    Private Function Search1(sType As String, Filter As UCClient.dbPacket) As UCClient.dbResult
+    Private Function SearchLocal(sType As String, Filter As UCClient.dbPacket) As UCClient.dbResult
         On Error GoTo OnError
         GoTo EndSub
 OnError:
-        Common.DealError(Err.Description & "  @  Search1")
+        Common.DealError(Err.Description & "  @  SearchLocal")
         Resume Next
 EndSub:
         Dim bContinue As Boolean
@@ -397,16 +397,15 @@ EndSub:
         ' Results are returned sorted by DisplayName, which is set on each clone just above.
         xRows.Sort("DisplayName", True)
 
-        result = New UCClient.dbResult("SUCCESS", xResult)
-        Return result
+        Return New UCClient.dbResult("SUCCESS", xResult)
     End Function
 
 
-    Private Function Delete1(sType As String, sEntityId As String) As UCClient.dbResult
+    Private Function DeleteLocal(sType As String, sEntityId As String) As UCClient.dbResult
         On Error GoTo OnError
         GoTo EndSub
 OnError:
-        Common.DealError(Err.Description & " @ Delete1")
+        Common.DealError(Err.Description & " @ DeleteLocal")
         Resume Next
 EndSub:
 
@@ -536,7 +535,7 @@ EndSub:
 
 #Region "Framework methods and properties"
 
-    Private mrConn As Object
+    Private syncConnection As Object
 
 #End Region
 

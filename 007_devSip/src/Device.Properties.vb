@@ -50,8 +50,7 @@ PropertyProcessing:
                 ' The argument is split again at its next colon. "DeviceSelect:IN:Mic 1" passes
                 ' "IN" and "Mic 1", and any further colons stay in the second part.
                 sProperty = Mid(sProperty, InStr(sProperty & ":", ":") + 1)
-                Dim sSelected As String = frmSelect.SelectDevices(Left(sProperty, InStr(sProperty & ":", ":") - 1), Mid(sProperty, InStr(sProperty & ":", ":") + 1))
-                Return sSelected
+                Return frmSelect.SelectDevices(Left(sProperty, InStr(sProperty & ":", ":") - 1), Mid(sProperty, InStr(sProperty & ":", ":") + 1))
             Case "ACTIONPICTURE"
                 Return "Contact16"
             Case "CONFIGURATION"
@@ -74,26 +73,23 @@ PropertyProcessing:
                     Return New ConfigControl With {.m_Device = Me}
                 End If
             Case "SETTINGS"
-                Dim res As New dbPacket("Settings")
-                Return res
+                Return New dbPacket("Settings")
             Case "LOCALINFORMATION"
                 If (m_DevUc IsNot Nothing) Then
-                    Return CType(CType(m_DevUc, UCClient.Interfaces.IComponent), UCClient.Interfaces.IComponent).GetProperty(sProperty)
+                    Return CType(m_DevUc, UCClient.Interfaces.IComponent).GetProperty(sProperty)
                 End If
-                Dim res As New dbPacket("LocalInformation")
-                Return res
+                Return New dbPacket("LocalInformation")
             Case "FEATURES"
                 If (m_DevUc IsNot Nothing) Then
-                    Return CType(CType(m_DevUc, UCClient.Interfaces.IComponent), UCClient.Interfaces.IComponent).GetProperty(sProperty)
+                    Return CType(m_DevUc, UCClient.Interfaces.IComponent).GetProperty(sProperty)
                 End If
-                Dim res As New dbPacket("Features")
-                Return res
+                Return New dbPacket("Features")
             Case "CAPABILITIES"
                 Dim Features As dbPacket
                 If (m_DevUc IsNot Nothing) Then
                     ' The wrapped device supplies the base capabilities, and only Deflect, Dtmf
                     ' and Conference are overridden.
-                    Features = CType(CType(CType(m_DevUc, UCClient.Interfaces.IComponent), UCClient.Interfaces.IComponent).GetProperty(sProperty), dbPacket)
+                    Features = CType(CType(m_DevUc, UCClient.Interfaces.IComponent).GetProperty(sProperty), dbPacket)
                     Features.Value("Deflect") = IIf(m_CanDeflect, "Yes", "No")
                     Features.Value("Dtmf") = "Yes"
                     Features.Value("Conference") = "No"
@@ -128,7 +124,7 @@ PropertyProcessing:
                 Return Features
             Case "PEERTYPES"
                 If (m_DevUc IsNot Nothing) Then
-                    Return CType(CType(m_DevUc, UCClient.Interfaces.IComponent), UCClient.Interfaces.IComponent).GetProperty(sProperty)
+                    Return CType(m_DevUc, UCClient.Interfaces.IComponent).GetProperty(sProperty)
                 End If
                 Dim types As New dbPacket("PeerTypes")
                 types.Value("PeerType1\ShortName") = "Extension"
@@ -136,7 +132,7 @@ PropertyProcessing:
                 Return types
             Case "SESSION"
                 If (m_DevUc IsNot Nothing) Then
-                    Return CType(CType(m_DevUc, UCClient.Interfaces.IComponent), UCClient.Interfaces.IComponent).GetProperty(sProperty)
+                    Return CType(m_DevUc, UCClient.Interfaces.IComponent).GetProperty(sProperty)
                 End If
                 Return Nothing
             Case "LOG"
@@ -165,7 +161,7 @@ PropertyProcessing:
                 Return "Contacts"
             Case "DISPLAYNAME"
                 If (m_DevUc IsNot Nothing) Then
-                    Return CType(CType(m_DevUc, UCClient.Interfaces.IComponent), UCClient.Interfaces.IComponent).GetProperty(sProperty)
+                    Return CType(m_DevUc, UCClient.Interfaces.IComponent).GetProperty(sProperty)
                 End If
                 ' A paired softphone reports the translated word "Softphone" instead of its own
                 ' name.
@@ -178,7 +174,7 @@ PropertyProcessing:
                 Return m_Error
             Case "DATA"
                 If (m_DevUc IsNot Nothing) Then
-                    Return CType(CType(m_DevUc, UCClient.Interfaces.IComponent), UCClient.Interfaces.IComponent).GetProperty(sProperty)
+                    Return CType(m_DevUc, UCClient.Interfaces.IComponent).GetProperty(sProperty)
                 End If
                 m_LocalData.Value("State") = m_State
                 Return m_LocalData
@@ -249,7 +245,7 @@ PropertyProcessing:
                 Return m_Location.Clone("Location")
             Case Else
                 If (m_DevUc IsNot Nothing) Then
-                    Return CType(CType(m_DevUc, UCClient.Interfaces.IComponent), UCClient.Interfaces.IComponent).GetProperty(sProperty)
+                    Return CType(m_DevUc, UCClient.Interfaces.IComponent).GetProperty(sProperty)
                 End If
                 If Not (m_LocalData Is Nothing) Then
                     ' Here the full, unmodified key is used, including any colon suffix and its
@@ -352,13 +348,11 @@ PropertyProcessing:
     End Function
     Public Function MakeCall(sOrigNumber As String, Optional sCustom As String = "") As UCClient.dbResult Implements UCClient.Interfaces.IDeviceTelephony.MakeCall
         Dim CallId As Integer
-        Dim sTmp As String = ""
         Dim Tel As String
         On Error GoTo ErrorHandler
         GoTo PropertyProcessing
 ErrorHandler:
-        sTmp = Err.Description
-        DealError(sTmp & " @ devSIP.MakeCall(" & sOrigNumber & ")")
+        DealError(Err.Description & " @ devSIP.MakeCall(" & sOrigNumber & ")")
         Resume Next
 PropertyProcessing:
         ' An empty result fails with NODESTINATION before the SDK is called.

@@ -169,13 +169,13 @@ Proceed:
                                 Case "D"
                                     ' The jump only leaves the Select, so the trunk prefix below
                                     ' is still added.
-                                    GoTo DateCode
+                                    GoTo EndTenDigit
                                 Case Else
                                     sDest = "1" & sDest
                             End Select
 
                         End If
-DateCode:
+EndTenDigit:
                     End If
 
                 ElseIf (m_CountryCode = "7") Then
@@ -242,14 +242,12 @@ DateCode:
     ''' </summary>
     Public Function Feature(ByVal sCode As String, ByVal sState As String) As dbResult Implements IDeviceTelephony.Feature
 
-        Dim sDuration As String = ""
         On Error GoTo ErrHandler
         GoTo Proceed
 
 ErrHandler:
 
-        sDuration = Err.Description
-        DealError(sDuration & " @ devSIP.Feature(" & sCode & ")")
+        DealError(Err.Description & " @ devSIP.Feature(" & sCode & ")")
         Resume Next
 Proceed:
 
