@@ -254,7 +254,7 @@ DoError:
                                 ' m_LocalAreas is a comma-separated prefix list. Empty entries are
                                 ' skipped because Left(s, 0) would match anything, and the first
                                 ' match wins.
-                                For Each sArea In CType(m_LocalAreas, String).Split(",")
+                                For Each sArea In m_LocalAreas.Split(",")
                                     If Len(sArea) Then
                                         If Left(sDest, Len(sArea)) = sArea Then
                                             sInt = "L" 'for later use
