@@ -138,7 +138,7 @@ EH: DealError(Err.Description & "  @  Device.DigitsOnly")
     Function GetCalls(ByVal Filter As dbPacket, ByVal iMaxRows As Integer, ByVal iPageNo As Integer) As dbResult Implements IDeviceTelephony.GetCalls
         On Error GoTo EH
         ' When an error reaches EH, the function returns Nothing.
-        If Not m_DevUc Is Nothing Then Return DirectCast(m_DevUc, IDeviceTelephony).GetCalls(Filter, iMaxRows, iPageNo)
+        If Not m_DevUc Is Nothing Then Return m_DevUc.GetCalls(Filter, iMaxRows, iPageNo)
         Return FirstGetCalls(Filter, iMaxRows, iPageNo)
 EH: DealError(Err.Description & "  @  GetCalls")
     End Function
