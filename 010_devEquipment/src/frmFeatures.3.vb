@@ -44,7 +44,7 @@ Partial Class frmFeatures
         wReq.Proxy = net.WebRequest.GetSystemWebProxy
         wReq.Proxy.Credentials = net.CredentialCache.DefaultCredentials
         wReq.Method = sMethod
-        wReq.Credentials = CType(m_cred, System.Net.ICredentials)
+        wReq.Credentials = m_cred
         ' Redirects are followed by hand so that credentials are only passed on when the target
         ' has the same scheme, host and port. Only one redirect is followed; a second 302 is read
         ' as the reply.
@@ -139,7 +139,7 @@ EH:
         Dim wReq As net.HttpWebRequest
         wReq = CType(net.WebRequest.Create(m_url & sReq), net.HttpWebRequest)
         wReq.Method = "DELETE"
-        wReq.Credentials = CType(m_cred, System.Net.ICredentials)
+        wReq.Credentials = m_cred
         wReq.AllowAutoRedirect = False
         'execute the web request
         Dim wRsp As HttpWebResponse
