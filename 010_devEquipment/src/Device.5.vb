@@ -31,8 +31,7 @@ Partial Public Class Device
                 m_Config.Value("Id") = m_Id
                 Return m_Config
             Case "SETTINGS"
-                Dim devicepacket = New dbPacket("Settings")
-                Return devicepacket
+                Return New dbPacket("Settings")
             Case "LOCALINFORMATION"
                 ' This is the m_Location instance itself, not a clone, so Status is written into
                 ' the stored location. LOCATION below returns a clone instead.
@@ -40,8 +39,7 @@ Partial Public Class Device
                 Info.Value("Status") = m_Equipment.GetProperty("Status")
                 Return Info
             Case "FEATURES"
-                Dim Features As New dbPacket("Features")
-                Return Features
+                Return New dbPacket("Features")
             Case "CAPABILITIES"
                 If m_Equipment Is Nothing Then Return New dbPacket("Capabilities")
                 Dim Capabilities As dbPacket = m_Equipment.GetProperty("Capabilities")
