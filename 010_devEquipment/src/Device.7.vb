@@ -42,8 +42,7 @@ Partial Public Class Device
                             m_LocationId = xLoc.Value("Area\Id") 'Now set before create call.
                             Areas.AddLocation(m_LocationId)
 
-                            Dim l As dbPacket = Areas.GetLocation(Loc, m_LocationId, False)
-                            xLoc.Value("DisplayTel") = l.Value("DisplayTel")
+                            xLoc.Value("DisplayTel") = Areas.GetLocation(Loc, m_LocationId, False).Value("DisplayTel")
 
                             m_Location = xLoc
 

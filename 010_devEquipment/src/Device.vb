@@ -204,9 +204,8 @@ Proceed:
         ' to Now, which gives a duration of 0, so such calls are skipped too.
         If dur <= 2 Then Exit Sub
 
-        Dim fromTime As Date = CDate(xCall.Value("_LocalStart", Now))
         ' Start is stored in UTC. Rows read back in FirstGetCalls return it unconverted.
-        Dim startTime As DateTime = fromTime.ToUniversalTime
+        Dim startTime As DateTime = CDate(xCall.Value("_LocalStart", Now)).ToUniversalTime
 
         Dim numAffected As Integer
         Dim sql As String = "insert into [Calls] ([Start], [Duration], [CallerTel], [CalledTel], [Direction], [Missed],[Recorded]) values (@Start, @Duration, @CallerTel, @CalledTel, @Direction, @Missed, @Recorded)"
