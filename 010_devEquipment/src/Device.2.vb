@@ -273,7 +273,7 @@ Failed:
         'Check the directory for a name
         If Len(m_Directory.Value("Dev" & sNonExUCTel & "\Name")) > 0 Then
             'Look in the directory for the name of the external number, if present override default name
-            sName = m_Directory.Value("Dev" & sNonExUCTel & "\Name") 'fixed #24588 - external call from contact would flicker "Show Contact" with ext #
+            sName = m_Directory.Value("Dev" & sNonExUCTel & "\Name") 'external call from contact would flicker "Show Contact" with ext #
             sDept = m_Directory.Value("Dev" & sNonExUCTel & "\Department")
         ElseIf Len(sName) > 0 Then
             ' Caches a name supplied by the device under a Tmp key, so a later event for the same

@@ -72,10 +72,10 @@ Partial Public Class Device
     Private EventNo As Integer = 0
     Private m_Disabled As Boolean = False
     Private m_MultiDev As Boolean = False
-    Private m_PopDDI As Boolean 'C4.4
+    Private m_PopDDI As Boolean
     Dim m_ActiveConnectionId As String = "", m_RingingConnectionId As String = "", m_HeldConnectionId As String = "", m_ConnectedConnectionId As String = ""
     Private m_LastMeetingId As String = ""
-    Dim m_Meeting As New UCClient.dbPacket 'C5.7
+    Dim m_Meeting As New UCClient.dbPacket
 
     Dim Connections(0) As Connection
     'AdQuery
