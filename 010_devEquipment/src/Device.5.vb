@@ -188,7 +188,7 @@ Partial Public Class Device
                 ' The suffix after the colon is the country Id. Val reads the leading number, so
                 ' "Areas:44" gives 44, and "Areas" or a non-numeric suffix gives 0. Only this
                 ' integer is joined into the SQL text.
-                Dim System As Integer = Val(Mid$(sProperty, InStr(sProperty & ":", ":") + 1))
+                Dim iCountryId As Integer = Val(Mid$(sProperty, InStr(sProperty & ":", ":") + 1))
                 If Environment.Is64BitProcess Then
                     gLocConn.ConnectionString = "Data Source=" & "" & localdirectory & "Areas.lib" & ";FailIfMissing=True"
                 Else
@@ -198,7 +198,7 @@ Partial Public Class Device
                 LocalConn.Open()
                 ' Only geographic areas of the selected country are listed, sorted by area name.
                 Dim Command As New SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id " & _
-                "where Country.Id=" & System & " and not NonGeographic order by Area.Name", LocalConn)
+                "where Country.Id=" & iCountryId & " and not NonGeographic order by Area.Name", LocalConn)
                 Dim reader As SqliteDataReader = Command.ExecuteReader()
                 Dim Value As dbPacket
                 If reader IsNot Nothing Then
