@@ -31,15 +31,15 @@ L0:     Dim equipment As String = UCase(m_Config.Value("Equipment"))
         m_Config.Value("CommonMode") = m_Device.m_Branding2.GetText("CommonMode", m_Config.Value("DirectoryMode"))
         If Not m_Device.m_Branding Is Nothing Then
             If Len(m_Device.m_Branding2.GetText("EWS", "")) > 0 Or Len(m_Device.m_Branding2.GetText("XSI", "")) > 0 Then
-L1:             Dim name As String = m_Config.Value("User")
-                name = Mid(name, InStr(name & "@", "@") + 1)
+L1:             Dim sDomain As String = m_Config.Value("User")
+                sDomain = Mid(sDomain, InStr(sDomain & "@", "@") + 1)
                 m_Config.Value("Ip") = cmbServer.SelectedItem("EWS")
                 m_Config.Value("Xsi") = cmbServer.SelectedItem("XSI")
                 m_Config.Value("XsiPort") = m_Device.m_Branding2.GetText("XSIPORT", "")
                 ' Branding keys "EWS-<domain>" and "XSI-<domain>" override the server picked in
                 ' the list. The list value is only the fallback.
-                m_Config.Value("Ip") = m_Device.m_Branding2.GetText("EWS-" & name, m_Config.Value("Ip"))
-                m_Config.Value("Xsi") = m_Device.m_Branding2.GetText("XSI-" & name, m_Config.Value("Xsi"))
+                m_Config.Value("Ip") = m_Device.m_Branding2.GetText("EWS-" & sDomain, m_Config.Value("Ip"))
+                m_Config.Value("Xsi") = m_Device.m_Branding2.GetText("XSI-" & sDomain, m_Config.Value("Xsi"))
 L2:             If UCase(Strings.Right(m_Config.Value("User"), 15)) = "VMLAB.VELTEREN.NL" Then
                     m_Config.Value("Ip") = "apps.vmlab.velteren.nl"
                 ElseIf UCase(Strings.Right(m_Config.Value("User"), 13)) = "LAB.VELTEREN.NL" Then
@@ -348,9 +348,9 @@ DealError:
     Delegate Sub Delegate_locCountry_SelectedValueChanged2()
     Sub locCountry_SelectedValueChanged2()
         On Error GoTo DealError
-L1:     Dim c As New clsLocation
-        c = locCountry.SelectedItem
-        Dim cmd As New SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & c.Id & " and not NonGeographic order by Area.Name", gLocConn)
+L1:     Dim oCountry As New clsLocation
+        oCountry = locCountry.SelectedItem
+        Dim cmd As New SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & oCountry.Id & " and not NonGeographic order by Area.Name", gLocConn)
         Dim dr As SqliteDataReader = cmd.ExecuteReader
         If dr Is Nothing Then
             Exit Sub
@@ -363,14 +363,14 @@ L1:     Dim c As New clsLocation
         locArea.Text = "..."
         locArea.Text = m_Device.QT("Please wait", False, "", "") & "..."
         locArea.Items.Clear()
-        Dim c2 As clsLocation
+        Dim oArea As clsLocation
         Dim i As Integer
 L2:     While dr.Read
-            c2 = New clsLocation
-            c2.Id = dr("Id")
-            c2.Code = c.Prefix & Mid(dr("Code"), Len(c.Code) + 1)
-            c2.Name = QT("Location:" & dr("Name"), False, "", "")
-            locArea.Items.Add(c2)
+            oArea = New clsLocation
+            oArea.Id = dr("Id")
+            oArea.Code = oCountry.Prefix & Mid(dr("Code"), Len(oCountry.Code) + 1)
+            oArea.Name = QT("Location:" & dr("Name"), False, "", "")
+            locArea.Items.Add(oArea)
             i = i + 1
             ' Pumping messages every 10 rows keeps the window responsive during long area lists.
             If (i Mod 10) = 0 Then
@@ -379,11 +379,11 @@ L2:     While dr.Read
         End While
         locCountry.Enabled = True
         locArea.Enabled = True
-        Dim ctmp As String
-        ctmp = m_Config.Value("LocationAreaId")
+        Dim sAreaId As String
+        sAreaId = m_Config.Value("LocationAreaId")
         ' Order of preference: stored area id, then the text typed before the reload, then the
         ' first area.
-        If Len(ctmp) > 0 Then SetComboId(locArea, ctmp)
+        If Len(sAreaId) > 0 Then SetComboId(locArea, sAreaId)
         If locArea.SelectedItem Is Nothing Then locArea.Text = tLocation
         If locArea.Items.Count > 0 AndAlso locArea.SelectedIndex = -1 Then
             locArea.SelectedIndex = 0
@@ -409,38 +409,38 @@ L1:
         gLocConn.Open()
         Dim cmd As SqliteCommand
         Dim dr As SqliteDataReader
-        Dim c As clsLocation
-        Dim c1 As String = m_Device.m_Branding2.GetText("Country", "1")
-        Dim c2 As String = ""
-        For Each c3 As String In c1.Split(",")
-            c2 = c2 & "Code=? or "
+        Dim oCountry As clsLocation
+        Dim sCountryCodes As String = m_Device.m_Branding2.GetText("Country", "1")
+        Dim sWhere As String = ""
+        For Each sCode As String In sCountryCodes.Split(",")
+            sWhere = sWhere & "Code=? or "
         Next
         ' With a single country code the list cannot be typed into.
-        If InStr(c1, ",") = 0 Then
+        If InStr(sCountryCodes, ",") = 0 Then
             locCountry.DropDownStyle = ComboBoxStyle.DropDownList
         End If
-L3:     cmd = New SqliteCommand("SELECT * FROM Country where " & Strings.Left(c2, Len(c2) - 4) & " order by name", gLocConn)
-        For Each c3 As String In c1.Split(",")
-            cmd.Parameters.AddWithValue("Code", c3)
+L3:     cmd = New SqliteCommand("SELECT * FROM Country where " & Strings.Left(sWhere, Len(sWhere) - 4) & " order by name", gLocConn)
+        For Each sCode As String In sCountryCodes.Split(",")
+            cmd.Parameters.AddWithValue("Code", sCode)
         Next
         dr = cmd.ExecuteReader
         If Not dr Is Nothing Then
             While dr.Read
-                c = New clsLocation
-L4:             c.Id = dr("Id")
-                c.Name = dr("Name") & ""
-                c.Code = dr("Code") & ""
-                c.Prefix = IIf(dr("StdAccess") & "" <> "1", dr("StdAccess") & "", "")
-                locCountry.Items.Add(c)
+                oCountry = New clsLocation
+L4:             oCountry.Id = dr("Id")
+                oCountry.Name = dr("Name") & ""
+                oCountry.Code = dr("Code") & ""
+                oCountry.Prefix = IIf(dr("StdAccess") & "" <> "1", dr("StdAccess") & "", "")
+                locCountry.Items.Add(oCountry)
             End While
         End If
 ' A stored country id takes precedence over the branding default.
 L5:     If Val(m_Config.Value("LocationCountryId")) > 0 Then
             SetComboId(locCountry, Val(m_Config.Value("LocationCountryId")))
-        ElseIf c1 = "1" Then
+        ElseIf sCountryCodes = "1" Then
             SetComboId(locCountry, "221")
         Else
-            SetComboText(locCountry, Strings.Left(c1, InStr(c1 & ",", ",") - 1))
+            SetComboText(locCountry, Strings.Left(sCountryCodes, InStr(sCountryCodes & ",", ",") - 1))
         End If
         Exit Sub
 DealError:
