@@ -638,14 +638,14 @@ errHandler:
 
         Dim count As Integer
 
-        Dim nc As New clsLocation
-        nc = locCountry.SelectedItem
+        Dim oCountry As New clsLocation
+        oCountry = locCountry.SelectedItem
 
-        Dim Cmd2 As New Mono.Data.Sqlite.SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & nc.Id & " and not NonGeographic order by Area.Name", gLocConn)
+        Dim Cmd2 As New Mono.Data.Sqlite.SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & oCountry.Id & " and not NonGeographic order by Area.Name", gLocConn)
         Dim Rd2 As Mono.Data.Sqlite.SqliteDataReader = Cmd2.ExecuteReader
 
         If Rd2 Is Nothing Then Exit Sub
-        Dim nd As clsLocation
+        Dim oArea As clsLocation
 
         locArea.Enabled = False : locCountry.Enabled = False
         Dim s As String = locArea.Text
@@ -655,12 +655,12 @@ errHandler:
 
         locArea.Items.Clear()
         While Rd2.Read
-            nd = New clsLocation
-            nd.Id = Rd2.Item("Id")
-            nd.Code = nc.Prefix & Mid(Rd2.Item("Code"), Len(nc.Code) + 1)
-            nd.Name = QT("Location:" & Rd2.Item("Name"), False, "", "")
+            oArea = New clsLocation
+            oArea.Id = Rd2.Item("Id")
+            oArea.Code = oCountry.Prefix & Mid(Rd2.Item("Code"), Len(oCountry.Code) + 1)
+            oArea.Name = QT("Location:" & Rd2.Item("Name"), False, "", "")
 
-            locArea.Items.Add(nd)
+            locArea.Items.Add(oArea)
             count += 1
             If count Mod 10 = 0 Then
                 If m_Quit Then Exit While
@@ -700,16 +700,16 @@ errHandler:
 
         Dim Rd As Mono.Data.Sqlite.SqliteDataReader = Cmd.ExecuteReader
         If Rd Is Nothing Then Exit Sub
-        Dim nc As clsLocation
+        Dim oCountry As clsLocation
         While Rd.Read()
-            nc = New clsLocation
-            nc.Id = Rd.Item("Id")
-            nc.Name = QT("Location:" & Rd.Item("Name"), False, "", "")
-            nc.Code = Rd.Item("Code") & ""
-            nc.Prefix = IIf((Rd.Item("StdAccess") & "") <> "1", Rd.Item("StdAccess") & "", "")
-            nc.InternationalAccess = Rd.Item("InternationalAccess") & ""
-            nc.StdAccess = Rd.Item("StdAccess") & ""
-            locCountry.Items.Add(nc)
+            oCountry = New clsLocation
+            oCountry.Id = Rd.Item("Id")
+            oCountry.Name = QT("Location:" & Rd.Item("Name"), False, "", "")
+            oCountry.Code = Rd.Item("Code") & ""
+            oCountry.Prefix = IIf((Rd.Item("StdAccess") & "") <> "1", Rd.Item("StdAccess") & "", "")
+            oCountry.InternationalAccess = Rd.Item("InternationalAccess") & ""
+            oCountry.StdAccess = Rd.Item("StdAccess") & ""
+            locCountry.Items.Add(oCountry)
         End While
 
         Exit Sub

@@ -111,10 +111,10 @@ Err_:
         DealError(Err.Description + "  @  locCountry_SelectedValueChanged2")
         Resume Next
 Out_:
-        Dim k As clsLocation = New clsLocation
-        k = locCountry.SelectedItem
+        Dim oCountry As clsLocation = New clsLocation
+        oCountry = locCountry.SelectedItem
         Dim cmd As New SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=? and not NonGeographic order by Area.Name", gLocConn)
-        cmd.Parameters.AddWithValue("@CountryId", k.Id)
+        cmd.Parameters.AddWithValue("@CountryId", oCountry.Id)
         Dim Reader As SqliteDataReader = cmd.ExecuteReader
         If Reader Is Nothing Then Return
         locArea.Enabled = False
@@ -131,7 +131,7 @@ Out_:
             loc.Id = Reader("Id")
             ' Drops as many leading characters as the country Code has and puts the country Prefix
             ' in front. With Code "12", Prefix "0" and area Code "1234", this gives "034".
-            loc.Code = k.Prefix & Mid(Reader("Code"), Len(k.Code) + 1)
+            loc.Code = oCountry.Prefix & Mid(Reader("Code"), Len(oCountry.Code) + 1)
             loc.Name = QT("Location:" & Reader("Name"))
             locArea.Items.Add(loc)
             lRow += 1
