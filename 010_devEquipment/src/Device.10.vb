@@ -108,27 +108,27 @@ EH: DealError(Err.Description & "  @  Device.AppendLog")
     ''' </summary>
     Protected Function DigitsOnly(ByVal Txt As String, Optional ByVal AllowSpace As Boolean = False) As String
         On Error GoTo EH
-        Dim Str_Renamed As String
+        Dim sRest As String
 
         DigitsOnly = ""
-        Str_Renamed = Txt
-        While Len(Str_Renamed)
-            If InStr("0123456789*#", Left(Str_Renamed, 1)) Then
-                DigitsOnly = DigitsOnly & Left(Str_Renamed, 1)
+        sRest = Txt
+        While Len(sRest)
+            If InStr("0123456789*#", Left(sRest, 1)) Then
+                DigitsOnly = DigitsOnly & Left(sRest, 1)
             End If
 
             ' Punctuation is kept only when the next non-space character is a digit. The "x" stops
             ' an empty remainder from matching, since InStr with "" returns 1. Only ten characters
             ' are looked ahead.
-            If AllowSpace And InStr(".()+;", Left(Str_Renamed, 1)) And InStr("0123456789", Left(Trim(Mid(Str_Renamed, 2, 10)) & "x", 1)) > 0 Then
-                DigitsOnly = DigitsOnly & Left(Str_Renamed, 1)
+            If AllowSpace And InStr(".()+;", Left(sRest, 1)) And InStr("0123456789", Left(Trim(Mid(sRest, 2, 10)) & "x", 1)) > 0 Then
+                DigitsOnly = DigitsOnly & Left(sRest, 1)
             End If
             ' The leading " " makes empty output count as ending in a space, so leading spaces are
             ' dropped and runs collapse to one.
-            If AllowSpace And Left(Str_Renamed, 1) = " " And (Not Right(" " & DigitsOnly, 1) = " ") Then
+            If AllowSpace And Left(sRest, 1) = " " And (Not Right(" " & DigitsOnly, 1) = " ") Then
                 DigitsOnly = DigitsOnly & " "
             End If
-            Str_Renamed = Mid(Str_Renamed, 2)
+            sRest = Mid(sRest, 2)
         End While
 
         Exit Function

@@ -86,10 +86,10 @@ Partial Public Class Device
     Private Sub FirstLoad()
         ' Any failing statement is logged and execution resumes at the next statement, so later
         ' steps still run after an error.
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
 
         GoTo Proceed
-Err_Renamed:
+ErrorHandler:
         Call Common.DealError(Err.Description & "  @  DeviceFirst.FirstLoad")
         Resume Next
 Proceed:
@@ -152,7 +152,7 @@ Proceed:
                 ' An already existing directory must not be reported as an error.
                 On Error Resume Next
                 MkDir(System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData) & "\" & DbAl) 'Create the dir
-                On Error GoTo Err_Renamed
+                On Error GoTo ErrorHandler
                 Dim fsWrite As New System.IO.FileStream(DbFile, System.IO.FileMode.Create)
                 fsWrite.Write(byData, 0, byData.Length)
                 fsWrite.Close()
@@ -190,10 +190,10 @@ Proceed:
     End Sub
 
     Private Sub FirstWriteCall(xCall As UCClient.dbPacket)
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
 
         GoTo Proceed
-Err_Renamed:
+ErrorHandler:
         Call Common.DealError(Err.Description & "  @  DeviceFirst.FirstWriteCall")
         Resume Next
 Proceed:
@@ -241,10 +241,10 @@ Proceed:
     End Sub
 
     Private Function FirstGetCalls(Filter As UCClient.dbPacket, iMaxRows As Integer, iPageNo As Integer) As UCClient.dbResult
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
 
         GoTo Proceed
-Err_Renamed:
+ErrorHandler:
         Call Common.DealError(Err.Description & "  @  FirstGetCalls")
         Resume Next
 Proceed:
@@ -371,10 +371,10 @@ Proceed:
     End Function
 #End Region
     Public Function FirstDoAction(sAction As String, sContactId As String, xValues As UCClient.dbPacket) As UCClient.dbResult
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
 
         GoTo Proceed
-Err_Renamed:
+ErrorHandler:
         Call Common.DealError(Err.Description & "  @  FirstDoAction")
         Resume Next
 Proceed:
