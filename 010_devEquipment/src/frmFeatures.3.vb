@@ -54,9 +54,9 @@ Partial Class frmFeatures
         wReq.Headers.Item("Authorization") = "Basic " & m_creds
         wReq.ContentLength = b.Length
         If sMethod = "PUT" Or sMethod = "POST" Then
-            Dim steam As IO.Stream = wReq.GetRequestStream
-            steam.Write(b, 0, b.Length)
-            steam.Close()
+            Dim stream As IO.Stream = wReq.GetRequestStream
+            stream.Write(b, 0, b.Length)
+            stream.Close()
         End If
 
         wReq.KeepAlive = True
@@ -80,9 +80,9 @@ Partial Class frmFeatures
             ' The same method and body are sent again, so a PUT or POST stays a PUT or POST after
             ' the redirect.
             If sMethod = "PUT" Or sMethod = "POST" Then
-                Dim steam As IO.Stream = wReq.GetRequestStream
-                steam.Write(b, 0, b.Length)
-                steam.Close()
+                Dim stream As IO.Stream = wReq.GetRequestStream
+                stream.Write(b, 0, b.Length)
+                stream.Close()
             End If
             wRsp = GetResponse(wReq)
         End If
