@@ -429,7 +429,7 @@ Err_:
 
     End Sub
     Private Sub SetActiveConnection()
-        Dim sHeldXfer As String
+        Dim sHeldId As String
         Dim conn As Connection
         Dim sOtherId As String
         Dim sRingingId As String
@@ -437,7 +437,7 @@ Err_:
 
         On Error GoTo Err_
 
-        sHeldXfer = ""
+        sHeldId = ""
         sOtherId = ""
         sRingingId = ""
         sConnectedId = ""
@@ -455,9 +455,9 @@ Err_:
                     Case "RINGING"
                         sRingingId = conn.Id
                     Case "HELDXFER"
-                        sHeldXfer = conn.Id
+                        sHeldId = conn.Id
                     Case "HELD"
-                        If Len(sHeldXfer) = 0 Then sHeldXfer = conn.Id
+                        If Len(sHeldId) = 0 Then sHeldId = conn.Id
                     Case Else
                         If Len(sOtherId) = 0 Then sOtherId = conn.Id
                 End Select
@@ -474,7 +474,7 @@ Err_:
         ' The active id is chosen in this order: ringing, then connected, then any other state,
         ' then held. The four fields are set outside the lock.
         m_RingingConnectionId = sRingingId
-        m_HeldConnectionId = sHeldXfer
+        m_HeldConnectionId = sHeldId
         m_ConnectedConnectionId = sConnectedId
         m_ActiveConnectionId = sOtherId
 
