@@ -5,7 +5,7 @@ Partial Public Class Device
     Implements UCClient.Interfaces.IDeviceAll
     Implements UCClient.Interfaces.IDevice
 
-    Private Function Search1(ByVal sType As String, ByVal Filter As dbPacket) As dbResult
+    Private Function SearchLocal(ByVal sType As String, ByVal Filter As dbPacket) As dbResult
         Dim Contact As dbPacket
         Dim Result As dbPacket
         Dim Entities As dbPacket
@@ -71,12 +71,12 @@ Partial Public Class Device
         Return New dbResult("SUCCESS", Result)
 
 Failed:
-        DealError(Err.Description & "  @  Search1")
+        DealError(Err.Description & "  @  SearchLocal")
         Resume Next
 
     End Function
 
-    Private Function Delete1(ByVal sType As String, ByVal sEntityId As String) As dbResult
+    Private Function DeleteLocal(ByVal sType As String, ByVal sEntityId As String) As dbResult
         On Error GoTo Failed
 
         m_Contacts.Value("Id" & sEntityId) = ""
@@ -86,7 +86,7 @@ Failed:
         Return New dbResult("SUCCESS")
 
 Failed:
-        DealError(Err.Description & " @ Delete1")
+        DealError(Err.Description & " @ DeleteLocal")
         Resume Next
     End Function
 
@@ -139,7 +139,7 @@ Failed:
         Resume Next
     End Function
 
-    Private Function Save1(ByVal sType As String, ByVal sEntityId As String, ByVal xValues As dbPacket)
+    Private Function SaveLocal(ByVal sType As String, ByVal sEntityId As String, ByVal xValues As dbPacket)
         Dim Conn As Connection
         Dim sNums As String
         Dim Address As dbPacket
@@ -150,7 +150,7 @@ Failed:
         'Build the TelSearch
         sNums = ","
         ' The leading comma and the comma after each number give TelSearch the ",123,456," shape
-        ' that Search1 relies on for whole-number matches.
+        ' that SearchLocal relies on for whole-number matches.
         For Each Address In xValues.SubPacket("Telephone").SubPackets
             sNums = sNums & DigitsOnly(Address.InnerText, False) & ","
         Next
@@ -182,11 +182,11 @@ Failed:
         Return New dbResult("SUCCESS", xValues)
 
 Failed:
-        DealError(Err.Description & " @ Save1")
+        DealError(Err.Description & " @ SaveLocal")
         Resume Next
     End Function
 
-    Private Function GetContactData1(ByVal sType As String, ByVal sContactId As String) As dbResult
+    Private Function GetLocalContactData(ByVal sType As String, ByVal sContactId As String) As dbResult
         Dim Contact As dbPacket
 
         On Error GoTo Failed
@@ -200,7 +200,7 @@ Failed:
         End If
 
 Failed:
-        DealError(Err.Description & " @ GetContactData1")
+        DealError(Err.Description & " @ GetLocalContactData")
         Resume Next
 
     End Function

@@ -210,7 +210,7 @@ HandleError:
     Function Delete(ByVal sType As String, ByVal sEntityId As String) As UCClient.dbResult Implements UCClientUI.IList.Delete
         On Error GoTo HandleError
         ' A nonzero "DeviceAb" branding value sends address-book requests to the equipment as
-        ' feature commands. Without branding, or with 0, the local Delete1, Save1 or Search1
+        ' feature commands. Without branding, or with 0, the local DeleteLocal, SaveLocal or SearchLocal
         ' handles them.
         If Not m_Branding2 Is Nothing AndAlso m_Branding2.GetInteger("DeviceAb", 0) <> 0 Then
             Dim cp As New dbPacket
@@ -218,7 +218,7 @@ HandleError:
             cp.Value("Id", True) = sEntityId
             Return m_Equipment.FeatureCommand(cp)
         End If
-        Return Delete1(sType, sEntityId)
+        Return DeleteLocal(sType, sEntityId)
 
         Exit Function
 HandleError:
@@ -249,7 +249,7 @@ HandleError:
             End SyncLock
             Return r
         End If
-        Return Save1(sType, sEntityId, xValues)
+        Return SaveLocal(sType, sEntityId, xValues)
 
         Exit Function
 HandleError:
@@ -267,7 +267,7 @@ HandleError:
             cp.SubPacket("Filter", True) = Filter
             Return m_Equipment.FeatureCommand(cp)
         End If
-        Return Search1(sType, Filter)
+        Return SearchLocal(sType, Filter)
 
 
         Exit Function

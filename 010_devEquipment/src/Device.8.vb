@@ -415,7 +415,7 @@ DoError:
 
             Return New UCClient.dbResult("SUCCESS", m_Equipment.FeatureCommand(xFilter).FirstEntity)
         Else
-            Return GetContactData1(sType, sContactId)
+            Return GetLocalContactData(sType, sContactId)
         End If
 
 DoError:

@@ -273,7 +273,7 @@ Proceed:
                             xconhist.Value("CallerContact\Name") = xDir.Value("Name")
                         End If
                         'cellPhone.
-                        Dim xres As UCClient.dbResult = Search1("Contact", New UCClient.dbFilter("Telephone", xconhist.Value("CallHistory\CallerTel")))
+                        Dim xres As UCClient.dbResult = SearchLocal("Contact", New UCClient.dbFilter("Telephone", xconhist.Value("CallHistory\CallerTel")))
                         If xres.Success Then
                             xconhist.Value("CallerContact\Name") = xres.FirstEntity.Value("DisplayName")
                             xconhist.Value("CallerContact\ForeignId") = xres.FirstEntity.Id
@@ -284,7 +284,7 @@ Proceed:
                         If xDir.Valid Then
                             xconhist.Value("CalledContact\Name") = xDir.Value("Name")
                         End If
-                        Dim xres As UCClient.dbResult = Search1("Contact", New UCClient.dbFilter("Telephone", xconhist.Value("CallHistory\CalledTel")))
+                        Dim xres As UCClient.dbResult = SearchLocal("Contact", New UCClient.dbFilter("Telephone", xconhist.Value("CallHistory\CalledTel")))
                         If xres.Success Then
                             xconhist.Value("CalledContact\Name") = xres.FirstEntity.Value("DisplayName")
                             xconhist.Value("CalledContact\ForeignId") = xres.FirstEntity.Id
@@ -336,7 +336,7 @@ Proceed:
                 xContact = m_Directory.SubPacket("Dev" & Reader.Item("CallerTel"))
                 ' The directory name is set first, and a matching contact found below replaces it.
                 hist.Value("CallerContact\Name") = xContact.Value("Name")
-                xCon = Search1("Contact", New UCClient.dbFilter("Telephone", Reader.Item("CallerTel")))
+                xCon = SearchLocal("Contact", New UCClient.dbFilter("Telephone", Reader.Item("CallerTel")))
                 If xCon.Success Then
                     hist.Value("CallerContact\Name") = xCon.FirstEntity.Value("DisplayName")
                     hist.Value("CallerContact\ForeignId") = xCon.FirstEntity.Id
@@ -346,7 +346,7 @@ Proceed:
                 hist.Value("CallHistory\CalledTel") = Reader.Item("CalledTel")
                 xContact = m_Directory.SubPacket("Dev" & Reader.Item("CalledTel"))
                 hist.Value("CalledContact\Name") = xContact.Value("Name")
-                xCon = Search1("Contact", New UCClient.dbFilter("Telephone", Reader.Item("CalledTel")))
+                xCon = SearchLocal("Contact", New UCClient.dbFilter("Telephone", Reader.Item("CalledTel")))
                 If xCon.Success Then
                     hist.Value("CalledContact\Name") = xCon.FirstEntity.Value("DisplayName")
                     hist.Value("CalledContact\ForeignId") = xCon.FirstEntity.Id

@@ -232,7 +232,7 @@ EndErrorHandler:
                         If xData.Valid Then
                             xEntity.Value("CallerContact\Name") = xData.Value("Name")
                         End If
-                        oResult1 = Me.Search1("Contact", New dbFilter("Telephone", xEntity.Value("CallHistory\CallerTel")))
+                        oResult1 = Me.SearchLocal("Contact", New dbFilter("Telephone", xEntity.Value("CallHistory\CallerTel")))
                         If oResult1.Success Then
                             xEntity.Value("CallerContact\Name") = oResult1.FirstEntity.Value("DisplayName")
                             xEntity.Value("CallerContact\ForeignId") = oResult1.FirstEntity.Id
@@ -243,7 +243,7 @@ EndErrorHandler:
                         If xData.Valid Then
                             xEntity.Value("CalledContact\Name") = xData.Value("Name")
                         End If
-                        oResult2 = Me.Search1("Contact", New dbFilter("Telephone", xEntity.Value("CallHistory\CalledTel")))
+                        oResult2 = Me.SearchLocal("Contact", New dbFilter("Telephone", xEntity.Value("CallHistory\CalledTel")))
                         If oResult2.Success Then
                             xEntity.Value("CalledContact\Name") = oResult2.FirstEntity.Value("DisplayName")
                             xEntity.Value("CalledContact\ForeignId") = oResult2.FirstEntity.Id
@@ -280,7 +280,7 @@ EndErrorHandler:
             xEntity.Value("CallHistory\CallerTel") = dbReader("CallerTel")
             Dim xData As dbPacket = Me.m_Directory.SubPacket("Dev" & dbReader("CallerTel"))
             xEntity.Value("CallerContact\Name") = xData.Value("Name")
-            Dim oResult As dbResult = Me.Search1("Contact", New dbFilter("Telephone", dbReader("CallerTel")))
+            Dim oResult As dbResult = Me.SearchLocal("Contact", New dbFilter("Telephone", dbReader("CallerTel")))
             If oResult.Success Then
                 xEntity.Value("CallerContact\Name") = oResult.FirstEntity.Value("DisplayName")
                 xEntity.Value("CallerContact\ForeignId") = oResult.FirstEntity.Id
@@ -289,7 +289,7 @@ EndErrorHandler:
 
             xData = Me.m_Directory.SubPacket("Dev" & dbReader("CalledTel"))
             xEntity.Value("CalledContact\Name") = xData.Value("Name")
-            oResult = Me.Search1("Contact", New dbFilter("Telephone", dbReader("CalledTel")))
+            oResult = Me.SearchLocal("Contact", New dbFilter("Telephone", dbReader("CalledTel")))
             If oResult.Success Then
                 xEntity.Value("CalledContact\Name") = oResult.FirstEntity.Value("DisplayName")
                 xEntity.Value("CalledContact\ForeignId") = oResult.FirstEntity.Id
@@ -343,12 +343,12 @@ EndErrorHandler:
 
 #End Region
 
-    Private Function Search1(sType As String, Filter As dbPacket) As dbResult
+    Private Function SearchLocal(sType As String, Filter As dbPacket) As dbResult
 
         On Error GoTo ErrorHandler
         GoTo EndErrorHandler
 ErrorHandler:
-        Call Common.DealError(Err.Description & "  @  Search1")
+        Call Common.DealError(Err.Description & "  @  SearchLocal")
         Resume Next
 EndErrorHandler:
         If m_Cloud Then Return CloudSearch(sType, Filter)
@@ -395,12 +395,12 @@ NextInContacts:
 
     End Function
 
-    Private Function Delete1(sType As String, sEntityId As String) As dbResult
+    Private Function DeleteLocal(sType As String, sEntityId As String) As dbResult
 
         On Error GoTo ErrorHandler
         GoTo EndErrorHandler
 ErrorHandler:
-        Call Common.DealError(Err.Description & " @ Delete1")
+        Call Common.DealError(Err.Description & " @ DeleteLocal")
         Resume Next
 EndErrorHandler:
 
@@ -452,12 +452,12 @@ EndErrorHandler:
 
     End Function
 
-    Private Function Save1(sType As String, sEntityId As String, xValues As dbPacket)
+    Private Function SaveLocal(sType As String, sEntityId As String, xValues As dbPacket)
 
         On Error GoTo ErrorHandler
         GoTo EndErrorHandler
 ErrorHandler:
-        Call Common.DealError(Err.Description & " @ Save1")
+        Call Common.DealError(Err.Description & " @ SaveLocal")
         Resume Next
 EndErrorHandler:
 
@@ -487,12 +487,12 @@ NextConnection:
 
     End Function
 
-    Private Function GetContactData1(sType As String, sContactId As String) As dbResult
+    Private Function GetLocalContactData(sType As String, sContactId As String) As dbResult
 
         On Error GoTo ErrorHandler
         GoTo EndErrorHandler
 ErrorHandler:
-        Call Common.DealError(Err.Description & " @ GetContactData1")
+        Call Common.DealError(Err.Description & " @ GetLocalContactData")
         Resume Next
 EndErrorHandler:
 
@@ -1611,7 +1611,7 @@ ErrorHandler:
         Resume Next
 EndErrorHandler:
 
-        Return Delete1(sType, sEntityId)
+        Return DeleteLocal(sType, sEntityId)
 
     End Function
 
@@ -1624,7 +1624,7 @@ ErrorHandler:
         Resume Next
 EndErrorHandler:
 
-        Return Save1(sType, sEntityId, xValues)
+        Return SaveLocal(sType, sEntityId, xValues)
 
     End Function
 
@@ -1637,7 +1637,7 @@ ErrorHandler:
         Resume Next
 EndErrorHandler:
 
-        Return Search1(sType, Filter)
+        Return SearchLocal(sType, Filter)
 
     End Function
 
@@ -1815,7 +1815,7 @@ EndErrorHandler:
 
     Function GetContactData(sType As String, sId As String) As dbResult Implements IDeviceTelephony.GetContactData
 
-        Return GetContactData1(sType, sId)
+        Return GetLocalContactData(sType, sId)
 
     End Function
 
