@@ -1663,7 +1663,7 @@ ErrorHandler:
 EndErrorHandler:
 
         If bStyleOnly Then
-            If Len(sDestination) = 0 Then Return 0
+            If Len(sDestination) = 0 Then Return ValidationResult.Valid
             If DigitsOnly(sDestination) = sDestination Then
                 If Len(sDestination) > 2 And Len(sDestination) < 6 Then
                     Return ValidationResult.InternalOK
