@@ -182,8 +182,7 @@ EndErrorHandler:
         cmd.Parameters.AddWithValue("@Direction", Left(xCall.Value("Direction"), 1))
         cmd.Parameters.AddWithValue("@Missed", xCall.Value("Missed", "1"))
         cmd.Parameters.AddWithValue("@Recorded", xCall.Value("Recorded", "0"))
-        Dim iResult As Int32
-        iResult = cmd.ExecuteNonQuery
+        cmd.ExecuteNonQuery()
 
         Dim xConn As dbPacket = New dbPacket("ConnectionHistory")
         xConn.Value("NoShow") = "1"
@@ -1221,11 +1220,9 @@ EndErrorHandler:
                 End If
                 Return False
             Case "SETTINGS"
-                Dim xSettings As dbPacket = New dbPacket("Settings")
-                Return xSettings
+                Return New dbPacket("Settings")
             Case "FEATURES"
-                Dim xFeatures As dbPacket = New dbPacket("Features")
-                Return xFeatures
+                Return New dbPacket("Features")
             Case "CAPABILITIES"
                 Return New dbPacket("Capabilities")
             Case "LOG"
@@ -1966,7 +1963,6 @@ ErrorHandler:
             Resume Next
 EndErrorHandler:
 
-            Dim iReply As Int32
             Dim iCount As Int32 = 0
             SyncLock Connections.SyncRoot
                 For Each oConn As Connection In Connections
@@ -1974,8 +1970,7 @@ EndErrorHandler:
                     If Len(oConn.Id) > 0 Then
                         iCount += 1
                         If oConn.Id = sId Then
-                            iReply = iCount
-                            Return iReply
+                            Return iCount
                         End If
                     End If
 NextConnection:
