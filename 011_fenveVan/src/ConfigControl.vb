@@ -365,8 +365,8 @@ dbg_start:
 
         Dim lCommand As New Mono.Data.Sqlite.SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & l.Id & " and not NonGeographic order by Area.Name", gLocConn)
 
-        Dim gLocReader As Mono.Data.Sqlite.SqliteDataReader = lCommand.ExecuteReader()
-        If gLocReader Is Nothing Then Exit Sub
+        Dim dbReader As Mono.Data.Sqlite.SqliteDataReader = lCommand.ExecuteReader()
+        If dbReader Is Nothing Then Exit Sub
 
         locArea.Enabled = False
         locCountry.Enabled = False
@@ -376,12 +376,12 @@ dbg_start:
         locArea.Items.Clear()
         Dim _n As Integer
 
-        Do While gLocReader.Read
+        Do While dbReader.Read
             cLoc = New clsLocation
 
-            cLoc.Id = gLocReader("Id")
-            cLoc.Code = l.Prefix & Mid$(gLocReader("Code"), Len(l.Code) + 1)
-            cLoc.Name = fenveVanGlobal.QT("Location:" & gLocReader("Name"), False, "", "")
+            cLoc.Id = dbReader("Id")
+            cLoc.Code = l.Prefix & Mid$(dbReader("Code"), Len(l.Code) + 1)
+            cLoc.Name = fenveVanGlobal.QT("Location:" & dbReader("Name"), False, "", "")
 
             locArea.Items.Add(cLoc)
             _n += 1
@@ -433,8 +433,8 @@ dbg_start:
         End If
         gLocConn.Open()
 
-        Dim sCommand As New Mono.Data.Sqlite.SqliteCommand("SELECT * FROM Country order by name", gLocConn)
-        Dim gLocReader As Mono.Data.Sqlite.SqliteDataReader = sCommand.ExecuteReader
+        Dim cmdCountries As New Mono.Data.Sqlite.SqliteCommand("SELECT * FROM Country order by name", gLocConn)
+        Dim gLocReader As Mono.Data.Sqlite.SqliteDataReader = cmdCountries.ExecuteReader
         If gLocReader Is Nothing Then Exit Sub
         Do While gLocReader.Read
             Dim l As New clsLocation
