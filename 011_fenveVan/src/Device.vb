@@ -172,10 +172,10 @@ EndErrorHandler:
         Dim iLen As Int64 = DateDiff(DateInterval.Second, CDate(xCall.Value("_LocalStart", Now)), Now)
         If gContactCache Is Nothing Then Exit Sub
         If iLen <= 2 Then Exit Sub
-        Dim sStart As DateTime = CDate(xCall.Value("_LocalStart", Now)).ToUniversalTime
+        Dim dtStart As DateTime = CDate(xCall.Value("_LocalStart", Now)).ToUniversalTime
         Dim cmd As New SqliteCommand _
         ("insert into [Calls] ([Start], [Duration], [CallerTel], [CalledTel], [Direction], [Missed],[Recorded]) values (@Start, @Duration, @CallerTel, @CalledTel, @Direction, @Missed, @Recorded)", gContactCache)
-        cmd.Parameters.AddWithValue("@Start", sStart)
+        cmd.Parameters.AddWithValue("@Start", dtStart)
         cmd.Parameters.AddWithValue("@Duration", iLen)
         cmd.Parameters.AddWithValue("@CallerTel", Left(xCall.Value("Call\CallerContact\Tel"), 25))
         cmd.Parameters.AddWithValue("@CalledTel", Left(xCall.Value("Call\CalledContact\Tel"), 25))
@@ -186,7 +186,7 @@ EndErrorHandler:
 
         Dim xConn As dbPacket = New dbPacket("ConnectionHistory")
         xConn.Value("NoShow") = "1"
-        xConn.Value("Start") = sStart
+        xConn.Value("Start") = dtStart
         xConn.Value("DurationTotal") = DateDiff(DateInterval.Second, CDate(xCall.Value("_LocalStart", Now)), Now)
         xConn.Value("Direction") = Left(xCall.Value("Direction"), 1)
         xConn.Value("CallHistory\CallerTel") = xCall.Value("Call\CallerContact\Tel")
