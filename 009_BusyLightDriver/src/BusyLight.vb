@@ -155,18 +155,18 @@ errl:
 
         'step one Color 1 2 seconds
         outputReport(1) = Convert.ToByte(&H1)
-        outputReport(3) = Convert.ToByte(Color1.R)
-        outputReport(4) = Convert.ToByte(Color1.G)
-        outputReport(5) = Convert.ToByte(Color1.B)
+        outputReport(3) = Color1.R
+        outputReport(4) = Color1.G
+        outputReport(5) = Color1.B
         outputReport(6) = Convert.ToByte(&H1)
         outputReport(8) = Convert.ToByte(&H80) 'play sound
         outputReport(9) = Convert.ToByte(&H2) 'next step
 
         'step two Color 2 for 2 seconds
         If Color2 <> Nothing Then
-            outputReport(11) = Convert.ToByte(Color2.R)
-            outputReport(12) = Convert.ToByte(Color2.G)
-            outputReport(13) = Convert.ToByte(Color2.B)
+            outputReport(11) = Color2.R
+            outputReport(12) = Color2.G
+            outputReport(13) = Color2.B
         End If
         outputReport(14) = Convert.ToByte(&H1)
         outputReport(16) = Convert.ToByte(&H80)
@@ -174,9 +174,9 @@ errl:
 
         'step three Color 3 2 seconds
         If Color3 <> Nothing Then
-            outputReport(19) = Convert.ToByte(Color3.R)
-            outputReport(20) = Convert.ToByte(Color3.G)
-            outputReport(21) = Convert.ToByte(Color3.B)
+            outputReport(19) = Color3.R
+            outputReport(20) = Color3.G
+            outputReport(21) = Color3.B
         End If
         outputReport(22) = Convert.ToByte(&H1)
         outputReport(24) = Convert.ToByte(&H80)
@@ -184,9 +184,9 @@ errl:
 
         'step 4 Color 4 2 seconds
         If Color4 <> Nothing Then
-            outputReport(27) = Convert.ToByte(Color4.R)
-            outputReport(28) = Convert.ToByte(Color4.G)
-            outputReport(29) = Convert.ToByte(Color4.B)
+            outputReport(27) = Color4.R
+            outputReport(28) = Color4.G
+            outputReport(29) = Color4.B
         End If
         outputReport(30) = Convert.ToByte(&H1)
         outputReport(32) = Convert.ToByte(&H80)
@@ -194,9 +194,9 @@ errl:
 
         'step 5 Color 5 2 seconds
         If Color5 <> Nothing Then
-            outputReport(35) = Convert.ToByte(Color5.R)
-            outputReport(36) = Convert.ToByte(Color5.G)
-            outputReport(37) = Convert.ToByte(Color5.B)
+            outputReport(35) = Color5.R
+            outputReport(36) = Color5.G
+            outputReport(37) = Color5.B
         End If
         outputReport(38) = Convert.ToByte(&H1)
         outputReport(40) = Convert.ToByte(&H80)
@@ -204,9 +204,9 @@ errl:
 
         'step 6 Color 6
         If Color6 <> Nothing Then
-            outputReport(43) = Convert.ToByte(Color6.R)
-            outputReport(44) = Convert.ToByte(Color6.G)
-            outputReport(45) = Convert.ToByte(Color6.B)
+            outputReport(43) = Color6.R
+            outputReport(44) = Color6.G
+            outputReport(45) = Color6.B
         End If
         outputReport(46) = Convert.ToByte(&H1)
         outputReport(48) = Convert.ToByte(&H80)
@@ -214,9 +214,9 @@ errl:
 
         'step 7 Color 7 2 seconds
         If Color7 <> Nothing Then
-            outputReport(51) = Convert.ToByte(Color7.R)
-            outputReport(52) = Convert.ToByte(Color7.G)
-            outputReport(53) = Convert.ToByte(Color7.B)
+            outputReport(51) = Color7.R
+            outputReport(52) = Color7.G
+            outputReport(53) = Color7.B
         End If
         outputReport(54) = Convert.ToByte(&H1)
         outputReport(56) = Convert.ToByte(&H80)
@@ -242,9 +242,9 @@ errl:
         ' 0x10, for example 0x11 at byte 1 and 0x10 at byte 9 for two colors.
         outputReport(1) = Convert.ToByte(&H10)
         outputReport(2) = Convert.ToByte(&H1)
-        outputReport(3) = Convert.ToByte(Color1.R)
-        outputReport(4) = Convert.ToByte(Color1.G)
-        outputReport(5) = Convert.ToByte(Color1.B)
+        outputReport(3) = Color1.R
+        outputReport(4) = Color1.G
+        outputReport(5) = Color1.B
         outputReport(6) = Convert.ToByte(&H2)
         outputReport(7) = Convert.ToByte(&H0)
         outputReport(8) = Convert.ToByte(&H80)
@@ -254,9 +254,9 @@ errl:
             outputReport(1) = Convert.ToByte(&H11)
             outputReport(9) = Convert.ToByte(&H10)
             outputReport(10) = Convert.ToByte(&H1)
-            outputReport(11) = Convert.ToByte(Color2.R)
-            outputReport(12) = Convert.ToByte(Color2.G)
-            outputReport(13) = Convert.ToByte(Color2.B)
+            outputReport(11) = Color2.R
+            outputReport(12) = Color2.G
+            outputReport(13) = Color2.B
             outputReport(14) = Convert.ToByte(&H2)
             outputReport(15) = Convert.ToByte(&H0)
             outputReport(16) = Convert.ToByte(&H80)
@@ -267,9 +267,9 @@ errl:
             outputReport(9) = Convert.ToByte(&H12)
             outputReport(17) = Convert.ToByte(&H10)
             outputReport(18) = Convert.ToByte(&H1)
-            outputReport(19) = Convert.ToByte(Color3.R)
-            outputReport(20) = Convert.ToByte(Color3.G)
-            outputReport(21) = Convert.ToByte(Color3.B)
+            outputReport(19) = Color3.R
+            outputReport(20) = Color3.G
+            outputReport(21) = Color3.B
             outputReport(22) = Convert.ToByte(&H2)
             outputReport(23) = Convert.ToByte(&H0)
             outputReport(24) = Convert.ToByte(&H80)
@@ -280,9 +280,9 @@ errl:
             outputReport(17) = Convert.ToByte(&H13)
             outputReport(25) = Convert.ToByte(&H10)
             outputReport(26) = Convert.ToByte(&H1)
-            outputReport(27) = Convert.ToByte(Color4.R)
-            outputReport(28) = Convert.ToByte(Color4.G)
-            outputReport(29) = Convert.ToByte(Color4.B)
+            outputReport(27) = Color4.R
+            outputReport(28) = Color4.G
+            outputReport(29) = Color4.B
             outputReport(30) = Convert.ToByte(&H2)
             outputReport(31) = Convert.ToByte(&H0)
             outputReport(32) = Convert.ToByte(&H80)
@@ -336,9 +336,9 @@ errl:
 
         outputReport(1) = Convert.ToByte(&H10)
         outputReport(2) = Convert.ToByte(&H1)
-        outputReport(3) = Convert.ToByte(myColor.R)
-        outputReport(4) = Convert.ToByte(myColor.G)
-        outputReport(5) = Convert.ToByte(myColor.B)
+        outputReport(3) = myColor.R
+        outputReport(4) = myColor.G
+        outputReport(5) = myColor.B
         outputReport(6) = Convert.ToByte(&H1)
         outputReport(7) = Convert.ToByte(0)
         outputReport(8) = Convert.ToByte(&H80)
