@@ -88,7 +88,7 @@ Public Class BusyLightTests
         Assert.Equal(New Byte() {1, 0, &HFF, 0, 0, 1, 0, &H80, 2, 0, 0, &HFF, 0, 1, 0, &H80, 3, 0, 0, 0, &HFF}, r(0).Skip(1).Take(21).ToArray())
         Assert.Equal(New Byte() {0, 0, 0, 1, 0, &H80}, r(0).Skip(51).Take(6).ToArray()) ' step 7 ends the chain
         Assert.Equal(New Byte() {&H11, 1, &HFF, 0, 0, 2, 0, &H80, &H10, 1, 0, 0, &HFF, 2, 0, &H80, 0}, r(1).Skip(1).Take(17).ToArray())
-        Assert.Equal(CInt(r(1).Skip(1).Take(62).Sum(Function(x) CInt(x))), r(1)(63) * 256 + r(1)(64))
+        Assert.Equal(r(1).Skip(1).Take(62).Sum(Function(x) CInt(x)), r(1)(63) * 256 + r(1)(64))
     End Sub
 
     <Fact>
