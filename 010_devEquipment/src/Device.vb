@@ -72,10 +72,10 @@ Partial Public Class Device
     Private EventNo As Integer = 0
     Private m_Disabled As Boolean = False
     Private m_MultiDev As Boolean = False
-    Private m_PopDDI As Boolean 'C4.4
+    Private m_PopDDI As Boolean
     Dim m_ActiveConnectionId As String = "", m_RingingConnectionId As String = "", m_HeldConnectionId As String = "", m_ConnectedConnectionId As String = ""
     Private m_LastMeetingId As String = ""
-    Dim m_Meeting As New UCClient.dbPacket 'C5.7
+    Dim m_Meeting As New UCClient.dbPacket
 
     Dim Connections(0) As Connection
     'AdQuery
@@ -86,10 +86,10 @@ Partial Public Class Device
     Private Sub FirstLoad()
         ' Any failing statement is logged and execution resumes at the next statement, so later
         ' steps still run after an error.
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
 
         GoTo Proceed
-Err_Renamed:
+ErrorHandler:
         Call Common.DealError(Err.Description & "  @  DeviceFirst.FirstLoad")
         Resume Next
 Proceed:
@@ -152,7 +152,7 @@ Proceed:
                 ' An already existing directory must not be reported as an error.
                 On Error Resume Next
                 MkDir(System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData) & "\" & DbAl) 'Create the dir
-                On Error GoTo Err_Renamed
+                On Error GoTo ErrorHandler
                 Dim fsWrite As New System.IO.FileStream(DbFile, System.IO.FileMode.Create)
                 fsWrite.Write(byData, 0, byData.Length)
                 fsWrite.Close()
@@ -190,10 +190,10 @@ Proceed:
     End Sub
 
     Private Sub FirstWriteCall(xCall As UCClient.dbPacket)
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
 
         GoTo Proceed
-Err_Renamed:
+ErrorHandler:
         Call Common.DealError(Err.Description & "  @  DeviceFirst.FirstWriteCall")
         Resume Next
 Proceed:
@@ -204,9 +204,8 @@ Proceed:
         ' to Now, which gives a duration of 0, so such calls are skipped too.
         If dur <= 2 Then Exit Sub
 
-        Dim fromTime As Date = CDate(xCall.Value("_LocalStart", Now))
         ' Start is stored in UTC. Rows read back in FirstGetCalls return it unconverted.
-        Dim startTime As DateTime = fromTime.ToUniversalTime
+        Dim startTime As DateTime = CDate(xCall.Value("_LocalStart", Now)).ToUniversalTime
 
         Dim numAffected As Integer
         Dim sql As String = "insert into [Calls] ([Start], [Duration], [CallerTel], [CalledTel], [Direction], [Missed],[Recorded]) values (@Start, @Duration, @CallerTel, @CalledTel, @Direction, @Missed, @Recorded)"
@@ -242,10 +241,10 @@ Proceed:
     End Sub
 
     Private Function FirstGetCalls(Filter As UCClient.dbPacket, iMaxRows As Integer, iPageNo As Integer) As UCClient.dbResult
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
 
         GoTo Proceed
-Err_Renamed:
+ErrorHandler:
         Call Common.DealError(Err.Description & "  @  FirstGetCalls")
         Resume Next
 Proceed:
@@ -274,7 +273,7 @@ Proceed:
                             xconhist.Value("CallerContact\Name") = xDir.Value("Name")
                         End If
                         'cellPhone.
-                        Dim xres As UCClient.dbResult = Search1("Contact", New UCClient.dbFilter("Telephone", xconhist.Value("CallHistory\CallerTel")))
+                        Dim xres As UCClient.dbResult = SearchLocal("Contact", New UCClient.dbFilter("Telephone", xconhist.Value("CallHistory\CallerTel")))
                         If xres.Success Then
                             xconhist.Value("CallerContact\Name") = xres.FirstEntity.Value("DisplayName")
                             xconhist.Value("CallerContact\ForeignId") = xres.FirstEntity.Id
@@ -285,7 +284,7 @@ Proceed:
                         If xDir.Valid Then
                             xconhist.Value("CalledContact\Name") = xDir.Value("Name")
                         End If
-                        Dim xres As UCClient.dbResult = Search1("Contact", New UCClient.dbFilter("Telephone", xconhist.Value("CallHistory\CalledTel")))
+                        Dim xres As UCClient.dbResult = SearchLocal("Contact", New UCClient.dbFilter("Telephone", xconhist.Value("CallHistory\CalledTel")))
                         If xres.Success Then
                             xconhist.Value("CalledContact\Name") = xres.FirstEntity.Value("DisplayName")
                             xconhist.Value("CalledContact\ForeignId") = xres.FirstEntity.Id
@@ -337,7 +336,7 @@ Proceed:
                 xContact = m_Directory.SubPacket("Dev" & Reader.Item("CallerTel"))
                 ' The directory name is set first, and a matching contact found below replaces it.
                 hist.Value("CallerContact\Name") = xContact.Value("Name")
-                xCon = Search1("Contact", New UCClient.dbFilter("Telephone", Reader.Item("CallerTel")))
+                xCon = SearchLocal("Contact", New UCClient.dbFilter("Telephone", Reader.Item("CallerTel")))
                 If xCon.Success Then
                     hist.Value("CallerContact\Name") = xCon.FirstEntity.Value("DisplayName")
                     hist.Value("CallerContact\ForeignId") = xCon.FirstEntity.Id
@@ -347,7 +346,7 @@ Proceed:
                 hist.Value("CallHistory\CalledTel") = Reader.Item("CalledTel")
                 xContact = m_Directory.SubPacket("Dev" & Reader.Item("CalledTel"))
                 hist.Value("CalledContact\Name") = xContact.Value("Name")
-                xCon = Search1("Contact", New UCClient.dbFilter("Telephone", Reader.Item("CalledTel")))
+                xCon = SearchLocal("Contact", New UCClient.dbFilter("Telephone", Reader.Item("CalledTel")))
                 If xCon.Success Then
                     hist.Value("CalledContact\Name") = xCon.FirstEntity.Value("DisplayName")
                     hist.Value("CalledContact\ForeignId") = xCon.FirstEntity.Id
@@ -372,10 +371,10 @@ Proceed:
     End Function
 #End Region
     Public Function FirstDoAction(sAction As String, sContactId As String, xValues As UCClient.dbPacket) As UCClient.dbResult
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrorHandler
 
         GoTo Proceed
-Err_Renamed:
+ErrorHandler:
         Call Common.DealError(Err.Description & "  @  FirstDoAction")
         Resume Next
 Proceed:

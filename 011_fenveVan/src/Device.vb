@@ -172,22 +172,21 @@ EndErrorHandler:
         Dim iLen As Int64 = DateDiff(DateInterval.Second, CDate(xCall.Value("_LocalStart", Now)), Now)
         If gContactCache Is Nothing Then Exit Sub
         If iLen <= 2 Then Exit Sub
-        Dim sStart As DateTime = CDate(xCall.Value("_LocalStart", Now)).ToUniversalTime
+        Dim dtStart As DateTime = CDate(xCall.Value("_LocalStart", Now)).ToUniversalTime
         Dim cmd As New SqliteCommand _
         ("insert into [Calls] ([Start], [Duration], [CallerTel], [CalledTel], [Direction], [Missed],[Recorded]) values (@Start, @Duration, @CallerTel, @CalledTel, @Direction, @Missed, @Recorded)", gContactCache)
-        cmd.Parameters.AddWithValue("@Start", sStart)
+        cmd.Parameters.AddWithValue("@Start", dtStart)
         cmd.Parameters.AddWithValue("@Duration", iLen)
         cmd.Parameters.AddWithValue("@CallerTel", Left(xCall.Value("Call\CallerContact\Tel"), 25))
         cmd.Parameters.AddWithValue("@CalledTel", Left(xCall.Value("Call\CalledContact\Tel"), 25))
         cmd.Parameters.AddWithValue("@Direction", Left(xCall.Value("Direction"), 1))
         cmd.Parameters.AddWithValue("@Missed", xCall.Value("Missed", "1"))
         cmd.Parameters.AddWithValue("@Recorded", xCall.Value("Recorded", "0"))
-        Dim iResult As Int32
-        iResult = cmd.ExecuteNonQuery
+        cmd.ExecuteNonQuery()
 
         Dim xConn As dbPacket = New dbPacket("ConnectionHistory")
         xConn.Value("NoShow") = "1"
-        xConn.Value("Start") = sStart
+        xConn.Value("Start") = dtStart
         xConn.Value("DurationTotal") = DateDiff(DateInterval.Second, CDate(xCall.Value("_LocalStart", Now)), Now)
         xConn.Value("Direction") = Left(xCall.Value("Direction"), 1)
         xConn.Value("CallHistory\CallerTel") = xCall.Value("Call\CallerContact\Tel")
@@ -232,7 +231,7 @@ EndErrorHandler:
                         If xData.Valid Then
                             xEntity.Value("CallerContact\Name") = xData.Value("Name")
                         End If
-                        oResult1 = Me.Search1("Contact", New dbFilter("Telephone", xEntity.Value("CallHistory\CallerTel")))
+                        oResult1 = Me.SearchLocal("Contact", New dbFilter("Telephone", xEntity.Value("CallHistory\CallerTel")))
                         If oResult1.Success Then
                             xEntity.Value("CallerContact\Name") = oResult1.FirstEntity.Value("DisplayName")
                             xEntity.Value("CallerContact\ForeignId") = oResult1.FirstEntity.Id
@@ -243,7 +242,7 @@ EndErrorHandler:
                         If xData.Valid Then
                             xEntity.Value("CalledContact\Name") = xData.Value("Name")
                         End If
-                        oResult2 = Me.Search1("Contact", New dbFilter("Telephone", xEntity.Value("CallHistory\CalledTel")))
+                        oResult2 = Me.SearchLocal("Contact", New dbFilter("Telephone", xEntity.Value("CallHistory\CalledTel")))
                         If oResult2.Success Then
                             xEntity.Value("CalledContact\Name") = oResult2.FirstEntity.Value("DisplayName")
                             xEntity.Value("CalledContact\ForeignId") = oResult2.FirstEntity.Id
@@ -280,7 +279,7 @@ EndErrorHandler:
             xEntity.Value("CallHistory\CallerTel") = dbReader("CallerTel")
             Dim xData As dbPacket = Me.m_Directory.SubPacket("Dev" & dbReader("CallerTel"))
             xEntity.Value("CallerContact\Name") = xData.Value("Name")
-            Dim oResult As dbResult = Me.Search1("Contact", New dbFilter("Telephone", dbReader("CallerTel")))
+            Dim oResult As dbResult = Me.SearchLocal("Contact", New dbFilter("Telephone", dbReader("CallerTel")))
             If oResult.Success Then
                 xEntity.Value("CallerContact\Name") = oResult.FirstEntity.Value("DisplayName")
                 xEntity.Value("CallerContact\ForeignId") = oResult.FirstEntity.Id
@@ -289,7 +288,7 @@ EndErrorHandler:
 
             xData = Me.m_Directory.SubPacket("Dev" & dbReader("CalledTel"))
             xEntity.Value("CalledContact\Name") = xData.Value("Name")
-            oResult = Me.Search1("Contact", New dbFilter("Telephone", dbReader("CalledTel")))
+            oResult = Me.SearchLocal("Contact", New dbFilter("Telephone", dbReader("CalledTel")))
             If oResult.Success Then
                 xEntity.Value("CalledContact\Name") = oResult.FirstEntity.Value("DisplayName")
                 xEntity.Value("CalledContact\ForeignId") = oResult.FirstEntity.Id
@@ -343,12 +342,12 @@ EndErrorHandler:
 
 #End Region
 
-    Private Function Search1(sType As String, Filter As dbPacket) As dbResult
+    Private Function SearchLocal(sType As String, Filter As dbPacket) As dbResult
 
         On Error GoTo ErrorHandler
         GoTo EndErrorHandler
 ErrorHandler:
-        Call Common.DealError(Err.Description & "  @  Search1")
+        Call Common.DealError(Err.Description & "  @  SearchLocal")
         Resume Next
 EndErrorHandler:
         If m_Cloud Then Return CloudSearch(sType, Filter)
@@ -395,12 +394,12 @@ NextInContacts:
 
     End Function
 
-    Private Function Delete1(sType As String, sEntityId As String) As dbResult
+    Private Function DeleteLocal(sType As String, sEntityId As String) As dbResult
 
         On Error GoTo ErrorHandler
         GoTo EndErrorHandler
 ErrorHandler:
-        Call Common.DealError(Err.Description & " @ Delete1")
+        Call Common.DealError(Err.Description & " @ DeleteLocal")
         Resume Next
 EndErrorHandler:
 
@@ -452,12 +451,12 @@ EndErrorHandler:
 
     End Function
 
-    Private Function Save1(sType As String, sEntityId As String, xValues As dbPacket)
+    Private Function SaveLocal(sType As String, sEntityId As String, xValues As dbPacket)
 
         On Error GoTo ErrorHandler
         GoTo EndErrorHandler
 ErrorHandler:
-        Call Common.DealError(Err.Description & " @ Save1")
+        Call Common.DealError(Err.Description & " @ SaveLocal")
         Resume Next
 EndErrorHandler:
 
@@ -487,12 +486,12 @@ NextConnection:
 
     End Function
 
-    Private Function GetContactData1(sType As String, sContactId As String) As dbResult
+    Private Function GetLocalContactData(sType As String, sContactId As String) As dbResult
 
         On Error GoTo ErrorHandler
         GoTo EndErrorHandler
 ErrorHandler:
-        Call Common.DealError(Err.Description & " @ GetContactData1")
+        Call Common.DealError(Err.Description & " @ GetLocalContactData")
         Resume Next
 EndErrorHandler:
 
@@ -1221,11 +1220,9 @@ EndErrorHandler:
                 End If
                 Return False
             Case "SETTINGS"
-                Dim xSettings As dbPacket = New dbPacket("Settings")
-                Return xSettings
+                Return New dbPacket("Settings")
             Case "FEATURES"
-                Dim xFeatures As dbPacket = New dbPacket("Features")
-                Return xFeatures
+                Return New dbPacket("Features")
             Case "CAPABILITIES"
                 Return New dbPacket("Capabilities")
             Case "LOG"
@@ -1611,7 +1608,7 @@ ErrorHandler:
         Resume Next
 EndErrorHandler:
 
-        Return Delete1(sType, sEntityId)
+        Return DeleteLocal(sType, sEntityId)
 
     End Function
 
@@ -1624,7 +1621,7 @@ ErrorHandler:
         Resume Next
 EndErrorHandler:
 
-        Return Save1(sType, sEntityId, xValues)
+        Return SaveLocal(sType, sEntityId, xValues)
 
     End Function
 
@@ -1637,7 +1634,7 @@ ErrorHandler:
         Resume Next
 EndErrorHandler:
 
-        Return Search1(sType, Filter)
+        Return SearchLocal(sType, Filter)
 
     End Function
 
@@ -1663,7 +1660,7 @@ ErrorHandler:
 EndErrorHandler:
 
         If bStyleOnly Then
-            If Len(sDestination) = 0 Then Return 0
+            If Len(sDestination) = 0 Then Return ValidationResult.Valid
             If DigitsOnly(sDestination) = sDestination Then
                 If Len(sDestination) > 2 And Len(sDestination) < 6 Then
                     Return ValidationResult.InternalOK
@@ -1815,7 +1812,7 @@ EndErrorHandler:
 
     Function GetContactData(sType As String, sId As String) As dbResult Implements IDeviceTelephony.GetContactData
 
-        Return GetContactData1(sType, sId)
+        Return GetLocalContactData(sType, sId)
 
     End Function
 
@@ -1966,7 +1963,6 @@ ErrorHandler:
             Resume Next
 EndErrorHandler:
 
-            Dim iReply As Int32
             Dim iCount As Int32 = 0
             SyncLock Connections.SyncRoot
                 For Each oConn As Connection In Connections
@@ -1974,8 +1970,7 @@ EndErrorHandler:
                     If Len(oConn.Id) > 0 Then
                         iCount += 1
                         If oConn.Id = sId Then
-                            iReply = iCount
-                            Return iReply
+                            Return iCount
                         End If
                     End If
 NextConnection:

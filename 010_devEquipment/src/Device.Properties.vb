@@ -31,8 +31,7 @@ Partial Public Class Device
                 m_Config.Value("Id") = m_Id
                 Return m_Config
             Case "SETTINGS"
-                Dim devicepacket = New dbPacket("Settings")
-                Return devicepacket
+                Return New dbPacket("Settings")
             Case "LOCALINFORMATION"
                 ' This is the m_Location instance itself, not a clone, so Status is written into
                 ' the stored location. LOCATION below returns a clone instead.
@@ -40,8 +39,7 @@ Partial Public Class Device
                 Info.Value("Status") = m_Equipment.GetProperty("Status")
                 Return Info
             Case "FEATURES"
-                Dim Features As New dbPacket("Features")
-                Return Features
+                Return New dbPacket("Features")
             Case "CAPABILITIES"
                 If m_Equipment Is Nothing Then Return New dbPacket("Capabilities")
                 Dim Capabilities As dbPacket = m_Equipment.GetProperty("Capabilities")
@@ -190,7 +188,7 @@ Partial Public Class Device
                 ' The suffix after the colon is the country Id. Val reads the leading number, so
                 ' "Areas:44" gives 44, and "Areas" or a non-numeric suffix gives 0. Only this
                 ' integer is joined into the SQL text.
-                Dim System As Integer = Val(Mid$(sProperty, InStr(sProperty & ":", ":") + 1))
+                Dim iCountryId As Integer = Val(Mid$(sProperty, InStr(sProperty & ":", ":") + 1))
                 If Environment.Is64BitProcess Then
                     gLocConn.ConnectionString = "Data Source=" & "" & localdirectory & "Areas.lib" & ";FailIfMissing=True"
                 Else
@@ -200,7 +198,7 @@ Partial Public Class Device
                 LocalConn.Open()
                 ' Only geographic areas of the selected country are listed, sorted by area name.
                 Dim Command As New SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id " & _
-                "where Country.Id=" & System & " and not NonGeographic order by Area.Name", LocalConn)
+                "where Country.Id=" & iCountryId & " and not NonGeographic order by Area.Name", LocalConn)
                 Dim reader As SqliteDataReader = Command.ExecuteReader()
                 Dim Value As dbPacket
                 If reader IsNot Nothing Then

@@ -44,7 +44,7 @@ Partial Class frmFeatures
         wReq.Proxy = net.WebRequest.GetSystemWebProxy
         wReq.Proxy.Credentials = net.CredentialCache.DefaultCredentials
         wReq.Method = sMethod
-        wReq.Credentials = CType(m_cred, System.Net.ICredentials)
+        wReq.Credentials = m_cred
         ' Redirects are followed by hand so that credentials are only passed on when the target
         ' has the same scheme, host and port. Only one redirect is followed; a second 302 is read
         ' as the reply.
@@ -54,9 +54,9 @@ Partial Class frmFeatures
         wReq.Headers.Item("Authorization") = "Basic " & m_creds
         wReq.ContentLength = b.Length
         If sMethod = "PUT" Or sMethod = "POST" Then
-            Dim steam As IO.Stream = wReq.GetRequestStream
-            steam.Write(b, 0, b.Length)
-            steam.Close()
+            Dim stream As IO.Stream = wReq.GetRequestStream
+            stream.Write(b, 0, b.Length)
+            stream.Close()
         End If
 
         wReq.KeepAlive = True
@@ -80,9 +80,9 @@ Partial Class frmFeatures
             ' The same method and body are sent again, so a PUT or POST stays a PUT or POST after
             ' the redirect.
             If sMethod = "PUT" Or sMethod = "POST" Then
-                Dim steam As IO.Stream = wReq.GetRequestStream
-                steam.Write(b, 0, b.Length)
-                steam.Close()
+                Dim stream As IO.Stream = wReq.GetRequestStream
+                stream.Write(b, 0, b.Length)
+                stream.Close()
             End If
             wRsp = GetResponse(wReq)
         End If
@@ -139,7 +139,7 @@ EH:
         Dim wReq As net.HttpWebRequest
         wReq = CType(net.WebRequest.Create(m_url & sReq), net.HttpWebRequest)
         wReq.Method = "DELETE"
-        wReq.Credentials = CType(m_cred, System.Net.ICredentials)
+        wReq.Credentials = m_cred
         wReq.AllowAutoRedirect = False
         'execute the web request
         Dim wRsp As HttpWebResponse
