@@ -1,6 +1,6 @@
 // Stand-in for the voice SDK interfaces (BRIVINO.Interfaces.Voice) that a voice-recognition provider
-// DLL such as VoicePro.API.dll implements and 004_RallatoSharedNondb loads by interface.
-// Only the members 004 calls or implements.
+// DLL such as VoicePro.API.dll implements and RallatoSharedNondb loads by interface.
+// Only the members RallatoSharedNondb calls or implements.
 using System;
 using System.ComponentModel;
 using System.Windows.Forms;

@@ -1,5 +1,5 @@
 ' Stands in for a BroadWorks XSI-Actions server (com.broadsoft.xsi-actions/v2.0/user/<user>/...), which
-' 010_devEquipment's call-settings dialog (frmFeatures) reads and writes. The users, their passwords and
+' devEquipment's call-settings dialog (frmFeatures) reads and writes. The users, their passwords and
 ' enabled services come from XsiUsers.xml beside this program. It checks Basic credentials, lists the
 ' services, keeps what is PUT/POSTed per user (PUT merges the given fields, as XSI does), deletes Anywhere
 ' locations and changes the portal password; errors answer <ErrorInfo><summary>…</summary></ErrorInfo>.

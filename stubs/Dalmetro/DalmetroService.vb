@@ -1,5 +1,5 @@
 ' Stand-in for Dalmetro's NGN REST web service (https://<server>/dalmetro/rest/Customer/{c}/Extension/{d}?cti-info={pin}),
-' which 014_devDalmetro asks for the extension's CTI licence on Load. It is a licence check, so this
+' which devDalmetro asks for the extension's CTI licence on Load. It is a licence check, so this
 ' stand-in refuses every extension: it answers the JSON the device reads (description, message,
 ' licence, department) with no licence and a message naming the customer and extension asked for.
 ' HTTPS on this machine only, with DalmetroServer.pfx (a self-signed certificate for 127.0.0.1, made

@@ -1,4 +1,4 @@
-' Stands in for equBroadsoft3.dll, the product's BroadWorks PBX driver that 010_devEquipment loads as
+' Stands in for equBroadsoft3.dll, the product's BroadWorks PBX driver that devEquipment loads as
 ' equBroadsoft3.Equipment through UCClient.Interfaces.IEquipment (not in the repo).
 ' A small PBX in the process: the extensions, agents and location number in equBroadsoft3.xml beside this
 ' DLL; calls between them and to outside numbers that progress as a PBX reports them (EquipmentEvent

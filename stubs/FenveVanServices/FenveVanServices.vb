@@ -1,4 +1,4 @@
-' Stand-in for the two outside services 011_fenveVan talks to, on this machine only (http://127.0.0.1:8475/):
+' Stand-in for the two outside services fenveVan talks to, on this machine only (http://127.0.0.1:8475/):
 ' - the licence service (POST servicecheck.ws and validate.php): it refuses every request, naming the licence,
 '   serial and user that were asked for;
 ' - the CloudContacts REST API (cloudcontacts/api/v1/): POST access_token gives a token for a user name, and with

@@ -1,5 +1,5 @@
 // Stand-in for the host program's tooth-chart enums in Rallato.Common (Rallato.Common.Mouth).
-// Values as the paint-type code in 004_RallatoSharedNondb uses and documents them.
+// Values as the paint-type code in RallatoSharedNondb uses and documents them.
 using System;
 
 namespace Rallato.Common.Mouth

@@ -3,7 +3,7 @@ Imports System.Windows.Forms
 Imports Microsoft.Win32
 Imports UCClient
 
-' 014_devDalmetro on its devUC base (017_devUC), loaded through UCClient's loader as the programs load
+' devDalmetro on its devUC base (devUC), loaded through UCClient's loader as the programs load
 ' it, against the Dalmetro service stand-in (stubs/Dalmetro), which refuses every licence. Apart from
 ' the refusal itself, the tests begin behind the licence check (Device.LoadLicensed).
 <Collection("devDalmetro")>

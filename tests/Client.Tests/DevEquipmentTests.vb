@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports System.Windows.Forms
 Imports UCClient
 
-' 010_devEquipment, loaded through UCClient's loader, on the PBX stand-in (stubs/Equipment, equBroadsoft3),
+' devEquipment, loaded through UCClient's loader, on the PBX stand-in (stubs/Equipment, equBroadsoft3),
 ' the licence stand-in (stubs/Licensing, refuses) and the XSI stand-in (stubs/BroadWorksXsi). Apart from the
 ' licence refusal itself, the tests begin behind the licence checks (after Load's and READY's).
 Public Class DevEquipmentTests

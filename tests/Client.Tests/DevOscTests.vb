@@ -1,7 +1,7 @@
 Imports System.Windows.Forms
 Imports UCClient
 
-' 006_devOSC: the host's part (basOSC's branding and TempVars, frmConfig opened) done in-process.
+' devOSC: the host's part (basOSC's branding and TempVars, frmConfig opened) done in-process.
 Public Class DevOscTests
 
     ' The providers the control offers under a branding, as "Name=Id" (Branding Nothing when sPartner is Nothing).

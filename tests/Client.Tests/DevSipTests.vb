@@ -1,7 +1,7 @@
 Imports UCClient
 Imports devSip.PortSIP
 
-' 007_devSip, loaded through UCClient's loader as the programs load it, on the PortSIP stand-in
+' devSip, loaded through UCClient's loader as the programs load it, on the PortSIP stand-in
 ' (stubs/PortSip) and the licence-service stand-in (stubs/Licensing). Apart from the licence
 ' refusal itself, the tests begin behind the licence check (Device.LoadLine).
 <Collection("devSip")>

@@ -1,7 +1,7 @@
 Imports System.Windows.Forms
 Imports UCClient
 
-' 011_fenveVan, loaded through UCClient's loader, on the stand-ins of stubs/FenveVanServices (licence service:
+' fenveVan, loaded through UCClient's loader, on the stand-ins of stubs/FenveVanServices (licence service:
 ' refuses; CloudContacts API). Apart from the licence refusal itself, the tests begin behind the licence check
 ' (Device.LoadData, what Load does once the licence is granted).
 <Collection("fenveVan")>

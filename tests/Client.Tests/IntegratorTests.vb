@@ -199,7 +199,7 @@ Public Class IntegratorTests
     <Fact>
     Public Sub BuildPutsTheFenveVanAccountBesideTheProgram()
         ' With branding Device=FENVEVAN the program loads fenveVan.dll from its own folder (the build's, not the tests').
-        Dim sDir As String = Replace(Path.GetDirectoryName(GetType(Contacts).Assembly.Location), Path.Combine("tests", "Client.Tests"), Path.Combine("008_Integrator", "src"))
+        Dim sDir As String = Replace(Path.GetDirectoryName(GetType(Contacts).Assembly.Location), Path.Combine("tests", "Client.Tests"), Path.Combine("Integrator", "src"))
         Assert.True(File.Exists(Path.Combine(sDir, "Integrator.exe")))
         Assert.True(File.Exists(Path.Combine(sDir, "fenveVan.dll")))
     End Sub

@@ -2,7 +2,7 @@ Imports UCClient
 
 Public Class UCClientDataTests
 
-    ' 005's tray-menu item, its Text filled by Translate: a comma inside a value stays in that value.
+    ' Communicator's tray-menu item, its Text filled by Translate: a comma inside a value stays in that value.
     <Fact>
     Public Sub PacketTextAndPaths()
         Dim sText As String = New Translation().Translate("Exit <1>", False, "Acme, Inc", "")
@@ -29,11 +29,11 @@ Public Class UCClientDataTests
         Assert.Equal("202", xContact("Telephone\#2"))
         Assert.Equal("", xContact("Telephone\#3"))
 
-        ' A sub-packet is the parent's own element: a change through it shows in the parent (007's call records).
+        ' A sub-packet is the parent's own element: a change through it shows in the parent (devSip's call records).
         xItem.SubPacket("Call", False).Remove("CalledContact")
         Assert.False(xItem.HasValue("Call\CalledContact"))
 
-        ' Setting a sub-packet by name replaces it under that name (010's directory).
+        ' Setting a sub-packet by name replaces it under that name (devEquipment's directory).
         Dim xDir As New dbPacket("Directory")
         xDir.SubPacket("Dev201") = New dbPacket("Device", "Name=Ann")
         xDir.SubPacket("Dev201") = New dbPacket("Device", "Name=Bob")
@@ -53,7 +53,7 @@ Public Class UCClientDataTests
         Assert.Equal("{""A"":""1"",""B"":{""C"":""2""}}", xJson.ToJson(""))
     End Sub
 
-    ' One value, two spellings: 010's ConfigControl writes the server as IP, its device reads Ip; 007's frmContact
+    ' One value, two spellings: devEquipment's ConfigControl writes the server as IP, its device reads Ip; devSip's frmContact
     ' reads Address\Main\Postalcode. A name matches whatever its case, and a missing one is made as it is given.
     <Fact>
     Public Sub NamesMatchWhateverTheirCase()
@@ -105,18 +105,18 @@ Public Class UCClientDataTests
         Assert.Equal(xRows.InnerXml.Length, xCopy.InnerXml.Length)
         Assert.Equal(xRows.OuterXml, xRows.Clone("").OuterXml)
 
-        ' Rename keeps the content (007's contact form saves its packet as "Values").
+        ' Rename keeps the content (devSip's contact form saves its packet as "Values").
         Dim xChild As dbPacket = xRows.SubPacket(2)
         xChild.Rename("Values")
         Assert.True(xRows.HasSubPacket("Values"))
         Assert.Equal("bob", xRows("Values\DisplayName"))
 
-        ' ToStringName: what a combo shows (013's DialDevice items).
+        ' ToStringName: what a combo shows (UCClientUI's DialDevice items).
         xChild.ToStringName = "DisplayName"
         Assert.Equal("bob", xChild.ToString())
     End Sub
 
-    ' A call update merged into the stored record (007's PostConnectionEvent): empty values leave the stored ones.
+    ' A call update merged into the stored record (devSip's PostConnectionEvent): empty values leave the stored ones.
     <Fact>
     Public Sub MergeAndFromJson()
         Dim xStored As New dbPacket("Connection", "Id=C1,State=Ringing")
@@ -131,7 +131,7 @@ Public Class UCClientDataTests
         xStored.Merge(xVars, True)
         Assert.Equal("", xStored.SubPacket("Call\CallerContact\DisplayName").InnerText)
 
-        ' 011's cloud replies: a list under N gives N1, N2; a list in a list gives #1, #2.
+        ' fenveVan's cloud replies: a list under N gives N1, N2; a list in a list gives #1, #2.
         Dim xReply As dbPacket = dbPacket.FromJson("{""access_token"":""t1"",""Data"":[{""Name"":""Ann""},{""Name"":""Bob"",""Id"":7}],""Errors"":[[""Name missing""]]}")
         Assert.Equal("t1", xReply("access_token"))
         Assert.Equal("Bob", xReply.SubPacket("Data2", False)("Name"))
@@ -171,7 +171,7 @@ Public Class UCClientDataTests
         Assert.Equal(0, f.Count)
         Assert.True(New dbResult("PENDING").Pending)
 
-        ' A refusal built from a service's answer (010's and 011's ServiceCheck) has its code and text in the packet.
+        ' A refusal built from a service's answer (devEquipment's and fenveVan's ServiceCheck) has its code and text in the packet.
         Dim xAnswer As dbPacket = UCDatabase.StringToPacket("<Packet><Errors><Error>No CRM licence</Error></Errors></Packet>")
         xAnswer("ErrorCode") = "NOPERMISSION"
         xAnswer("Description") = xAnswer("Errors\Error")
@@ -179,7 +179,7 @@ Public Class UCClientDataTests
         Assert.Equal("NOPERMISSION", l.ErrorCode)
         Assert.Equal("No CRM licence", l.ErrorText)
 
-        ' A pending result made without a packet still takes values (007's PostPendingEvent).
+        ' A pending result made without a packet still takes values (devSip's PostPendingEvent).
         Dim p As New dbResult
         p.Packet.Value("PendingId") = "9"
         Assert.Equal("9", p("PendingId"))

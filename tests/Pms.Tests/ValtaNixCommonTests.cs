@@ -1,4 +1,4 @@
-// 003_ValtaNixCommon: each job through DataManager.Create as a plug-in calls it, over the seeded host database
+// ValtaNixCommon: each job through DataManager.Create as a plug-in calls it, over the seeded host database
 // (stubs/RallatoPersist/db, loaded by .ci/services).
 using System;
 using System.Collections.Generic;
