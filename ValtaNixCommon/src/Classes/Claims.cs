@@ -108,20 +108,11 @@ namespace ValtaNix.Common.Classes
         /// </summary>
         private void LoadSubscriberInfo()
         {
-            v_ClaimSubscriberInfo rec = null;
             this.ConnectionOpenCheck();
-            try
-            {
-                // ConnectionOpenCheck above runs first, so _connection is non-null by the time it
-                // is passed here.
-                rec = v_ClaimSubscriberInfo.DDP_GetClaimSubscriberInfoByGuid(this._claim_guid, this._connection);
-            }
-            catch (Exception)
-            {
-                // If the lookup throws, the exception reaches the caller and the getter does not
-                // set isSubscriberInfoLoaded, so a later read tries the lookup again.
-                throw;
-            }
+            // ConnectionOpenCheck above runs first, so _connection is non-null by the time it
+            // is passed here. If the lookup throws, the exception reaches the caller and the getter
+            // does not set isSubscriberInfoLoaded, so a later read tries the lookup again.
+            v_ClaimSubscriberInfo rec = v_ClaimSubscriberInfo.DDP_GetClaimSubscriberInfoByGuid(this._claim_guid, this._connection);
 
             this.Subscriber_Lastname = rec.Subscriber_lastname;
             this.Subscriber_Firstname = rec.Subscriber_firstname;
