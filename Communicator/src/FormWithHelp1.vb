@@ -333,7 +333,7 @@ succeeded:
         Dim HTCAPTION As Integer = &H2
 
         ' lParam packs the screen x coordinate in the low 16 bits and y in the high 16 bits.
-        Dim p As Point = New Point(CInt(lparam) And &HFFFF, CInt(lparam) >> 16 And &HFFFF)
+        Dim p As Point = New Point(CInt(lparam.ToInt64() << 48 >> 48), CInt(lparam.ToInt64() << 32 >> 48))
 
         ' Corners are tested before edges, and the top strip before the caption, so overlapping
         ' areas resolve to the resize hit.
