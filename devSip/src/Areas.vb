@@ -195,6 +195,7 @@ Module Areas
           If oCountry.Value("Code") = "86" AndAlso Left(sTemp, 1) = "1" Then
             sTemp = "86" & sTemp
 
+            If oTemp IsNot Nothing Then oTemp.Close()
             oTemp = GetLocationRes(sTemp)
 
           ElseIf oArea.Value("Digits", 0) = 0 Then
@@ -368,6 +369,11 @@ CheckRes:
 
     End If 'oTemp.HasRows
 
+    If oTemp IsNot Nothing Then
+      oTemp.Close()
+      oTemp = Nothing
+    End If
+
     '-- []Format
     '   C SA NNN N
     '   %A-NNN-NNNN
@@ -450,6 +456,7 @@ EndSub:
       oArea("LocationArea") = IIf(Len(oTemp("Code")) > 0, oTemp("StdAccess") & Mid(oTemp("Code"), Len(oTemp("CCode")) + 1), "")
       oArea("Country\InternationalAccess") = oTemp("InternationalAccess")
       oArea("Country\StdAccess") = oTemp("StdAccess") & ""
+      oTemp.Close()
     End If
 
     GetLocationFromTel = oArea
@@ -502,11 +509,13 @@ AskLocation:
         If Not vOK AndAlso oTemp("CCode") = sTemp AndAlso Len(sStd) > 0 AndAlso Mid(sTel, Len(sTemp) + 1, Len(sStd)) = sStd Then
           sTel = sTemp & Mid(sTel, Len(sTemp) + Len(sStd) + 1)
           vOK = True
+          oTemp.Close()
           GoTo AskLocation
         End If
 
         Return oTemp
       End If
+      If oTemp IsNot Nothing Then oTemp.Close()
 
       sTemp = Left(sTemp, Len(sTemp) - 1)
     Loop
@@ -525,6 +534,7 @@ AskLocation:
         If Not vOK AndAlso oTemp("CCode") = sTemp AndAlso Len(sStd) > 0 AndAlso Mid(sTel, Len(sTemp) + 1, Len(sStd)) = sStd Then
           sTel = sTemp & Mid(sTel, Len(sTemp) + Len(sStd) + 1)
           vOK = True
+          oTemp.Close()
           GoTo AskLocation
         End If
 
@@ -533,6 +543,7 @@ AskLocation:
 
         Return oTemp
       End If
+      If oTemp IsNot Nothing Then oTemp.Close()
 
       sTemp = Left(sTemp, Len(sTemp) - 1)
     Loop
@@ -568,6 +579,7 @@ EndSub:
         sTel = Mid(sTel, Len(sTemp) + 1)
         Return oTemp
       End If
+      oTemp.Close()
 
       sTemp = Left(sTemp, Len(sTemp) - 1)
     Loop
@@ -708,6 +720,8 @@ EndSub:
         Next
       End If
       oArea.Close()
+    Else
+      oArea.Close()
     End If
 
 
@@ -802,6 +816,8 @@ EndSub:
       sTel = "+" & sTemp
 
     End If
+
+    If oTemp IsNot Nothing Then oTemp.Close()
 
     Return sTel
 
