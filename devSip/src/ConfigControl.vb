@@ -144,6 +144,7 @@ L1:
             ii = ii + 1
             If ii Mod 10 = 0 Then Application.DoEvents()
         End While
+        locdata.Close()
         Me.locCountry.Enabled = True
         Me.locArea.Enabled = True
 
@@ -218,6 +219,7 @@ L1:
                 ar.Prefix = IIf(locdata.Item("StdAccess") & "" <> "1", locdata.Item("StdAccess") & "", "")
                 Me.locCountry.Items.Add(ar)
             End While
+            locdata.Close()
         End If
 
         If Val(m_Config.Value("LocationCountryId", Nothing)) > 0 Then
