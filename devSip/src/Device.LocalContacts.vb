@@ -80,7 +80,13 @@ L0:
         m_Contacts.SubPacket("Id" & sEntityId, True) = xValues.Clone("")
         ' The whole contact set is written on every save, and the file is overwritten rather than
         ' appended to.
+        On Error Resume Next
         My.Computer.FileSystem.WriteAllText(m_ContactFile, m_Contacts.OuterXml, False)
+        If Err.Number <> 0 Then
+            DealError(Err.Description & " @ SaveLocal")
+            Return New dbResult("FAILURE", "UNDERLYING", Err.Description)
+        End If
+        On Error GoTo L0
 
         xValues.Value("Id") = sEntityId 'reset for event
 
