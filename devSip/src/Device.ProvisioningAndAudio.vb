@@ -126,7 +126,7 @@ Partial Public Class Device
         Return New dbResult("SUCCESS")
 errorHandler:
         DealError(Err.Description & " @ AutoProvision")
-        Resume Next
+        Return New dbResult("FAILURE", "NOTAVAILABLE", "Provisioning failure")
     End Function
     Public Sub KeepAliveTimer(ByVal state As Object)
         On Error GoTo ErrorHandler
@@ -222,6 +222,7 @@ ErrorHandler:
 
         ' * See how to set the ring device
         idxFoundOut = 0
+        idxDeviceOut = -1
         For idxFrom = 0 To WaveOut.DeviceCount - 1
             Dim waveOutCapabilities As WaveOutCapabilities = WaveOut.GetCapabilities(idxFrom)
             num = InStr(m_SpeakerName, NiceDevice(waveOutCapabilities.ProductName), CompareMethod.Text)
@@ -280,7 +281,7 @@ errorHandler:
         Dim idx As Integer
         ' Strips numbered prefixes from 1 to 40, for example "2- USB Headset" becomes "USB
         ' Headset", so SDK names can match the configured names.
-        For idx = 1 To 40
+        For idx = 40 To 1 Step -1
             If InStr(sName, "" & idx & "- ", CompareMethod.Binary) > 0 Then
                 sName = Replace(sName, "" & idx & "- ", "")
             End If
