@@ -203,10 +203,12 @@ PropertyProcessing:
                         child.Value("Name") = drLibrary("Code") & " - " & drLibrary("Name")
                         res.Append(child)
                     End While
+                    drLibrary.Close()
                 Else
                     ' This message is logged only when the reader is Nothing.
                     AppendLog("Areas.lib not available", "")
                 End If
+                dbAreaLibrary.Close()
                 Return res
             Case "AREAS"
                 Dim res As New dbPacket("Areas")
@@ -235,9 +237,11 @@ PropertyProcessing:
                         child.Value("Name") = drLibrary("Code") & " - " & drLibrary("Name")
                         res.Append(child)
                     End While
+                    drLibrary.Close()
                 Else
                     AppendLog("Areas.lib not available", "")
                 End If
+                dbAreaLibrary.Close()
                 Return res
             ' Video control keys return Nothing through the end of the function.
             Case "LOCALVIDEOCONTROL", "REMOTEVIDEOCONTROL"
