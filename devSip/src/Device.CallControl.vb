@@ -413,7 +413,7 @@ Proceed:
         End If
 
         Dim oRSP As Connection
-        oRSP = GetConnection(ConnectionId, "Ringing")
+        oRSP = GetConnection(ConnectionId, "Ringing,Connected,Dialing,Ringback,Held,HeldXfer")
         If oRSP Is Nothing Then Return New dbResult("FAILURE", "NOENTITY")
 
         Dim nRV As Integer
@@ -474,7 +474,7 @@ Proceed:
 
         Dim oRSP As Connection = GetConnection("", "Connected")
         If (oRSP IsNot Nothing) Then
-            m_sdkLib.unHold(oRSP.Id)
+            Hold(oRSP.Id)
         End If
 
         Dim nRV As Integer = m_sdkLib.unHold(ConnectionId)
@@ -541,6 +541,8 @@ Proceed:
 
                 End If
 
+            Else
+                Return oPack
             End If
 
         Else
