@@ -49,7 +49,7 @@ Partial Public Class Device
                 m_ManagedBlind = False
                 m_DoubleBlind = False
                 m_CanDeflect = False
-            Case UCase(Left(gUserAgent, 9)) = "NETSAPIENS"
+            Case UCase(Left(gUserAgent, 10)) = "NETSAPIENS"
             ' This is reached only when no user-agent prefix above matched. It only logs the
             ' server and changes no flags.
             Case UCase(m_Server) = "DALMETRO.NET"
@@ -657,9 +657,6 @@ PROC_ERR:
 
         Dim Vars As New dbPacket("Packet")
 
-        EventNo = IIf(EventNo = 100000, 1, EventNo + 1)
-
-        Vars.Value("EventNo") = EventNo
         Vars.Value("Event") = "STATEUPDATE"
 
         m_State = UCase(sDeviceState)
@@ -704,6 +701,9 @@ PROC_ERR:
                 ReDim Preserve Connections(0)
             End SyncLock
         End If
+
+        EventNo = IIf(EventNo = 100000, 1, EventNo + 1)
+        Vars.Value("EventNo") = EventNo
 
         RaiseDeviceEvent(Vars)
 
