@@ -45,7 +45,7 @@ L1:
         Dim lList As String
         Dim lItem As String
         lList = "Company,Contact,Individual"
-        lList = Packet.Value("Source", lList)
+        If Not lPersonal Then lList = Packet.Value("Source", lList)
 
         ' Each type item keeps the untranslated name as its Id and the translated text as its
         ' Name. Selection and save go by Id, so translations never reach the stored Type.
@@ -271,7 +271,11 @@ L1:
         If MsgBox(m_device.QT("Are you sure you want to delete?", False, "", ""), MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton2, m_device.QT("Contact", False, "", "")) = MsgBoxResult.Yes Then
             Dim lResult As dbResult
             lResult = m_device.Delete("Contact", Id)
-            Me.Close()
+            If lResult.Success Then
+                Me.Close()
+            Else
+                MsgBox(m_device.QT("Could not delete contact", False, "", "") & ": " & lResult.ErrorText, MsgBoxStyle.Exclamation, m_device.QT("Contact", False, "", ""))
+            End If
         End If
 
     End Sub
