@@ -174,7 +174,7 @@ L0:
 
 		Dim y As Integer
 
-		For y = 1 To 40
+		For y = 40 To 1 Step -1
 			If InStr(sName, y & "- ") > 0 Then sName = Replace(sName, y & "- ", "")
 		Next y
 
