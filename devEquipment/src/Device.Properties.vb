@@ -180,6 +180,8 @@ Partial Public Class Device
                 Else
                     PostEventError("Areas.lib not available")
                 End If
+                If reader IsNot Nothing Then reader.Close()
+                LocalConn.Close()
                 Return Countries
             Case "AREAS"
                 Dim Areas As New dbPacket("Areas")
@@ -211,6 +213,8 @@ Partial Public Class Device
                 Else
                     PostEventError("Areas.lib not available")
                 End If
+                If reader IsNot Nothing Then reader.Close()
+                LocalConn.Close()
                 Return Areas
             Case "ACDGROUPS"
                 Return m_Equipment.GetProperty("AcdGroups")
