@@ -199,6 +199,7 @@ EndSub:
         End If
         ' Whatever ConfigTemp holds when the dialog closes is returned as the SUCCESS payload.
         F.ShowDialog()
+        F.Dispose()
 
         Return New dbResult("SUCCESS", ConfigTemp)
         Exit Function
