@@ -38,7 +38,7 @@ Partial Public Class Device
         ' id.
         sDevice = Left(sDevice, InStr(sDevice & "@", "@") - 1)
 
-        SyncLock m_AllConnections
+        SyncLock m_AllConnectionsLock
             For Each clsConx As clsConnection In m_AllConnections
                 If (Not clsConx Is Nothing) AndAlso (Len(clsConx.Connection) <> 0) Then
                     If clsConx.Device = sDevice Then

@@ -184,7 +184,7 @@ licerror:                   If Len(sError) > 0 Then
                     Case "UPDATE"
                         Packet.Value("Direction") = Left(Packet.Value("Direction"), 1)
                         '-Remove the Call details, don't want that here.
-                        SyncLock m_AllConnections.SyncRoot
+                        SyncLock m_AllConnectionsLock
                             Packet.Remove("Call")
                             FirstAddContact(Packet, "Caller")
                             FirstAddContact(Packet, "Called")
@@ -247,7 +247,7 @@ licerror:                   If Len(sError) > 0 Then
                             End SyncLock
                         End If
                     Case "REMOVE"
-                        SyncLock m_AllConnections.SyncRoot
+                        SyncLock m_AllConnectionsLock
                             For i As Integer = 0 To UBound(m_AllConnections)
                                 If m_AllConnections(i) Is Nothing Then Continue For
                                 If (m_AllConnections(i).Value("Connection") = Packet.Value("Connection")) Then

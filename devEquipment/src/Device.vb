@@ -36,6 +36,7 @@ Partial Public Class Device
     ''' </summary>
     Private m_DirectoryResync As Integer = 1440 'Minutes - 24 hours
     Private m_AllConnections(0) As clsConnection
+    Private ReadOnly m_AllConnectionsLock As New Object
     Private WithEvents m_DirTimer As System.Threading.Timer
     '***NEW for NG
     Friend m_DevTelephony As UCClient.Interfaces.IDeviceTelephony = Nothing
