@@ -429,7 +429,7 @@ Failed:
     If Len(xP.Value("AccountId", Nothing)) = 0 Then xP.Value("AccountId", Nothing) = m_Id
 
     'Remove all connections attached to this
-    If sDeviceState = "ONHOOK" AndAlso Not m_MultiDev AndAlso UBound(Connections) > 0 Then
+    If m_State = "ONHOOK" AndAlso Not m_MultiDev AndAlso UBound(Connections) > 0 Then
       SyncLock Connections.SyncRoot
         For Each Conn As Connection In Connections
           If Conn Is Nothing Then Continue For
