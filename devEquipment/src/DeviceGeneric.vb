@@ -77,8 +77,8 @@ Partial Public Class Device
                         ' the new connection.
                         ReDim Preserve Connections(i)
                         Connections(i) = New Connection
-                        Connections(i).Value("Start") = Now.ToUniversalTime
                     End If
+                    Connections(i).Value("Start") = Now.ToUniversalTime
                     Connections(i).Value("Id") = ConnId
                     Connections(i).Value("_LocalStart") = Now
                     'We need to pre-set the direction so we know if its internal.
@@ -168,23 +168,21 @@ Partial Public Class Device
 
             sDevState = "ONHOOK"
             If m_State = "OFFLINE" Then sDevState = m_State
-            ' Every branch exits the loop, so only the first slot decides. A blank first slot
-            ' leaves ONHOOK, or OFFLINE when the device is offline.
+            ' Every used slot is checked. RINGING wins over HELD, which wins over OFFHOOK. With no
+            ' used slot the state stays ONHOOK, or OFFLINE when the device is offline.
             For i = 1 To UBound(Connections)
-                If Connections(i) Is Nothing Then Exit For
-                If Len(Connections(i).Id) = 0 Then Exit For
+                If Connections(i) Is Nothing Then Continue For
+                If Len(Connections(i).Id) = 0 Then Continue For
                 Select Case Connections(i).State
                     Case "RINGING"
                         sDevState = "RINGING"
                         Exit For
                     Case "HELD", "HELDXFER"
                         sDevState = "HELD"
-                        Exit For
                     Case Else
                         If sDevState <> "HELD" Then
                             sDevState = "OFFHOOK"
                         End If
-                        Exit For
                 End Select
             Next
 
@@ -200,8 +198,10 @@ Partial Public Class Device
         ' gone.
         If sState = "CLEARED" And Len(m_ActiveConnectionId) = 0 Then Vars.Value("Reset") = "1"
         ' EventNo runs from 1 to 100000 and then wraps to 1. Peer events share the same counter.
-        EventNo = IIf(EventNo = 100000, 1, EventNo + 1)
-        Vars.Value("EventNo") = EventNo
+        SyncLock syncDeviceEvent
+            EventNo = IIf(EventNo = 100000, 1, EventNo + 1)
+            Vars.Value("EventNo") = EventNo
+        End SyncLock
         If Len(Vars.Value("AccountId")) = 0 Then Vars.Value("AccountId") = m_Id
         RaiseDeviceEvent(Vars)
         Return
@@ -384,8 +384,10 @@ Err_:
         On Error GoTo Err_
 
         If Vars Is Nothing Then Vars = New UCClient.dbPacket("Packet")
-        EventNo = IIf(EventNo = 100000, 1, EventNo + 1)
-        Vars.Value("EventNo") = EventNo
+        SyncLock syncDeviceEvent
+            EventNo = IIf(EventNo = 100000, 1, EventNo + 1)
+            Vars.Value("EventNo") = EventNo
+        End SyncLock
         Vars.Value("Event") = "PEERUPDATE"
         ' A "+" in the peer id is turned into "_".
         Vars.Value("Id") = Replace(sId, "+", "_")
