@@ -40,9 +40,9 @@ L1:             Dim sDomain As String = m_Config.Value("User")
                 ' the list. The list value is only the fallback.
                 m_Config.Value("Ip") = m_Device.m_Branding2.GetText("EWS-" & sDomain, m_Config.Value("Ip"))
                 m_Config.Value("Xsi") = m_Device.m_Branding2.GetText("XSI-" & sDomain, m_Config.Value("Xsi"))
-L2:             If UCase(Strings.Right(m_Config.Value("User"), 15)) = "VMLAB.VELTEREN.NL" Then
+L2:             If UCase(Strings.Right(m_Config.Value("User"), 17)) = "VMLAB.VELTEREN.NL" Then
                     m_Config.Value("Ip") = "apps.vmlab.velteren.nl"
-                ElseIf UCase(Strings.Right(m_Config.Value("User"), 13)) = "LAB.VELTEREN.NL" Then
+                ElseIf UCase(Strings.Right(m_Config.Value("User"), 15)) = "LAB.VELTEREN.NL" Then
                     m_Config.Value("Ip") = "prov.lab.velteren.nl"
                 ElseIf UCase(Strings.Left(m_Config.Value("User"), 4)) = "LAB:" Then
                     m_Config.Value("Ip") = m_Device.m_Branding2.GetText("LAB-EWS", m_Config.Value("Ip"))
@@ -377,6 +377,7 @@ L2:     While dr.Read
                 Application.DoEvents()
             End If
         End While
+        dr.Close()
         locCountry.Enabled = True
         locArea.Enabled = True
         Dim sAreaId As String
@@ -450,6 +451,7 @@ DealError:
 
     Private Sub txtPassword_TextChanged(sender As Object, e As EventArgs) Handles txtPassword.TextChanged, txtDevice.TextChanged
         On Error GoTo DealError
+        If bIgnoreChange Then Exit Sub
 ' Any edit that moves user or password away from the stored values resets PasswordFail to "0".
 L0:     If txtPassword.Text = DecodeText(Trim(m_Config.Value("Password"))) And txtDevice.Text = m_Config.Value("User") Then
         Else
