@@ -21,7 +21,7 @@ Partial Class frmFeatures
         On Error GoTo EH
 
         'default XML request payload as a byte array
-        Dim b As Byte() = System.Text.Encoding.ASCII.GetBytes(sXml)
+        Dim b As Byte() = System.Text.Encoding.UTF8.GetBytes(sXml)
 
         ' When the service list is loaded, a GET for a disabled service returns an empty packet
         ' without contacting the server. A service missing from the list falls back to "0".
@@ -73,6 +73,7 @@ Partial Class frmFeatures
             ' Location may be relative, so it is resolved against the URI that returned the 302.
             Dim uNext As New Uri(uPrev, wRsp.Headers.Item("Location"))
             wReq = CType(WebRequest.Create(uNext), HttpWebRequest)
+            wReq.AllowAutoRedirect = False
             wReq.Method = sMethod
             If IsSameOrigin(uPrev, uNext) Then wReq.Credentials = m_cred
             wReq.Proxy = net.WebRequest.GetSystemWebProxy
@@ -85,6 +86,7 @@ Partial Class frmFeatures
                 stream.Close()
             End If
             wRsp = GetResponse(wReq)
+            If wRsp Is Nothing Then Return New dbPacket
         End If
 
 
@@ -98,13 +100,13 @@ Partial Class frmFeatures
         Dim sRxml As String = reader.ReadToEnd()
         reader.Close()
         streamResp.Close()
-        wRsp.Close()
 
         'translate reply into Packet object
         XsiRequest = StringToPacket(sRxml)
         ' Only replies with status 400 or above add their "summary" to sErr. Each message goes on
         ' a new line after any text already in sErr.
         If wRsp.StatusCode >= 400 Then sErr &= IIf(Len(sErr) > 0, vbCrLf, "") & XsiRequest.Value("summary")
+        wRsp.Close()
         Exit Function
 EH:
         ' Resume Next carries on after the failing statement. If the failure came before the
@@ -155,6 +157,7 @@ EH:
             Dim uNext As New Uri(uPrev, wRsp.Headers.Item("Location"))
             wReq = CType(WebRequest.Create(uNext), HttpWebRequest)
             wReq.Method = "DELETE"
+            wReq.AllowAutoRedirect = False
             If IsSameOrigin(uPrev, uNext) Then wReq.Credentials = m_cred
             wRsp = CType(wReq.GetResponse, net.HttpWebResponse)
         End If
