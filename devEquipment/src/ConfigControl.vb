@@ -667,6 +667,7 @@ errHandler:
                 Application.DoEvents()
             End If
         End While
+        Rd2.Close()
 
         locCountry.Enabled = True : locArea.Enabled = True
         Dim sLocationAreaId As String = m_Config.Value("LocationAreaId")
@@ -711,6 +712,7 @@ errHandler:
             oCountry.StdAccess = Rd.Item("StdAccess") & ""
             locCountry.Items.Add(oCountry)
         End While
+        Rd.Close()
 
         Exit Sub
 

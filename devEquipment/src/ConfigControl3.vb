@@ -144,6 +144,7 @@ Out_:
                 Application.DoEvents()
             End If
         End While
+        Reader.Close()
         locCountry.Enabled = True
         locArea.Enabled = True
         Dim sSelId As String
@@ -200,6 +201,7 @@ Out_:
 
             locCountry.Items.Add((loc))
         End While
+        Reader.Close()
     End Sub
 
 End Class

@@ -299,6 +299,7 @@ L3:             c4.Id = dr("Id")
                 m_IntAccess = dr("InternationalAccess")
                 m_StdAccess = dr("StdAccess")
             End While
+            dr.Close()
         End If
         cmd = New SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & c4.Id & " and not NonGeographic order by Area.Name", gLocConn)
         dr = cmd.ExecuteReader
@@ -327,6 +328,7 @@ L3:             c4.Id = dr("Id")
                 Application.DoEvents()
             End If
         End While
+        dr.Close()
         locArea.Enabled = True
         locArea.Text = tLocation
         Exit Sub
@@ -434,6 +436,7 @@ L4:             oCountry.Id = dr("Id")
                 oCountry.Prefix = IIf(dr("StdAccess") & "" <> "1", dr("StdAccess") & "", "")
                 locCountry.Items.Add(oCountry)
             End While
+            dr.Close()
         End If
 ' A stored country id takes precedence over the branding default.
 L5:     If Val(m_Config.Value("LocationCountryId")) > 0 Then

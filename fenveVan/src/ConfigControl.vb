@@ -390,6 +390,7 @@ dbg_start:
                 Application.DoEvents()
             End If
         Loop
+        dbReader.Close()
 
         locCountry.Enabled = True
         locArea.Enabled = True
@@ -447,6 +448,7 @@ dbg_start:
             l.StdAccess = gLocReader("StdAccess") & ""
             locCountry.Items.Add(l)
         Loop
+        gLocReader.Close()
 
     End Sub
 

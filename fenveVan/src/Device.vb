@@ -1274,9 +1274,11 @@ EndErrorHandler:
                         xCountry.Value("Name") = mdbReader1!Code & " - " & mdbReader1!Name
                         xCountries.Append(xCountry)
                     End While
+                    mdbReader1.Close()
                 Else
                     PostEventError("Areas.lib not available")
                 End If
+                xLocConn.Close()
                 Return xCountries
             Case "AREAS"
                 Dim xAreas As dbPacket
@@ -1300,9 +1302,11 @@ EndErrorHandler:
                         xArea.Value("Name") = mdbReader1!Code & " - " & mdbReader1!Name
                         xAreas.Append(xArea)
                     End While
+                    mdbReader1.Close()
                 Else
                     PostEventError("Areas.lib not available")
                 End If
+                xLocConn.Close()
                 Return xAreas
         End Select
         Return Nothing
