@@ -81,7 +81,13 @@ Failed:
 
         m_Contacts.Value("Id" & sEntityId) = ""
         ' The file is overwritten with the list as it stands after the removal.
+        On Error Resume Next
         My.Computer.FileSystem.WriteAllText(m_ContactFile, m_Contacts.OuterXml, False)
+        If Err.Number <> 0 Then
+            DealError(Err.Description & " @ DeleteLocal")
+            Return New dbResult("FAILURE", "UNDERLYING", Err.Description)
+        End If
+        On Error GoTo Failed
         PostEvent("CONTACTREMOVE", New dbPacket("Packet", "Id=" & sEntityId))
         Return New dbResult("SUCCESS")
 
@@ -167,7 +173,13 @@ Failed:
         m_Contacts.SubPacket("Id" & sEntityId, True) = xValues.Clone("")
         ' The whole list is rewritten to the file, replacing its contents, before the update event
         ' is posted.
+        On Error Resume Next
         My.Computer.FileSystem.WriteAllText(m_ContactFile, m_Contacts.OuterXml, False)
+        If Err.Number <> 0 Then
+            DealError(Err.Description & " @ SaveLocal")
+            Return New dbResult("FAILURE", "UNDERLYING", Err.Description)
+        End If
+        On Error GoTo Failed
         xValues.Value("Id") = sEntityId
         PostEvent("CONTACTUPDATE", xValues)
 

@@ -412,7 +412,13 @@ EndSub:
         ' The entry is cleared in memory, then the whole contact packet overwrites m_ContactFile.
         m_Contacts.Value("Id" & sEntityId) = ""
 
+        On Error Resume Next
         My.Computer.FileSystem.WriteAllText(m_ContactFile, m_Contacts.OuterXml, False)
+        If Err.Number <> 0 Then
+            Common.DealError(Err.Description & " @ DeleteLocal")
+            Return New UCClient.dbResult("FAILURE", "UNDERLYING", Err.Description)
+        End If
+        On Error GoTo OnError
 
         PostEvent("CONTACTREMOVE", New UCClient.dbPacket("Packet", "Id=" & sEntityId))
 

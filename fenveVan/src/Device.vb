@@ -405,7 +405,13 @@ EndErrorHandler:
 
         If m_Cloud Then Return CloudDelete(sType, sEntityId)
         m_Contacts.Value("Id" & sEntityId) = ""
+        On Error Resume Next
         My.Computer.FileSystem.WriteAllText(m_ContactFile, m_Contacts.OuterXml, False)
+        If Err.Number <> 0 Then
+            Common.DealError(Err.Description & " @ DeleteLocal")
+            Return New dbResult("FAILURE", "UNDERLYING", Err.Description)
+        End If
+        On Error GoTo ErrorHandler
         PostEvent("CONTACTREMOVE", New dbPacket("Packet", "Id=" & sEntityId))
         Return New dbResult("SUCCESS")
 
@@ -471,7 +477,13 @@ EndErrorHandler:
         If Len(sEntityId) = 0 Then sEntityId = Common.GetGuid(False)
         xValues.Value("Id") = sEntityId
         m_Contacts.SubPacket("Id" & sEntityId, True) = xValues.Clone("")
+        On Error Resume Next
         My.Computer.FileSystem.WriteAllText(m_ContactFile, m_Contacts.OuterXml, False)
+        If Err.Number <> 0 Then
+            Common.DealError(Err.Description & " @ SaveLocal")
+            Return New dbResult("FAILURE", "UNDERLYING", Err.Description)
+        End If
+        On Error GoTo ErrorHandler
 
         xValues.Value("Id") = sEntityId
         PostEvent("CONTACTUPDATE", xValues)
