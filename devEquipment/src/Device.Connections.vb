@@ -415,8 +415,6 @@ Failed:
 
     'Post the event to the front-end
     Dim xP As New dbPacket("Packet")
-    EventNo = CInt(IIf(EventNo = 100000, 1, EventNo + 1))       'If I value to 100000 then reset to 1
-    xP.Value("EventNo", Nothing) = EventNo 'Event number
     xP.Value("Event", Nothing) = "STATEUPDATE"
     ' m_State is updated before the connections are cleared, so a repeat ONHOOK call exits at the
     ' check above and cannot remove connections twice.
@@ -438,9 +436,8 @@ Failed:
           Dim xP2 As dbPacket = Conn.Clone("")
           xP2.Value("AccountId", Nothing) = m_Id
           xP2.Value("Event", Nothing) = "CONNECTIONREMOVE"
-          ' Each removal takes a number after the one already given to the STATEUPDATE packet.
-          ' With EventNo 10, the state packet gets 11 and two removals get 12 and 13, but the
-          ' state packet is raised last.
+          ' Each removal is numbered before the STATEUPDATE packet, which is raised last. With
+          ' EventNo 10, two removals get 11 and 12 and the state packet 13.
           EventNo = CInt(IIf(EventNo = 100000, 1, EventNo + 1))
           xP2.Value("EventNo", Nothing) = EventNo 'Event number
           RaiseDeviceEvent(xP2)
@@ -449,6 +446,8 @@ Failed:
         ReDim Preserve Connections(0)
       End SyncLock
     End If
+    EventNo = CInt(IIf(EventNo = 100000, 1, EventNo + 1))       'If I value to 100000 then reset to 1
+    xP.Value("EventNo", Nothing) = EventNo 'Event number
     RaiseDeviceEvent(xP)
     Exit Sub
 Failed:

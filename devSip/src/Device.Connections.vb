@@ -673,7 +673,7 @@ PROC_ERR:
 
         ' When going on-hook as a single device, each valid connection first gets its own numbered
         ' CONNECTIONREMOVE event. The STATEUPDATE is raised only after that.
-        If sDeviceState = "ONHOOK" AndAlso m_MultiDev = False AndAlso UBound(Connections) > 0 Then
+        If m_State = "ONHOOK" AndAlso m_MultiDev = False AndAlso UBound(Connections) > 0 Then
 
             Dim rConn As Connection
             Dim PostingPacket As dbPacket

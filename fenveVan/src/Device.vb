@@ -2121,8 +2121,6 @@ EndErrorHandler:
 
         If m_State = UCase(sDeviceState) Then Exit Sub
         Dim xPacket As dbPacket = New dbPacket("Packet")
-        EventNo = IIf(EventNo = 100000, 1, EventNo + 1)
-        xPacket.Value("EventNo") = EventNo
         xPacket.Value("Event") = "STATEUPDATE"
         m_State = UCase(sDeviceState)
         xPacket.Value("State") = m_State
@@ -2131,7 +2129,7 @@ EndErrorHandler:
             xPacket.Value("Availability") = m_Availability
         End If
         If Len(xPacket.Value("AccountId")) = 0 Then xPacket.Value("AccountId") = m_Id
-        If sDeviceState = "ONHOOK" AndAlso m_MultiDev = False Then
+        If m_State = "ONHOOK" AndAlso m_MultiDev = False Then
             If UBound(Connections) > 0 Then
                 Dim xData As dbPacket
                 SyncLock Connections.SyncRoot
@@ -2150,6 +2148,8 @@ NextConnection:
                 End SyncLock
             End If
         End If
+        EventNo = IIf(EventNo = 100000, 1, EventNo + 1)
+        xPacket.Value("EventNo") = EventNo
         RaiseDeviceEvent(xPacket)
         Return
     End Sub
