@@ -84,9 +84,9 @@ Partial Public Class Device
                         ' we need to add a new connection. 
                         ReDim Preserve Connections(i)
                         Connections(i) = New Connection
-                        ' Start is stored in UTC, while _LocalStart below is local time.
-                        Connections(i).Value("Start") = Now.ToUniversalTime
                     End If
+                    ' Start is stored in UTC, while _LocalStart below is local time.
+                    Connections(i).Value("Start") = Now.ToUniversalTime
                     Connections(i).Value("Id") = ConnId
                     Connections(i).Value("_LocalStart") = Now
                     ' Direction is set only on first sight of a call, so later state changes
@@ -167,9 +167,9 @@ Partial Public Class Device
 
             sidleState = "ONHOOK"
             If m_State = "OFFLINE" Then sidleState = m_State
-            ' Every branch exits the loop, so the lowest-indexed live connection alone sets the
-            ' line state. With no live connection the line stays ONHOOK, or OFFLINE while the
-            ' device is offline.
+            ' Every live connection is checked. RINGING wins over HELD, which wins over OFFHOOK.
+            ' With no live connection the line stays ONHOOK, or OFFLINE while the device is
+            ' offline.
             For i = 1 To UBound(Connections)
                 If Not (Connections(i) Is Nothing) AndAlso Len(Connections(i).Id) Then
                     Select Case Connections(i).State
@@ -179,10 +179,8 @@ Partial Public Class Device
                             Exit For
                         Case "HELD", "HELDXFER"
                             sidleState = "HELD"
-                            Exit For
                         Case Else
                             If sidleState <> "HELD" Then sidleState = "OFFHOOK"
-                            Exit For
                     End Select
                 End If
             Next

@@ -2218,8 +2218,8 @@ EndErrorHandler:
                     Else
                         ReDim Preserve Connections(i)
                         Connections(i) = New Connection
-                        Connections(i).Value("Start") = Now.ToUniversalTime
                     End If
+                    Connections(i).Value("Start") = Now.ToUniversalTime
                     Connections(i).Value("Id") = ConnId
                     Connections(i).Value("_LocalStart") = Now
                     If Not Connections(i).HasValue("Direction") Then
@@ -2295,10 +2295,8 @@ EndErrorHandler:
                         GoTo DoneState
                     Case "HELD", "HELDXFER"
                         sDeviceState = "HELD"
-                        GoTo DoneState
                     Case Else
                         If sDeviceState <> "HELD" Then sDeviceState = "OFFHOOK"
-                        GoTo DoneState
                 End Select
 NextConnection:
             Next
