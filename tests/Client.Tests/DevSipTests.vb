@@ -36,6 +36,8 @@ Public Class DevSipTests
     Public Sub New()
         Dim sDll As String = GetType(devSip.Device).Assembly.Location
         devSip.devSIPGlobal.gCurrPath = IO.Path.GetDirectoryName(sDll) & "\"
+        ' The SIP log is shared by every account and emptied at 10000 characters: each test starts it empty.
+        GetType(devSip.devSIPGlobal).GetField("gSipLog", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).SetValue(Nothing, "")
         Dim xConfig As New dbPacket("Accounts")
         xConfig.Append(New dbPacket("Account", "Id=sip" & Guid.NewGuid.ToString("N") & ",Class=devSip.Device,Server=sip.test,Device=201,Username=201,Proxy=127.0.0.1:5060," &
             "TrunkAccess=9,LocationAreaId=4420,LocationArea=020,LocationCountry=44,LocationCountryId=220,MaxExtLength=4,Password=" & Common.EncodeText("pw")))
@@ -189,8 +191,11 @@ Public Class DevSipTests
         Assert.True(m_Sip.Hold(sId).Success)
         WaitEvent("Event=CONNECTIONUPDATE,State=HELD,ConnectionId=" & sId)
         WaitEvent("Event=STATEUPDATE,State=HELD")
+        ' Taking the held call back holds the call that is connected meanwhile.
+        Dim sOther As String = Answered("203")
         Assert.True(m_Sip.Unhold(sId).Success)
         Assert.Equal("CONNECTED", m_Sip.GetConnection(sId).State)
+        Assert.Equal("HELD", m_Sip.GetConnection(sOther).State)
     End Sub
 
     <Fact>
@@ -339,6 +344,14 @@ Public Class DevSipTests
         Assert.True(m_Sip.Delete("Contact", sId).Success)
         WaitEvent("Event=CONTACTREMOVE,Id=" & sId)
         Assert.DoesNotContain("Alice Example", IO.File.ReadAllText(sFile))
+        ' A contact file that cannot be written fails the save.
+        Dim sKept As String = IO.File.ReadAllText(sFile)
+        IO.File.Delete(sFile) : IO.Directory.CreateDirectory(sFile)
+        Try
+            Assert.Equal("UNDERLYING", m_Sip.Save("Contact", "", xContact).ErrorCode)
+        Finally
+            IO.Directory.Delete(sFile) : IO.File.WriteAllText(sFile, sKept)
+        End Try
     End Sub
 
     <Fact>
