@@ -819,12 +819,12 @@ namespace ValtaNix.Common.Classes
                 cmd.Connection.Open();
 
             cmd.CommandText = sql;
-            IDataParameter g = cmd.CreateParameter();
-            IDataParameter t = cmd.CreateParameter();
-            g.Value = GUID ?? "";
-            t.Value = text;
-            cmd.Parameters.Add(g);
-            cmd.Parameters.Add(t);
+            IDataParameter guidParam = cmd.CreateParameter();
+            IDataParameter textParam = cmd.CreateParameter();
+            guidParam.Value = GUID ?? "";
+            textParam.Value = text;
+            cmd.Parameters.Add(guidParam);
+            cmd.Parameters.Add(textParam);
             IDataReader r = null;
             try
             {
@@ -850,12 +850,12 @@ namespace ValtaNix.Common.Classes
                 {
                     sql = "call admin.sp_addpatientnote(?, ?)";
                     cmd.CommandText = sql;
-                    g = cmd.CreateParameter();
-                    t = cmd.CreateParameter();
-                    g.Value = GUID ?? "";
-                    t.Value = text.Trim('\r', '\n');
-                    cmd.Parameters.Add(g);
-                    cmd.Parameters.Add(t);
+                    guidParam = cmd.CreateParameter();
+                    textParam = cmd.CreateParameter();
+                    guidParam.Value = GUID ?? "";
+                    textParam.Value = text.Trim('\r', '\n');
+                    cmd.Parameters.Add(guidParam);
+                    cmd.Parameters.Add(textParam);
                     using (r = cmd.ExecuteReader())
                     {
                         success = true;
@@ -942,17 +942,17 @@ namespace ValtaNix.Common.Classes
                 cmd.Connection.Open();
 
             cmd.CommandText = "Call admin.sp_createpatient(?, ?, ?, ?)";
-            IDataParameter f = cmd.CreateParameter();
-            IDataParameter l = cmd.CreateParameter();
-            IDataParameter p = cmd.CreateParameter();
+            IDataParameter fnameParam = cmd.CreateParameter();
+            IDataParameter lnameParam = cmd.CreateParameter();
+            IDataParameter providerParam = cmd.CreateParameter();
             IDataParameter id = cmd.CreateParameter();
-            f.Value = fname;
-            l.Value = lname;
-            p.Value = provider;
+            fnameParam.Value = fname;
+            lnameParam.Value = lname;
+            providerParam.Value = provider;
             id.Value = linktoid;
-            cmd.Parameters.Add(f);
-            cmd.Parameters.Add(l);
-            cmd.Parameters.Add(p);
+            cmd.Parameters.Add(fnameParam);
+            cmd.Parameters.Add(lnameParam);
+            cmd.Parameters.Add(providerParam);
             cmd.Parameters.Add(id);
 
             IDataReader r = null;
@@ -997,12 +997,12 @@ namespace ValtaNix.Common.Classes
                 cmd.Connection.Open();
 
             cmd.CommandText = "Call admin.sp_createpatientfromappt(?, ?)";
-            IDataParameter p = cmd.CreateParameter();
-            IDataParameter l = cmd.CreateParameter();
-            p.Value = apptid;
-            l.Value = linktoid;
-            cmd.Parameters.Add(p);
-            cmd.Parameters.Add(l);
+            IDataParameter apptParam = cmd.CreateParameter();
+            IDataParameter linkParam = cmd.CreateParameter();
+            apptParam.Value = apptid;
+            linkParam.Value = linktoid;
+            cmd.Parameters.Add(apptParam);
+            cmd.Parameters.Add(linkParam);
 
             IDataReader r = null;
             try
