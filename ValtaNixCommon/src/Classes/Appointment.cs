@@ -293,8 +293,7 @@ namespace ValtaNix.Common.Classes
                 {
                     if (_connection == null)
                     {
-                        Manager m = new Manager();
-                        _connection = m.CreateConnection();
+                        _connection = new Manager().CreateConnection();
                     }
 
                     v_Patient p = (v_Patient)_connection.GetEntity<v_Patient>(Patient_id);
@@ -319,8 +318,7 @@ namespace ValtaNix.Common.Classes
                 {
                     if (_connection == null)
                     {
-                        Manager m = new Manager();
-                        _connection = m.CreateConnection();
+                        _connection = new Manager().CreateConnection();
                     }
 
                     v_Provider p = (v_Provider)_connection.GetEntity<v_Provider>(Provider_id);
@@ -344,8 +342,7 @@ namespace ValtaNix.Common.Classes
                 {
                     if (_connection == null)
                     {
-                        Manager m = new Manager();
-                        _connection = m.CreateConnection();
+                        _connection = new Manager().CreateConnection();
                     }
 
                     v_Staff s = (v_Staff)_connection.GetEntity<v_Staff>(Staff_id);
@@ -370,8 +367,7 @@ namespace ValtaNix.Common.Classes
                 {
                     if (_connection == null)
                     {
-                        Manager m = new Manager();
-                        _connection = m.CreateConnection();
+                        _connection = new Manager().CreateConnection();
                     }
 
                     vNoteRec_Appt n = (vNoteRec_Appt)_connection.GetEntity<vNoteRec_Appt>(Appointment_id);
@@ -503,8 +499,7 @@ namespace ValtaNix.Common.Classes
         {
             if (_connection == null)
             {
-                Manager m = new Manager();
-                _connection = m.CreateConnection();
+                _connection = new Manager().CreateConnection();
             }
             return _appointment.Save(note, _connection);
         }

@@ -49,8 +49,7 @@ namespace ValtaNix.Common.Classes
         {
             if (_connection == null)
             {
-                Rallato.Persist.Core.Manager p = new Rallato.Persist.Core.Manager();
-                _connection = p.CreateConnection();
+                _connection = new Rallato.Persist.Core.Manager().CreateConnection();
             }
         }
 

@@ -27,8 +27,7 @@ namespace ValtaNix.Common.Classes
         {
             // Loading by ID opens a new connection here, and that connection is kept in
             // _connection for the life of the object.
-            Manager db = new Manager();
-            _connection = db.CreateConnection();
+            _connection = new Manager().CreateConnection();
             _categoryRec = _connection.GetEntity<eDexCategoryRecord>(id);
         }
 
