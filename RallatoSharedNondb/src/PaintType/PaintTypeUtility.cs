@@ -148,8 +148,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							// we now compare chars or strings
 							if (isLetter1 && isLetter2)
 							{
-								char lc1 = Char.ToLower(s1[i1]);
-								result = lc1.CompareTo(Char.ToLower(s2[i2]));
+								result = Char.ToLower(s1[i1]).CompareTo(Char.ToLower(s2[i2]));
 							}		
 							else
 							{
@@ -1044,10 +1043,8 @@ namespace Rallato.Shared.Nondb.PaintType
 
 			// Read all file names
 			string[] files = Directory.GetFiles(sourceFolder);
-			// IComparer
-			KeyComparer kc = new KeyComparer();
 			// Sort filename using IComparer
-			Array.Sort(files, kc);
+			Array.Sort(files, new KeyComparer());
 			// Traverse all files of the directory
 			for (int x = 0; x < files.Length; x++)
 			{
