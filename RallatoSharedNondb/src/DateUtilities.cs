@@ -123,8 +123,7 @@ namespace Rallato.Shared.Nondb
             string twoDigitDate = oneDigitDate;
             try
             {
-                DateTime d = DateTime.Parse(oneDigitDate);
-                twoDigitDate = DateUtilities.DateToString(d);
+                twoDigitDate = DateUtilities.DateToString(DateTime.Parse(oneDigitDate));
             }
             catch (Exception ex)
             {
