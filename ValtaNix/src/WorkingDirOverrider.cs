@@ -8,7 +8,7 @@ namespace ValtaNix
     /// <summary>
     /// This is a utility class to make valtaNix's run in arbitray working directories.
     /// To use, create an instance of this class in a using, e.g.
-    /// using (WorkingDIROverrider x = new WorkingDirOverrider())
+    /// using (WorkingDirOverrider x = new WorkingDirOverrider())
     /// {
     ///    valtanix.api.dothing();
     /// }
