@@ -65,10 +65,10 @@ L1:
 
 		Me.InitLocation()
 
-		Dim ss As String
+		Dim sAreaId As String
 
-		ss = m_Config.Value("LocationAreaId")
-		If Len(ss) > 0 Then SetComboId(Me.locArea, ss)
+		sAreaId = m_Config.Value("LocationAreaId")
+		If Len(sAreaId) > 0 Then SetComboId(Me.locArea, sAreaId)
 
 		Dim v As String = My.Computer.Registry.GetValue(m_Device.RegistryKey, "Serial", "")
 		Me.licSetRelease.Tag = IIf(Len(v) = 8, "RELEASE", "REGISTER")
@@ -108,7 +108,7 @@ L1:
     End Class
 
     Sub locCountry_SelectedValueChanged2()
-        Dim ii As Integer
+        Dim iRows As Integer
         On Error GoTo L0
         GoTo L1
 L0:
@@ -116,33 +116,33 @@ L0:
         Resume Next
 L1:
 
-        Dim obj As New clsLocation
-        obj = Me.locCountry.SelectedItem
-        Dim loccomm As New Mono.Data.Sqlite.SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & obj.Id & " and not NonGeographic order by Area.Name", gLocConn)
+        Dim oCountry As New clsLocation
+        oCountry = Me.locCountry.SelectedItem
+        Dim loccomm As New Mono.Data.Sqlite.SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & oCountry.Id & " and not NonGeographic order by Area.Name", gLocConn)
         Dim locdata As Mono.Data.Sqlite.SqliteDataReader = loccomm.ExecuteReader
 
         If locdata Is Nothing Then Exit Sub
 
-        Dim ar As clsLocation
+        Dim oArea As clsLocation
 
         Me.locArea.Enabled = False
         Me.locCountry.Enabled = False
 
-        Dim ss As String = Me.locArea.Text
+        Dim sPrevArea As String = Me.locArea.Text
 
         Me.locArea.Text = "..."
 
         Me.locArea.Text = m_Device.QT("Please wait", False, "", "") & "..."
         Me.locArea.Items.Clear()
         While locdata.Read
-            ar = New clsLocation
-            ar.Id = locdata.Item("Id")
-            ar.Code = obj.Prefix & Mid(locdata.Item("Code"), Len(obj.Code) + 1)
-            ar.Name = locdata.Item("Name")
-            Me.locArea.Items.Add(ar)
+            oArea = New clsLocation
+            oArea.Id = locdata.Item("Id")
+            oArea.Code = oCountry.Prefix & Mid(locdata.Item("Code"), Len(oCountry.Code) + 1)
+            oArea.Name = locdata.Item("Name")
+            Me.locArea.Items.Add(oArea)
 
-            ii = ii + 1
-            If ii Mod 10 = 0 Then Application.DoEvents()
+            iRows = iRows + 1
+            If iRows Mod 10 = 0 Then Application.DoEvents()
         End While
         locdata.Close()
         Me.locCountry.Enabled = True
@@ -152,7 +152,7 @@ L1:
         If Len(sAreaId) > 0 Then SetComboId(Me.locArea, sAreaId)
 
         If Me.locArea.SelectedItem Is Nothing Then
-            Me.locArea.Text = ss
+            Me.locArea.Text = sPrevArea
         End If
 
         If Me.locArea.Items.Count > 0 AndAlso Me.locArea.SelectedIndex = -1 Then
@@ -181,43 +181,43 @@ L1:
 
         gLocConn.Open()
 
-        Dim cc As String = "*"
+        Dim sCountryCodes As String = "*"
 
         If m_Device.m_Branding2 IsNot Nothing Then
-            cc = m_Device.m_Branding2.GetText("Country", "*")
+            sCountryCodes = m_Device.m_Branding2.GetText("Country", "*")
         End If
         Dim loccomm As Mono.Data.Sqlite.SqliteCommand
         Dim locdata As Mono.Data.Sqlite.SqliteDataReader
-        Dim ar As clsLocation
+        Dim oCountry As clsLocation
 
-        Dim cs As String = ""
-        For Each c As String In cc.Split(",")
-            cs = cs & "Code=? or "
+        Dim sWhere As String = ""
+        For Each sCode As String In sCountryCodes.Split(",")
+            sWhere = sWhere & "Code=? or "
         Next
 
-        If InStr(cc, ",") = 0 Then
+        If InStr(sCountryCodes, ",") = 0 Then
             locCountry.DropDownStyle = ComboBoxStyle.DropDownList
-            cs = ""
+            sWhere = ""
         Else
-            cs = "where " & Microsoft.VisualBasic.Left(cs, Len(cs) - 4)
+            sWhere = "where " & Microsoft.VisualBasic.Left(sWhere, Len(sWhere) - 4)
         End If
 
-        loccomm = New Mono.Data.Sqlite.SqliteCommand("SELECT * FROM Country " & cs & " order by name", gLocConn)
-        If Len(cs) > 0 Then
-            For Each c As String In cc.Split(",")
-                loccomm.Parameters.AddWithValue("?", c)
+        loccomm = New Mono.Data.Sqlite.SqliteCommand("SELECT * FROM Country " & sWhere & " order by name", gLocConn)
+        If Len(sWhere) > 0 Then
+            For Each sCode As String In sCountryCodes.Split(",")
+                loccomm.Parameters.AddWithValue("?", sCode)
             Next
         End If
         locdata = loccomm.ExecuteReader
 
         If locdata IsNot Nothing Then
             While locdata.Read
-                ar = New clsLocation
-                ar.Id = locdata.Item("Id")
-                ar.Name = locdata.Item("Name") & ""
-                ar.Code = locdata.Item("Code") & ""
-                ar.Prefix = IIf(locdata.Item("StdAccess") & "" <> "1", locdata.Item("StdAccess") & "", "")
-                Me.locCountry.Items.Add(ar)
+                oCountry = New clsLocation
+                oCountry.Id = locdata.Item("Id")
+                oCountry.Name = locdata.Item("Name") & ""
+                oCountry.Code = locdata.Item("Code") & ""
+                oCountry.Prefix = IIf(locdata.Item("StdAccess") & "" <> "1", locdata.Item("StdAccess") & "", "")
+                Me.locCountry.Items.Add(oCountry)
             End While
             locdata.Close()
         End If
@@ -225,10 +225,10 @@ L1:
         If Val(m_Config.Value("LocationCountryId", Nothing)) > 0 Then
             SetComboId(Me.locCountry, Val(m_Config.Value("LocationCountryId", Nothing)))
         Else
-            If cc = "1" Then
+            If sCountryCodes = "1" Then
                 SetComboId(Me.locCountry, 221)
             Else
-                SetComboText(Me.locCountry, Microsoft.VisualBasic.Left(cc, InStr(cc & ",", ",") - 1))
+                SetComboText(Me.locCountry, Microsoft.VisualBasic.Left(sCountryCodes, InStr(sCountryCodes & ",", ",") - 1))
             End If
         End If
     End Sub

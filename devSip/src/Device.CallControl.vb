@@ -706,11 +706,11 @@ Proceed:
                 ' When both ids are equal, the consultation is found by state instead of id, and
                 ' the held call itself is never hung up.
                 ConsultId = ""
-                Dim oRSPb As Connection
-                oRSPb = GetConnection(ConsultId, "Connected,Dialing,Ringback")
-                If (oRSPb IsNot Nothing) Then
-                    If (oRSPb.Id <> ConnectionId) Then
-                        Hangup(oRSPb.Id)
+                Dim oConsult As Connection
+                oConsult = GetConnection(ConsultId, "Connected,Dialing,Ringback")
+                If (oConsult IsNot Nothing) Then
+                    If (oConsult.Id <> ConnectionId) Then
+                        Hangup(oConsult.Id)
                     End If
                 End If
             Else
@@ -764,17 +764,17 @@ Proceed:
         If oRSP Is Nothing Then Return New dbResult("FAILURE", "NOENTITY")
 
         'find the consultive conversation ( after identification) 
-        Dim oRSPc As Connection
-        oRSPc = GetConnection(ConsultId, "Connected,Dialing,Ringback")
-        If oRSPc Is Nothing Then Return New dbResult("FAILURE", "NOENTITY")
+        Dim oConsult As Connection
+        oConsult = GetConnection(ConsultId, "Connected,Dialing,Ringback")
+        If oConsult Is Nothing Then Return New dbResult("FAILURE", "NOENTITY")
 
         Dim sDest As String
 
         'need to get this especially for Dialing and Ringback
-        sDest = oRSPc.Value("Call\CalledContact\Tel", Nothing)
+        sDest = oConsult.Value("Call\CalledContact\Tel", Nothing)
 
         'we can complete if it is in certain states, otherwise we set them up
-        Select Case oRSPc.Value("State", Nothing) 'proceeding 1xx - possibly picked up. connected.
+        Select Case oConsult.Value("State", Nothing) 'proceeding 1xx - possibly picked up. connected.
             ' A consultation that has answered gets an attended refer that replaces it.
             Case "CONNECTED"
                 nRV = m_sdkLib.attendedRefer(Val(ConnectionId), Val(ConsultId), sDest)

@@ -460,16 +460,16 @@ PROC_ERR:
     Public Function GetConnection(ByRef iIndex As Integer) As Connection Implements IDevice.GetConnection
         On Error GoTo PROC_ERR
 
-        Dim u As Integer
+        Dim iPosition As Integer
         Dim oPacket As dbPacket
         Dim rConn As Connection
 
         For Each rConn In Connections
             If Not rConn Is Nothing Then
                 If Len(rConn.Id) > 0 Then
-                    u += 1
+                    iPosition += 1
 
-                    If u = iIndex Then
+                    If iPosition = iIndex Then
                         oPacket = rConn.Clone
                         AddCallActions(oPacket)
                         Return New Connection(oPacket)
@@ -521,17 +521,17 @@ PROC_ERR:
             ' id is not present.
             ConnectionIndex = 0
 
-            Dim u As Integer
-            Dim c As Connection
+            Dim iPosition As Integer
+            Dim rConn As Connection
 
             SyncLock Connections.SyncRoot
-                For Each c In Connections
-                    If Not c Is Nothing Then
-                        If Len(c.Id) > 0 Then
-                            u += 1
+                For Each rConn In Connections
+                    If Not rConn Is Nothing Then
+                        If Len(rConn.Id) > 0 Then
+                            iPosition += 1
 
-                            If c.Id = sId Then
-                                ConnectionIndex = u
+                            If rConn.Id = sId Then
+                                ConnectionIndex = iPosition
                                 Exit Property
                             End If
                         End If

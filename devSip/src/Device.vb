@@ -44,44 +44,44 @@ EndSub:
         m_ContactFile = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & sAppId & "\Contacts.xml"
 
         'Pick up contact cache
-        Dim sFolder As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\UC", "CallHistory", "")
+        Dim sCacheFile As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\UC", "CallHistory", "")
         ' With no "-callhistory=" switch, the marker appended to Command() is the one found, so
         ' Mid starts past the end and gives an empty string. 13 is the length of "-callhistory=";
         ' for "-x -callhistory=C:\d.mdb" the text taken is "C:\d.mdb".
-        If Len(sFolder) = 0 Then sFolder = Trim(Mid(Command(), InStr(Command() & "-callhistory=", "-callhistory=") + 13))
-        sFolder = Environment.ExpandEnvironmentVariables(sFolder)
-        If Len(sFolder) > 0 Then
+        If Len(sCacheFile) = 0 Then sCacheFile = Trim(Mid(Command(), InStr(Command() & "-callhistory=", "-callhistory=") + 13))
+        sCacheFile = Environment.ExpandEnvironmentVariables(sCacheFile)
+        If Len(sCacheFile) > 0 Then
             ' A quoted value runs to the closing quote, so it may hold spaces. For """C:\My
             ' Data\d.mdb"" -y" this gives C:\My Data\d.mdb. An unquoted value stops at the first
             ' space.
-            If Left(sFolder, 1) = """" Then
-                sFolder = Mid(sFolder, 2, InStr(2, sFolder & """", """") - 2)
+            If Left(sCacheFile, 1) = """" Then
+                sCacheFile = Mid(sCacheFile, 2, InStr(2, sCacheFile & """", """") - 2)
             Else
-                sFolder = Left(sFolder, InStr(sFolder & " ", " ") - 1)
+                sCacheFile = Left(sCacheFile, InStr(sCacheFile & " ", " ") - 1)
             End If
         End If
         ' Default cache location is Device-<Id>\DeviceData.mdb under the roaming application data
         ' folder.
-        If Len(sFolder) = 0 Then sFolder = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & sAppId & "\DeviceData.mdb"
+        If Len(sCacheFile) = 0 Then sCacheFile = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & sAppId & "\DeviceData.mdb"
         m_Config.Value("FirstParty") = "1"
-        If IO.File.Exists(sFolder) Then
+        If IO.File.Exists(sCacheFile) Then
             ' Jet 4.0 has no 64-bit provider, so a 64-bit process opens the file through ACE 12.0
             ' instead.
             If Environment.Is64BitProcess Then
-                gContactCache = New Mono.Data.Sqlite.SqliteConnection("Data Source=" & sFolder)
+                gContactCache = New Mono.Data.Sqlite.SqliteConnection("Data Source=" & sCacheFile)
                 gContactCache.Open()
             Else
-                gContactCache = New Mono.Data.Sqlite.SqliteConnection("Data Source=" & sFolder)
+                gContactCache = New Mono.Data.Sqlite.SqliteConnection("Data Source=" & sCacheFile)
                 gContactCache.Open()
             End If
         ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\" & sAppId & "\DeviceData.mdb") Then
             FileSystem.MkDir(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & sAppId)
-            FileSystem.FileCopy(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\" & sAppId & "\DeviceData.mdb", sFolder)
+            FileSystem.FileCopy(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\" & sAppId & "\DeviceData.mdb", sCacheFile)
             If Environment.Is64BitProcess Then
-                gContactCache = New Mono.Data.Sqlite.SqliteConnection("Data Source=" & sFolder)
+                gContactCache = New Mono.Data.Sqlite.SqliteConnection("Data Source=" & sCacheFile)
                 gContactCache.Open()
             Else
-                gContactCache = New Mono.Data.Sqlite.SqliteConnection("Data Source=" & sFolder)
+                gContactCache = New Mono.Data.Sqlite.SqliteConnection("Data Source=" & sCacheFile)
                 gContactCache.Open()
             End If
         Else
@@ -92,14 +92,14 @@ EndSub:
             ' then the handler is restored before the file is written.
             On Error Resume Next : FileSystem.MkDir(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & sAppId)
             On Error GoTo OnError
-            Dim fCache As New IO.FileStream(sFolder, IO.FileMode.Create)
+            Dim fCache As New IO.FileStream(sCacheFile, IO.FileMode.Create)
             fCache.Write(bCache, 0, bCache.Length)
             fCache.Close()
             If Environment.Is64BitProcess Then
-                gContactCache = New Mono.Data.Sqlite.SqliteConnection("Data Source=" & sFolder)
+                gContactCache = New Mono.Data.Sqlite.SqliteConnection("Data Source=" & sCacheFile)
                 gContactCache.Open()
             Else
-                gContactCache = New Mono.Data.Sqlite.SqliteConnection("Data Source=" & sFolder)
+                gContactCache = New Mono.Data.Sqlite.SqliteConnection("Data Source=" & sCacheFile)
                 gContactCache.Open()
             End If
         End If
@@ -190,17 +190,17 @@ EndSub:
             Filter.Value("Rows") = iMaxRows
             Filter.Value("Page") = iPageNo
             Filter.Value("Enhanced") = IIf(m_Branding2.GetInteger("PbxCallHistory") = 2, "1", "0")
-            Dim xr2 As UCClient.dbResult = Feature("CallHistory", Filter.OuterXml)
-            For Each xPacket As UCClient.dbPacket In xr2.Entities
+            Dim xResults As UCClient.dbResult = Feature("CallHistory", Filter.OuterXml)
+            For Each xPacket As UCClient.dbPacket In xResults.Entities
                 xPacket.Value("noshow") = "1"
-                Dim xContact As UCClient.dbPacket
+                Dim xDir As UCClient.dbPacket
                 ' Only the far party is looked up; this device's number fills the other side. A
                 ' contact-cache match overrides the directory name and adds its Id as ForeignId.
                 Select Case xPacket.Value("Direction")
                     Case "IN"
                         xPacket.Value("CallHistory\CalledTel") = m_Device
-                        xContact = m_Directory.SubPacket("Dev" & xPacket.Value("CallHistory\CallerTel"))
-                        If xContact.Valid Then xPacket.Value("CallerContact\Name") = xContact.Value("Name")
+                        xDir = m_Directory.SubPacket("Dev" & xPacket.Value("CallHistory\CallerTel"))
+                        If xDir.Valid Then xPacket.Value("CallerContact\Name") = xDir.Value("Name")
                         Dim r = SearchLocal("Contact", New UCClient.dbFilter("Telephone", xPacket.Value("CallHistory\CallerTel")))
                         If r.Success Then
                             xPacket.Value("CallerContact\Name") = r.FirstEntity.Value("DisplayName")
@@ -208,8 +208,8 @@ EndSub:
                         End If
                     Case "OUT"
                         xPacket.Value("CallHistory\CallerTel") = m_Device
-                        xContact = m_Directory.SubPacket("Dev" & xPacket.Value("CallHistory\CalledTel"))
-                        If xContact.Valid Then xPacket.Value("CalledContact\Name") = xContact.Value("Name")
+                        xDir = m_Directory.SubPacket("Dev" & xPacket.Value("CallHistory\CalledTel"))
+                        If xDir.Valid Then xPacket.Value("CalledContact\Name") = xDir.Value("Name")
                         Dim r = SearchLocal("Contact", New UCClient.dbFilter("Telephone", xPacket.Value("CallHistory\CalledTel")))
                         If r.Success Then
                             xPacket.Value("CalledContact\Name") = r.FirstEntity.Value("DisplayName")
@@ -217,7 +217,7 @@ EndSub:
                         End If
                 End Select
             Next
-            Return xr2
+            Return xResults
         End If
 
         Dim iRows As Integer = 0

@@ -215,10 +215,10 @@ L0:
 
 		Dim sName As String
 		Dim i As Integer
-		Dim v As Integer
+		Dim iChecked As Integer
 
 		i = lstDevices.SelectedIndex
-		v = lstDevices.GetItemChecked(i)
+		iChecked = lstDevices.GetItemChecked(i)
 
 		sName = lstDevices.SelectedItem
 		' The item is removed before it is inserted one place higher, so i - 1 is still a valid
@@ -229,7 +229,7 @@ L0:
 		lstDevices.Items.Insert(i, sName)
 		' GetItemChecked gives a Boolean, and True converts to -1. Math.Abs turns -1 into 1
 		' (CheckState.Checked) and leaves 0 (Unchecked), so the check mark moves with the item.
-		lstDevices.SetItemCheckState(i, Math.Abs(v))
+		lstDevices.SetItemCheckState(i, Math.Abs(iChecked))
 		' Setting SelectedIndex raises SelectedIndexChanged, which re-enables or disables the move
 		' buttons for the new position.
 		lstDevices.SelectedIndex = i
@@ -248,10 +248,10 @@ L0:
 
 		Dim sName As String
 		Dim i As Integer
-		Dim v As Integer
+		Dim iChecked As Integer
 
 		i = lstDevices.SelectedIndex
-		v = lstDevices.GetItemChecked(i)
+		iChecked = lstDevices.GetItemChecked(i)
 
 		sName = lstDevices.SelectedItem
 		' The target index is taken before Remove. With items A, B, C and A selected, removing A
@@ -259,7 +259,7 @@ L0:
 		i = i + 1
 		lstDevices.Items.Remove(lstDevices.SelectedItem)
 		lstDevices.Items.Insert(i, sName)
-		lstDevices.SetItemCheckState(i, Math.Abs(v))
+		lstDevices.SetItemCheckState(i, Math.Abs(iChecked))
 		lstDevices.SelectedIndex = i
 
 		Exit Sub
