@@ -88,8 +88,8 @@ StartLoad:
         If Len(m_PbxSip) > 0 Then
             If m_PbxSip = "EQUIPMENT" Then
                 m_DevUc = AccountManagementGlobal.CreateDevice("devEquipment.dll", "devEquipment.Device")
-                CType(m_DevUc, IComponent).SetProperty("Branding", m_Branding)
-                CType(m_DevUc, IComponent).SetProperty("Branding2", m_Branding2)
+                m_DevUc.SetProperty("Branding", m_Branding)
+                m_DevUc.SetProperty("Branding2", m_Branding2)
             Else
                 m_DevUc = AccountManagementGlobal.CreateDevice("devUC.dll", "devUC.Device")
             End If

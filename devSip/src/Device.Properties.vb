@@ -76,12 +76,12 @@ PropertyProcessing:
                 Return New dbPacket("Settings")
             Case "LOCALINFORMATION"
                 If (m_DevUc IsNot Nothing) Then
-                    Return CType(m_DevUc, UCClient.Interfaces.IComponent).GetProperty(sProperty)
+                    Return m_DevUc.GetProperty(sProperty)
                 End If
                 Return New dbPacket("LocalInformation")
             Case "FEATURES"
                 If (m_DevUc IsNot Nothing) Then
-                    Return CType(m_DevUc, UCClient.Interfaces.IComponent).GetProperty(sProperty)
+                    Return m_DevUc.GetProperty(sProperty)
                 End If
                 Return New dbPacket("Features")
             Case "CAPABILITIES"
@@ -89,7 +89,7 @@ PropertyProcessing:
                 If (m_DevUc IsNot Nothing) Then
                     ' The wrapped device supplies the base capabilities, and only Deflect, Dtmf
                     ' and Conference are overridden.
-                    Features = CType(CType(m_DevUc, UCClient.Interfaces.IComponent).GetProperty(sProperty), dbPacket)
+                    Features = CType(m_DevUc.GetProperty(sProperty), dbPacket)
                     Features.Value("Deflect") = IIf(m_CanDeflect, "Yes", "No")
                     Features.Value("Dtmf") = "Yes"
                     Features.Value("Conference") = "No"
@@ -124,7 +124,7 @@ PropertyProcessing:
                 Return Features
             Case "PEERTYPES"
                 If (m_DevUc IsNot Nothing) Then
-                    Return CType(m_DevUc, UCClient.Interfaces.IComponent).GetProperty(sProperty)
+                    Return m_DevUc.GetProperty(sProperty)
                 End If
                 Dim types As New dbPacket("PeerTypes")
                 types.Value("PeerType1\ShortName") = "Extension"
@@ -132,7 +132,7 @@ PropertyProcessing:
                 Return types
             Case "SESSION"
                 If (m_DevUc IsNot Nothing) Then
-                    Return CType(m_DevUc, UCClient.Interfaces.IComponent).GetProperty(sProperty)
+                    Return m_DevUc.GetProperty(sProperty)
                 End If
                 Return Nothing
             Case "LOG"
@@ -161,7 +161,7 @@ PropertyProcessing:
                 Return "Contacts"
             Case "DISPLAYNAME"
                 If (m_DevUc IsNot Nothing) Then
-                    Return CType(m_DevUc, UCClient.Interfaces.IComponent).GetProperty(sProperty)
+                    Return m_DevUc.GetProperty(sProperty)
                 End If
                 ' A paired softphone reports the translated word "Softphone" instead of its own
                 ' name.
@@ -174,7 +174,7 @@ PropertyProcessing:
                 Return m_Error
             Case "DATA"
                 If (m_DevUc IsNot Nothing) Then
-                    Return CType(m_DevUc, UCClient.Interfaces.IComponent).GetProperty(sProperty)
+                    Return m_DevUc.GetProperty(sProperty)
                 End If
                 m_LocalData.Value("State") = m_State
                 Return m_LocalData
@@ -249,7 +249,7 @@ PropertyProcessing:
                 Return m_Location.Clone("Location")
             Case Else
                 If (m_DevUc IsNot Nothing) Then
-                    Return CType(m_DevUc, UCClient.Interfaces.IComponent).GetProperty(sProperty)
+                    Return m_DevUc.GetProperty(sProperty)
                 End If
                 If Not (m_LocalData Is Nothing) Then
                     ' Here the full, unmodified key is used, including any colon suffix and its
@@ -282,7 +282,7 @@ PropertyProcessing:
                 ' The global copy is kept in step with the instance field.
                 gTranslate = CType(value, UCClient.Translation)
                 If (m_DevUc IsNot Nothing) Then
-                    CType(m_DevUc, UCClient.Interfaces.IComponent).SetProperty(sProperty, value)
+                    m_DevUc.SetProperty(sProperty, value)
                 End If
                 Return
             Case "AUDIO"
@@ -303,7 +303,7 @@ PropertyProcessing:
         ' Only keys not handled above reach here and are forwarded. SESSION returns early and is
         ' never forwarded.
         If (m_DevUc IsNot Nothing) Then
-            CType(m_DevUc, UCClient.Interfaces.IComponent).SetProperty(sProperty, value)
+            m_DevUc.SetProperty(sProperty, value)
         End If
     End Sub
     Public Function GetPeer(sId As String) As UCClient.dbPacket Implements UCClient.Interfaces.IDevicePeers.GetPeer
@@ -316,7 +316,7 @@ PropertyProcessing:
         If (m_DevUc IsNot Nothing) Then
             ' A wrapped device takes over. Otherwise a peer is built from the id alone, so "201"
             ' gives "Extension 201" with 201 as number and short name.
-            Return CType(m_DevUc, UCClient.Interfaces.IDevicePeers).GetPeer(sId)
+            Return m_DevUc.GetPeer(sId)
         End If
 
         Dim Peer As New dbPacket("Peer")
@@ -336,7 +336,7 @@ ErrorHandler:
         Resume Next
 PropertyProcessing:
         If (m_DevUc IsNot Nothing) Then
-            Return CType(m_DevUc, UCClient.Interfaces.IDevicePeers).GetPeers(Filter)
+            Return m_DevUc.GetPeers(Filter)
         End If
 
         Dim res As New dbPacket("Peers")

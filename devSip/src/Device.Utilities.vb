@@ -51,7 +51,7 @@ L0:
 
         ' When m_DevUc is set it answers the call list instead of FirstGetCalls.
         If m_DevUc IsNot Nothing Then
-            Return DirectCast(m_DevUc, UCClient.Interfaces.IDeviceTelephony).GetCalls(Filter, iMaxRows, iPageNo)
+            Return m_DevUc.GetCalls(Filter, iMaxRows, iPageNo)
         End If
 
         Return FirstGetCalls(Filter, iMaxRows, iPageNo)
