@@ -340,7 +340,6 @@ OnError:
 EndSub:
         Dim bContinue As Boolean
         Dim iMaxRows As Integer = Filter.Value("MaxRows", 0)
-        Dim result As UCClient.dbResult
         Dim sId As String = Filter.Value("Id")
         Dim sWords As String = Filter.Value("Who") & "," & Filter.Value("Where") & "," & Filter.Value("What")
         Dim sTelephone As String = Filter.Value("Telephone")
@@ -390,8 +389,7 @@ EndSub:
         ' An empty match list is reported as FAILURE/NODATA. Callers test Success before reading
         ' FirstEntity.
         If xRows.Count = 0 Then
-            result = New UCClient.dbResult("FAILURE", "NODATA")
-            Return result
+            Return New UCClient.dbResult("FAILURE", "NODATA")
         End If
 
         ' Results are returned sorted by DisplayName, which is set on each clone just above.
