@@ -135,7 +135,6 @@ EndSub:
         If iDuration <= 2 Then Exit Sub
 
         Dim cmInsert As Mono.Data.Sqlite.SqliteCommand
-        Dim iRes As Integer
 
         Dim xPacket As UCClient.dbPacket
         Dim xEvent As UCClient.dbPacket
@@ -157,7 +156,7 @@ EndSub:
         cmInsert.Parameters.AddWithValue("@Direction", Left(xCall.Value("Direction", Nothing), 1))
         cmInsert.Parameters.AddWithValue("@Missed", xCall.Value("Missed", "1"))
         cmInsert.Parameters.AddWithValue("@Recorded", xCall.Value("Recorded", "1"))
-        iRes = cmInsert.ExecuteNonQuery
+        cmInsert.ExecuteNonQuery()
 
         'Post event to notify everyone
         xEvent = New UCClient.dbPacket("ConnectionHistory")
