@@ -639,7 +639,6 @@ EndSub:
     If Exist(gCurrPath & "Areas.lib") Then
       gLocConn = New Mono.Data.Sqlite.SqliteConnection
 
-      ' Jet is available only to 32-bit processes, so 64-bit processes use ACE.
       If Environment.Is64BitProcess Then
         gLocConn.ConnectionString = "Data Source=" & gCurrPath & "Areas.lib"
       Else

@@ -185,8 +185,6 @@ PropertyProcessing:
                 Dim cmdLibrary As Mono.Data.Sqlite.SqliteCommand
                 Dim drLibrary As Mono.Data.Sqlite.SqliteDataReader
                 Dim child As dbPacket
-                ' The Jet 4.0 provider exists only for 32-bit processes, so a 64-bit process opens
-                ' the same file through ACE.
                 If System.Environment.Is64BitProcess Then
                     dbAreaLibrary.ConnectionString = "Data Source=" & sAreaLibrary & "Areas.lib"
                 Else

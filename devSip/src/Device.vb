@@ -65,8 +65,6 @@ EndSub:
         If Len(sCacheFile) = 0 Then sCacheFile = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & sAppId & "\DeviceData.mdb"
         m_Config.Value("FirstParty") = "1"
         If IO.File.Exists(sCacheFile) Then
-            ' Jet 4.0 has no 64-bit provider, so a 64-bit process opens the file through ACE 12.0
-            ' instead.
             If Environment.Is64BitProcess Then
                 gContactCache = New Mono.Data.Sqlite.SqliteConnection("Data Source=" & sCacheFile)
                 gContactCache.Open()
@@ -144,8 +142,6 @@ EndSub:
         ' display.
         Dim dStart As Date = dLocal.ToUniversalTime
 
-        ' OLE DB parameters are bound by position, not by name. The AddWithValue calls must stay
-        ' in the same order as the placeholders in the insert.
         cmInsert = New Mono.Data.Sqlite.SqliteCommand("insert into [Calls] ([Start], [Duration], [CallerTel], [CalledTel], [Direction], [Missed],[Recorded]) values (@Start, @Duration, @CallerTel, @CalledTel, @Direction, @Missed, @Recorded)", gContactCache)
         cmInsert.Parameters.AddWithValue("@Start", dStart)
         cmInsert.Parameters.AddWithValue("@Duration", iDuration)
