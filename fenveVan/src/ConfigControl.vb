@@ -359,33 +359,33 @@ dbg:
         DealError(Err.Description & "  @  locCountry_SelectedValueChanged2")
         Resume Next
 dbg_start:
-        Dim l As New clsLocation
-        Dim cLoc As clsLocation
-        l = CType(locCountry.SelectedItem, clsLocation)
+        Dim oCountry As New clsLocation
+        Dim oArea As clsLocation
+        oCountry = CType(locCountry.SelectedItem, clsLocation)
 
-        Dim lCommand As New Mono.Data.Sqlite.SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & l.Id & " and not NonGeographic order by Area.Name", gLocConn)
+        Dim lCommand As New Mono.Data.Sqlite.SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & oCountry.Id & " and not NonGeographic order by Area.Name", gLocConn)
 
         Dim dbReader As Mono.Data.Sqlite.SqliteDataReader = lCommand.ExecuteReader()
         If dbReader Is Nothing Then Exit Sub
 
         locArea.Enabled = False
         locCountry.Enabled = False
-        Dim t As String = locArea.Text
+        Dim sPrevArea As String = locArea.Text
         locArea.Text = "..."
         locArea.Text = m_Device.QT("Please wait", False, "", "") & "..."
         locArea.Items.Clear()
-        Dim _n As Integer
+        Dim iRows As Integer
 
         Do While dbReader.Read
-            cLoc = New clsLocation
+            oArea = New clsLocation
 
-            cLoc.Id = dbReader("Id")
-            cLoc.Code = l.Prefix & Mid$(dbReader("Code"), Len(l.Code) + 1)
-            cLoc.Name = fenveVanGlobal.QT("Location:" & dbReader("Name"), False, "", "")
+            oArea.Id = dbReader("Id")
+            oArea.Code = oCountry.Prefix & Mid$(dbReader("Code"), Len(oCountry.Code) + 1)
+            oArea.Name = fenveVanGlobal.QT("Location:" & dbReader("Name"), False, "", "")
 
-            locArea.Items.Add(cLoc)
-            _n += 1
-            If (_n Mod 10) = 0 Then
+            locArea.Items.Add(oArea)
+            iRows += 1
+            If (iRows Mod 10) = 0 Then
                 If m_Quit Then Exit Do
                 Application.DoEvents()
             End If
@@ -394,10 +394,10 @@ dbg_start:
 
         locCountry.Enabled = True
         locArea.Enabled = True
-        Dim c As String = CStr(m_Config.Value("LocationAreaId", Nothing))
-        If Len(c) > 0 Then SetComboId(locArea, c)
+        Dim sAreaId As String = CStr(m_Config.Value("LocationAreaId", Nothing))
+        If Len(sAreaId) > 0 Then SetComboId(locArea, sAreaId)
 
-        If locArea.SelectedItem Is Nothing Then locArea.Text = t
+        If locArea.SelectedItem Is Nothing Then locArea.Text = sPrevArea
         If locArea.Items.Count > 0 AndAlso locArea.SelectedIndex = -1 Then locArea.SelectedIndex = 0
         locArea.Visible = locArea.Items.Count > 1
         lLocArea.Visible = locArea.Items.Count > 1
@@ -438,15 +438,15 @@ dbg_start:
         Dim gLocReader As Mono.Data.Sqlite.SqliteDataReader = cmdCountries.ExecuteReader
         If gLocReader Is Nothing Then Exit Sub
         Do While gLocReader.Read
-            Dim l As New clsLocation
+            Dim oCountry As New clsLocation
 
-            l.Id = gLocReader("Id")
-            l.Name = fenveVanGlobal.QT("Location:" & gLocReader("Name"), False, "", "")
-            l.Code = gLocReader("Code") & ""
-            l.Prefix = IIf(gLocReader("StdAccess") & "" <> "1", gLocReader("StdAccess") & "", "")
-            l.InternationalAccess = gLocReader("InternationalAccess") & ""
-            l.StdAccess = gLocReader("StdAccess") & ""
-            locCountry.Items.Add(l)
+            oCountry.Id = gLocReader("Id")
+            oCountry.Name = fenveVanGlobal.QT("Location:" & gLocReader("Name"), False, "", "")
+            oCountry.Code = gLocReader("Code") & ""
+            oCountry.Prefix = IIf(gLocReader("StdAccess") & "" <> "1", gLocReader("StdAccess") & "", "")
+            oCountry.InternationalAccess = gLocReader("InternationalAccess") & ""
+            oCountry.StdAccess = gLocReader("StdAccess") & ""
+            locCountry.Items.Add(oCountry)
         Loop
         gLocReader.Close()
 
