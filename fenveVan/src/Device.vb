@@ -94,7 +94,7 @@ EndErrorHandler:
             Call CloudLoad()
             Exit Sub
         End If
-        Dim sDbFile As String = "Device-" & Id
+        Dim sAppFolder As String = "Device-" & Id
         Dim sHistoryFile As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\UC", "CallHistory", "")
         If Len(sHistoryFile) = 0 Then sHistoryFile = Trim(Mid(Command(), InStr(Command() & "-callhistory=", "-callhistory=") + 13))
         sHistoryFile = Environment.ExpandEnvironmentVariables(sHistoryFile)
@@ -106,7 +106,7 @@ EndErrorHandler:
             End If
         End If
         If Len(sHistoryFile) = 0 Then
-            sHistoryFile = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & sDbFile & "\" & "DeviceData.mdb"
+            sHistoryFile = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & sAppFolder & "\" & "DeviceData.mdb"
         End If
         m_Config.Value("FirstParty") = "1"
         If IO.File.Exists(sHistoryFile) Then
@@ -117,9 +117,9 @@ EndErrorHandler:
                 gContactCache = New SqliteConnection("Data Source=" & sHistoryFile)
                 gContactCache.Open()
             End If
-        ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\" & sDbFile & "\" & "DeviceData.mdb") Then
-            MkDir(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & sDbFile)
-            FileCopy(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\" & sDbFile & "\" & "DeviceData.mdb", sHistoryFile)
+        ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\" & sAppFolder & "\" & "DeviceData.mdb") Then
+            MkDir(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & sAppFolder)
+            FileCopy(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\" & sAppFolder & "\" & "DeviceData.mdb", sHistoryFile)
             If Environment.Is64BitProcess Then
                 gContactCache = New SqliteConnection("Data Source=" & sHistoryFile)
                 gContactCache.Open()
@@ -134,7 +134,7 @@ EndErrorHandler:
 
             'Create the file.
             On Error Resume Next
-            MkDir(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & sDbFile)
+            MkDir(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & sAppFolder)
             On Error GoTo ErrorHandler
             Dim oStream As New System.IO.FileStream(sHistoryFile, IO.FileMode.Create)
             oStream.Write(gaByte, 0, gaByte.Length)
