@@ -1276,17 +1276,17 @@ EndErrorHandler:
                     xLocConn.ConnectionString = "Data Source=" & sAppPath & "Areas.lib"
                 End If
                 xLocConn.Open()
-                Dim cmd1 As SqliteCommand = New SqliteCommand("SELECT * FROM Country order by name", xLocConn)
-                Dim mdbReader1 As SqliteDataReader = cmd1.ExecuteReader
+                Dim cmdCountries As SqliteCommand = New SqliteCommand("SELECT * FROM Country order by name", xLocConn)
+                Dim rdCountries As SqliteDataReader = cmdCountries.ExecuteReader
                 Dim xCountry As dbPacket
-                If Not mdbReader1 Is Nothing Then
-                    While mdbReader1.Read
+                If Not rdCountries Is Nothing Then
+                    While rdCountries.Read
                         xCountry = New dbPacket
-                        xCountry.Value("Id") = mdbReader1!Id
-                        xCountry.Value("Name") = mdbReader1!Code & " - " & mdbReader1!Name
+                        xCountry.Value("Id") = rdCountries!Id
+                        xCountry.Value("Name") = rdCountries!Code & " - " & rdCountries!Name
                         xCountries.Append(xCountry)
                     End While
-                    mdbReader1.Close()
+                    rdCountries.Close()
                 Else
                     PostEventError("Areas.lib not available")
                 End If
@@ -1304,17 +1304,17 @@ EndErrorHandler:
                     xLocConn.ConnectionString = "Data Source=" & sAppPath & "Areas.lib"
                 End If
                 xLocConn.Open()
-                Dim cmd1 As SqliteCommand = New SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & iCountry & " and not NonGeographic order by Area.Name", xLocConn)
-                Dim mdbReader1 As SqliteDataReader = cmd1.ExecuteReader
+                Dim cmdAreas As SqliteCommand = New SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & iCountry & " and not NonGeographic order by Area.Name", xLocConn)
+                Dim rdAreas As SqliteDataReader = cmdAreas.ExecuteReader
                 Dim xArea As dbPacket
-                If Not mdbReader1 Is Nothing Then
-                    While mdbReader1.Read
+                If Not rdAreas Is Nothing Then
+                    While rdAreas.Read
                         xArea = New dbPacket
-                        xArea.Value("Id") = mdbReader1!Id
-                        xArea.Value("Name") = mdbReader1!Code & " - " & mdbReader1!Name
+                        xArea.Value("Id") = rdAreas!Id
+                        xArea.Value("Name") = rdAreas!Code & " - " & rdAreas!Name
                         xAreas.Append(xArea)
                     End While
-                    mdbReader1.Close()
+                    rdAreas.Close()
                 Else
                     PostEventError("Areas.lib not available")
                 End If
