@@ -29,9 +29,9 @@ Start:
     If Len(sPacket) = 0 Then Return "NOPACKET"
 
     Dim config As UCClient.dbPacket = UCClient.UCDatabase.StringToPacket(sPacket)
-    Dim x As New clsInteract(hWnd, config)
+    Dim oInteract As New clsInteract(hWnd, config)
 
-    Return x.Activate(config)
+    Return oInteract.Activate(config)
 
   End Function
 
@@ -46,9 +46,9 @@ ErrHandler:
 Start:
 
     Dim config As UCClient.dbPacket = UCClient.UCDatabase.StringToPacket(sPacket)
-    Dim x As New clsInteract(hWnd, config)
+    Dim oInteract As New clsInteract(hWnd, config)
 
-    Dim packet As UCClient.dbPacket = x.Interrogate()
+    Dim packet As UCClient.dbPacket = oInteract.Interrogate()
     If packet Is Nothing Then Return ""
 
     Return packet.OuterXml
@@ -96,16 +96,16 @@ Start:
     If frmWindow Is Nothing Then Return "NOWINDOW"
     If Packet Is Nothing Then Return "NOPACKET"
 
-    Dim x As UCClient.dbPacket
+    Dim xTarget As UCClient.dbPacket
     ' Every subpacket whose form name matches this window is tried, and one successful attach is
     ' enough for SUCCESS.
-    For Each x In Packet.SubPackets
+    For Each xTarget In Packet.SubPackets
 
-      If UCase(x.Value("Type", "WINDOWS")) = "WINDOWS" Then
+      If UCase(xTarget.Value("Type", "WINDOWS")) = "WINDOWS" Then
 
-        If UCase(m_Window.Name) = UCase(x.Value("Form", Nothing)) Then
+        If UCase(m_Window.Name) = UCase(xTarget.Value("Form", Nothing)) Then
 
-          If SetControl(m_Window, x.Value("Textbox", Nothing)) Then
+          If SetControl(m_Window, xTarget.Value("Textbox", Nothing)) Then
             bSuccess = True
           End If
 
@@ -113,7 +113,7 @@ Start:
 
       End If
 
-    Next x
+    Next xTarget
 
     If bSuccess Then Return "SUCCESS"
     Return "NOCONTROL"
@@ -412,13 +412,13 @@ Start:
   ''' </summary>
   Public Shared Function DialText(ByVal sender As System.Object) As String
     On Error Resume Next
-    Dim varStr As String
+    Dim sDial As String
     Dim ParentCtl As Control
 
     If TypeOf sender.tag Is DataGridViewTextBoxCell Then
-      varStr = "Dial(" & sender.Tag.value & ")"
+      sDial = "Dial(" & sender.Tag.value & ")"
     Else
-      varStr = "Dial(" & sender.Tag.text & ")"
+      sDial = "Dial(" & sender.Tag.text & ")"
     End If
 
     If Not sender.tag.parent Is Nothing Then
@@ -427,10 +427,10 @@ Start:
       ' named by swapping "Number" for CountryCode or AreaCode. For example, 44, 20 and 1234567
       ' give Dial(+44201234567).
       If InStr(",MMS.PURCHASELEDGER,MMS.SALESLEDGER,", "," & sender.tag.FindForm.productName & ",", vbTextCompare) > 0 Then  'is on mms ledger
-        varStr = ("Dial(+" + ParentCtl.Controls(Replace(sender.tag.name, "Number", "CountryCode")).Text + ParentCtl.Controls(Replace(sender.tag.name, "Number", "AreaCode")).Text & sender.tag.text & ")")
+        sDial = ("Dial(+" + ParentCtl.Controls(Replace(sender.tag.name, "Number", "CountryCode")).Text + ParentCtl.Controls(Replace(sender.tag.name, "Number", "AreaCode")).Text & sender.tag.text & ")")
       End If
     End If
-    Return varStr
+    Return sDial
   End Function
 
   ''' <summary>
@@ -441,7 +441,7 @@ Start:
     Dim cd As CopyData
     Dim lHandle As Integer
     Dim lProcessId As Integer
-    Dim varStr As String = DialText(sender)
+    Dim sDial As String = DialText(sender)
 
     lHandle = FindWindow(Nothing, "Phone Splash Screen")
 
@@ -451,9 +451,9 @@ Start:
     If lProcessId = 0 Then Exit Sub
 
     cd.dwData = lProcessId
-    cd.lpData = Marshal.StringToHGlobalAuto(varStr)
+    cd.lpData = Marshal.StringToHGlobalAuto(sDial)
     ' Byte count without a terminating null: "Dial(123)" is 9 × 2 = 18 with 2-byte characters.
-    cd.cbData = varStr.Length * Marshal.SystemDefaultCharSize
+    cd.cbData = sDial.Length * Marshal.SystemDefaultCharSize
     SendMessage(lHandle, WM_COPYDATA, lProcessId, cd)
     ' SendMessage is synchronous, and WM_COPYDATA data is only valid until the receiver returns,
     ' so the buffer can be freed here.
