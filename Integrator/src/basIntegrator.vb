@@ -577,12 +577,12 @@ eh:     DealError(Err.Description & "  @  RouteResponseToDevice") : Resume Next
 
         Dim sAction As String
         Dim szResult As String = ""
-        Dim iImage As New ImageConverter
-        Dim xes As System.Text.Encoding
+        Dim oConverter As New ImageConverter
+        Dim oEncoding As System.Text.Encoding
 
         On Error GoTo ehError
 
-        xes = Request.ContentEncoding
+        oEncoding = Request.ContentEncoding
         sAction = Mid(sReq, 2, InStr(2, sReq & "/", "/") - 2)
 
         If InStr(sReq, "v1/sugarCRM/images/", vbTextCompare) > 0 Then
@@ -592,14 +592,14 @@ eh:     DealError(Err.Description & "  @  RouteResponseToDevice") : Resume Next
             If xi Is Nothing Then xi = ClientApp.gDevice.GetPicture("Icon", sReq)
             If xi Is Nothing Then xi = My.Resources.Contact16
 
-            Return CType(iImage.ConvertTo(xi, GetType(Byte())), Byte())
+            Return CType(oConverter.ConvertTo(xi, GetType(Byte())), Byte())
 
         ElseIf InStr(sReq, "photos/", vbTextCompare) > 0 Then
             sReq = Mid(sReq, 9)
 
             Dim xi As Image = ClientApp.gDevice.GetPicture("Photo", sReq)
             If xi Is Nothing Then xi = My.Resources.Contact16
-            Return CType(iImage.ConvertTo(xi, GetType(Byte())), Byte())
+            Return CType(oConverter.ConvertTo(xi, GetType(Byte())), Byte())
         Else
             If Left(sReq, 1) = "/" Then
                 szResult = My.Resources.Search
@@ -713,14 +713,14 @@ eh:     DealError(Err.Description & "  @  RouteResponseToDevice") : Resume Next
 
                     If xResult.Success Then
 
-                        For Each xContact1 As UCClient.dbPacket In xResult.Entities
+                        For Each xMatch As UCClient.dbPacket In xResult.Entities
 
-                            For Each xPhone As UCClient.dbPacket In xContact1.SubPacket("Telephone", False).SubPackets
+                            For Each xPhone As UCClient.dbPacket In xMatch.SubPacket("Telephone", False).SubPackets
 
                                 szResult += "<div class='contact'>"
 
                                 szResult += "<div class='ellipsis mb-3'>" +
-                                                 "<div class='contact-name'><a href='#' onclick='showContact(" & Chr(34) & xContact.Id & ":" & xContact1.Id & Chr(34) & ")'>" & DisplayName(xContact1) & "</a></div>" +
+                                                 "<div class='contact-name'><a href='#' onclick='showContact(" & Chr(34) & xContact.Id & ":" & xMatch.Id & Chr(34) & ")'>" & DisplayName(xMatch) & "</a></div>" +
                                              "</div>"
 
                                 szResult += "<div class='ellipsis'>" +
@@ -748,7 +748,7 @@ eh:     DealError(Err.Description & "  @  RouteResponseToDevice") : Resume Next
 
         End If
 
-        Return xes.GetBytes(szResult)
+        Return oEncoding.GetBytes(szResult)
 
 ehError:
         DealError(Err.Description & "  @  ProcessHttpGet") : Resume Next
@@ -759,8 +759,8 @@ ehError:
         On Error GoTo ehError
 
         Dim sInput = Request.InputStream
-        Dim xes = Request.ContentEncoding
-        Dim reader = New System.IO.StreamReader(sInput, xes)
+        Dim oEncoding = Request.ContentEncoding
+        Dim reader = New System.IO.StreamReader(sInput, oEncoding)
         Dim sAction As String
         Dim xJson As dbPacket = New dbPacket
         Dim szResult As String = ""
@@ -921,7 +921,7 @@ ehError:
             End If
         End If
 
-        Return xes.GetBytes(szResult)
+        Return oEncoding.GetBytes(szResult)
 
 ehError:
         DealError(Err.Description & "  @  ProcessHttpPost") : Resume Next
