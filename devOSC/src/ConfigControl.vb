@@ -42,11 +42,11 @@ ErrorHandler:
         If m_Config Is Nothing Then m_Config = New dbPacket
 
         cmbProvider.Items.Clear()
-        ' blHip is True only when Branding exists and PartnerId is "TELRIREL" in any letter case.
-        Dim blHip As Boolean = Not Branding Is Nothing AndAlso UCase(Branding.GetText("PartnerId", "")) = "TELRIREL"
+        ' bTelrirel is True only when Branding exists and PartnerId is "TELRIREL" in any letter case.
+        Dim bTelrirel As Boolean = Not Branding Is Nothing AndAlso UCase(Branding.GetText("PartnerId", "")) = "TELRIREL"
         Dim packet As dbPacket
 
-        If Not blHip Then
+        If Not bTelrirel Then
             packet = New dbPacket
             packet.Value("Id") = "OscAddin.FacebookProvider"
             packet.Value("Name") = "Facebook"
@@ -71,7 +71,7 @@ ErrorHandler:
             Me.cmbProvider.Items.Add(packet)
         End If
 
-        If Not blHip Then
+        If Not bTelrirel Then
             packet = New dbPacket
             packet.Value("Id") = "Xing.OSCProvider"
             packet.Value("Name") = "Xing"
