@@ -94,7 +94,7 @@ EndErrorHandler:
             Call CloudLoad()
             Exit Sub
         End If
-        Dim sDbFile As String = "Device-" & Id
+        Dim sAppFolder As String = "Device-" & Id
         Dim sHistoryFile As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\UC", "CallHistory", "")
         If Len(sHistoryFile) = 0 Then sHistoryFile = Trim(Mid(Command(), InStr(Command() & "-callhistory=", "-callhistory=") + 13))
         sHistoryFile = Environment.ExpandEnvironmentVariables(sHistoryFile)
@@ -106,7 +106,7 @@ EndErrorHandler:
             End If
         End If
         If Len(sHistoryFile) = 0 Then
-            sHistoryFile = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & sDbFile & "\" & "DeviceData.mdb"
+            sHistoryFile = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & sAppFolder & "\" & "DeviceData.mdb"
         End If
         m_Config.Value("FirstParty") = "1"
         If IO.File.Exists(sHistoryFile) Then
@@ -117,9 +117,9 @@ EndErrorHandler:
                 gContactCache = New SqliteConnection("Data Source=" & sHistoryFile)
                 gContactCache.Open()
             End If
-        ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\" & sDbFile & "\" & "DeviceData.mdb") Then
-            MkDir(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & sDbFile)
-            FileCopy(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\" & sDbFile & "\" & "DeviceData.mdb", sHistoryFile)
+        ElseIf IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\" & sAppFolder & "\" & "DeviceData.mdb") Then
+            MkDir(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & sAppFolder)
+            FileCopy(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\" & sAppFolder & "\" & "DeviceData.mdb", sHistoryFile)
             If Environment.Is64BitProcess Then
                 gContactCache = New SqliteConnection("Data Source=" & sHistoryFile)
                 gContactCache.Open()
@@ -134,7 +134,7 @@ EndErrorHandler:
 
             'Create the file.
             On Error Resume Next
-            MkDir(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & sDbFile)
+            MkDir(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & sAppFolder)
             On Error GoTo ErrorHandler
             Dim oStream As New System.IO.FileStream(sHistoryFile, IO.FileMode.Create)
             oStream.Write(gaByte, 0, gaByte.Length)
@@ -1276,17 +1276,17 @@ EndErrorHandler:
                     xLocConn.ConnectionString = "Data Source=" & sAppPath & "Areas.lib"
                 End If
                 xLocConn.Open()
-                Dim cmd1 As SqliteCommand = New SqliteCommand("SELECT * FROM Country order by name", xLocConn)
-                Dim mdbReader1 As SqliteDataReader = cmd1.ExecuteReader
+                Dim cmdCountries As SqliteCommand = New SqliteCommand("SELECT * FROM Country order by name", xLocConn)
+                Dim rdCountries As SqliteDataReader = cmdCountries.ExecuteReader
                 Dim xCountry As dbPacket
-                If Not mdbReader1 Is Nothing Then
-                    While mdbReader1.Read
+                If Not rdCountries Is Nothing Then
+                    While rdCountries.Read
                         xCountry = New dbPacket
-                        xCountry.Value("Id") = mdbReader1!Id
-                        xCountry.Value("Name") = mdbReader1!Code & " - " & mdbReader1!Name
+                        xCountry.Value("Id") = rdCountries!Id
+                        xCountry.Value("Name") = rdCountries!Code & " - " & rdCountries!Name
                         xCountries.Append(xCountry)
                     End While
-                    mdbReader1.Close()
+                    rdCountries.Close()
                 Else
                     PostEventError("Areas.lib not available")
                 End If
@@ -1304,17 +1304,17 @@ EndErrorHandler:
                     xLocConn.ConnectionString = "Data Source=" & sAppPath & "Areas.lib"
                 End If
                 xLocConn.Open()
-                Dim cmd1 As SqliteCommand = New SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & iCountry & " and not NonGeographic order by Area.Name", xLocConn)
-                Dim mdbReader1 As SqliteDataReader = cmd1.ExecuteReader
+                Dim cmdAreas As SqliteCommand = New SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & iCountry & " and not NonGeographic order by Area.Name", xLocConn)
+                Dim rdAreas As SqliteDataReader = cmdAreas.ExecuteReader
                 Dim xArea As dbPacket
-                If Not mdbReader1 Is Nothing Then
-                    While mdbReader1.Read
+                If Not rdAreas Is Nothing Then
+                    While rdAreas.Read
                         xArea = New dbPacket
-                        xArea.Value("Id") = mdbReader1!Id
-                        xArea.Value("Name") = mdbReader1!Code & " - " & mdbReader1!Name
+                        xArea.Value("Id") = rdAreas!Id
+                        xArea.Value("Name") = rdAreas!Code & " - " & rdAreas!Name
                         xAreas.Append(xArea)
                     End While
-                    mdbReader1.Close()
+                    rdAreas.Close()
                 Else
                     PostEventError("Areas.lib not available")
                 End If
