@@ -641,24 +641,24 @@ errHandler:
         Dim oCountry As New clsLocation
         oCountry = locCountry.SelectedItem
 
-        Dim Cmd2 As New Mono.Data.Sqlite.SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & oCountry.Id & " and not NonGeographic order by Area.Name", gLocConn)
-        Dim Rd2 As Mono.Data.Sqlite.SqliteDataReader = Cmd2.ExecuteReader
+        Dim cmdAreas As New Mono.Data.Sqlite.SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & oCountry.Id & " and not NonGeographic order by Area.Name", gLocConn)
+        Dim rdAreas As Mono.Data.Sqlite.SqliteDataReader = cmdAreas.ExecuteReader
 
-        If Rd2 Is Nothing Then Exit Sub
+        If rdAreas Is Nothing Then Exit Sub
         Dim oArea As clsLocation
 
         locArea.Enabled = False : locCountry.Enabled = False
-        Dim s As String = locArea.Text
+        Dim sPrevArea As String = locArea.Text
         locArea.Text = "..."
 
         locArea.Text = m_Device.QT("Please wait", False, "", "") & "..."
 
         locArea.Items.Clear()
-        While Rd2.Read
+        While rdAreas.Read
             oArea = New clsLocation
-            oArea.Id = Rd2.Item("Id")
-            oArea.Code = oCountry.Prefix & Mid(Rd2.Item("Code"), Len(oCountry.Code) + 1)
-            oArea.Name = QT("Location:" & Rd2.Item("Name"), False, "", "")
+            oArea.Id = rdAreas.Item("Id")
+            oArea.Code = oCountry.Prefix & Mid(rdAreas.Item("Code"), Len(oCountry.Code) + 1)
+            oArea.Name = QT("Location:" & rdAreas.Item("Name"), False, "", "")
 
             locArea.Items.Add(oArea)
             count += 1
@@ -667,13 +667,13 @@ errHandler:
                 Application.DoEvents()
             End If
         End While
-        Rd2.Close()
+        rdAreas.Close()
 
         locCountry.Enabled = True : locArea.Enabled = True
         Dim sLocationAreaId As String = m_Config.Value("LocationAreaId")
         If Len(sLocationAreaId) > 0 Then SetComboId(locArea, sLocationAreaId)
 
-        If locArea.SelectedItem Is Nothing Then locArea.Text = s
+        If locArea.SelectedItem Is Nothing Then locArea.Text = sPrevArea
         If locArea.Items.Count > 0 Then If locArea.SelectedIndex = -1 Then locArea.SelectedIndex = 0
         locArea.Visible = locArea.Items.Count > 1 : lLocArea.Visible = locArea.Items.Count > 1
 

@@ -238,14 +238,14 @@ HandleError:
             ' The contact and refresh events below are posted whatever r reports.
             Dim r As UCClient.dbResult = m_Equipment.FeatureCommand(cp)
             PostEvent("CONTACTUPDATE", xValues)
-            Dim tt As Connection
+            Dim oConn As Connection
             ' Connections is walked under its SyncRoot so the loop holds the lock other
             ' holders of SyncRoot take. Empty slots are skipped. Each connection gets a
             ' "Refresh=1" event carrying its current State.
             SyncLock Connections.SyncRoot
-                For Each tt In Connections
-                    If tt Is Nothing Then Continue For
-                    PostConnectionEvent(tt.Id, CStr(tt.Value("State", Nothing)), New dbPacket("", "Refresh=1"))
+                For Each oConn In Connections
+                    If oConn Is Nothing Then Continue For
+                    PostConnectionEvent(oConn.Id, CStr(oConn.Value("State", Nothing)), New dbPacket("", "Refresh=1"))
                 Next
             End SyncLock
             Return r

@@ -132,14 +132,14 @@ licerror:                   If Len(sError) > 0 Then
                         RaiseDeviceEvent(Packet)
                     Case "UPDATE"
                         If Packet.HasValue("Values\State") Then
-                            Dim aconnected As Boolean = (UCase(Packet.Value("Values\State")) = "CONNECTED")
-                            If aconnected And (Not m_Connected) Then
-                                Dim dir As dbResult = m_Equipment.GetDirectory()
-                                If dir.Success Then
+                            Dim bConnected As Boolean = (UCase(Packet.Value("Values\State")) = "CONNECTED")
+                            If bConnected And (Not m_Connected) Then
+                                Dim xDirectory As dbResult = m_Equipment.GetDirectory()
+                                If xDirectory.Success Then
                                     m_Directory = New dbPacket("Directory")
-                                    AddDirectory(dir.Packet.SubPacket("Extensions"))
+                                    AddDirectory(xDirectory.Packet.SubPacket("Extensions"))
                                 End If
-                                SetEquipConnected(aconnected)
+                                SetEquipConnected(bConnected)
                                 m_Capabilities = GetProperty("Capabilities")
 
                                 m_Equipment.Monitor(m_Config.Value("Device"), "DE")
@@ -150,8 +150,8 @@ licerror:                   If Len(sError) > 0 Then
                                         m_Equipment.Snapshot(sDev)
                                     End If
                                 Next
-                            ElseIf Not aconnected Then
-                                SetEquipConnected(aconnected)
+                            ElseIf Not bConnected Then
+                                SetEquipConnected(bConnected)
                                 If (m_State <> "NOLICENSE") Then 'Don't override licesne fail status
                                     PostStateEvent("FAILED")
                                 End If

@@ -274,34 +274,34 @@ L1:
 L2:
         Dim dr As SqliteDataReader
 
-        Dim c1 As String = m_Device.m_Branding2.GetText("Country", "1")
-        Dim c2 As String = ""
-        For Each c3 As String In c1.Split(",")
-            c2 = c2 & "Code=? or "
+        Dim sCountryCodes As String = m_Device.m_Branding2.GetText("Country", "1")
+        Dim sWhere As String = ""
+        For Each sCode As String In sCountryCodes.Split(",")
+            sWhere = sWhere & "Code=? or "
         Next
         ' One "Code=?" per comma-separated code, with the trailing " or " (4 characters) cut. For
         ' example, "1,44" gives "Code=? or Code=?".
-        cmd = New SqliteCommand("SELECT * FROM Country where " & Strings.Left(c2, Len(c2) - 4), gLocConn)
-        For Each c3 As String In c1.Split(",")
+        cmd = New SqliteCommand("SELECT * FROM Country where " & Strings.Left(sWhere, Len(sWhere) - 4), gLocConn)
+        For Each sCode As String In sCountryCodes.Split(",")
             ' OLE DB parameters are positional, so they must be added in the same order as the
             ' placeholders.
-            cmd.Parameters.AddWithValue("Code", c3)
+            cmd.Parameters.AddWithValue("Code", sCode)
         Next
         dr = cmd.ExecuteReader
-        Dim c4 As New clsLocation
+        Dim oCountry As New clsLocation
         If Not dr Is Nothing Then
             While dr.Read
-L3:             c4.Id = dr("Id")
-                c4.Name = QT("Location:" & dr("Name"), False, "", "")
-                c4.Code = dr("Code") & ""
-                c4.Prefix = IIf(dr("StdAccess") & "" <> "1", dr("StdAccess") & "", "")
+L3:             oCountry.Id = dr("Id")
+                oCountry.Name = QT("Location:" & dr("Name"), False, "", "")
+                oCountry.Code = dr("Code") & ""
+                oCountry.Prefix = IIf(dr("StdAccess") & "" <> "1", dr("StdAccess") & "", "")
                 m_CountryId = dr("Id")
                 m_IntAccess = dr("InternationalAccess")
                 m_StdAccess = dr("StdAccess")
             End While
             dr.Close()
         End If
-        cmd = New SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & c4.Id & " and not NonGeographic order by Area.Name", gLocConn)
+        cmd = New SqliteCommand("SELECT Area.* FROM Area inner join Country on Area.CountryId=Country.Id where Country.Id=" & oCountry.Id & " and not NonGeographic order by Area.Name", gLocConn)
         dr = cmd.ExecuteReader
         If dr Is Nothing Then
             Exit Sub
@@ -318,7 +318,7 @@ L3:             c4.Id = dr("Id")
             ' Area code = country trunk prefix + area code without the leading country code. For
             ' example, country "44", area "4420", prefix "0" gives "020". The prefix is empty when
             ' StdAccess is "1".
-            c.Code = c4.Prefix & Mid(dr("Code"), Len(c4.Code) + 1)
+            c.Code = oCountry.Prefix & Mid(dr("Code"), Len(oCountry.Code) + 1)
             c.Name = QT("Location:" & dr("Name"), False, "", "")
             locArea.Items.Add(c)
             i = i + 1
