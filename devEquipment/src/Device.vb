@@ -208,7 +208,6 @@ Proceed:
         ' Start is stored in UTC. Rows read back in FirstGetCalls return it unconverted.
         Dim startTime As DateTime = CDate(xCall.Value("_LocalStart", Now)).ToUniversalTime
 
-        Dim numAffected As Integer
         Dim sql As String = "insert into [Calls] ([Start], [Duration], [CallerTel], [CalledTel], [Direction], [Missed],[Recorded]) values (@Start, @Duration, @CallerTel, @CalledTel, @Direction, @Missed, @Recorded)"
         Dim Command As New SqliteCommand(sql, gContactCache)
         Command.Parameters.AddWithValue("@Start", startTime)
@@ -220,7 +219,7 @@ Proceed:
         ' Missed and Recorded default to "1" when the call packet lacks them.
         Command.Parameters.AddWithValue("@Missed", xCall.Value("Missed", "1"))
         Command.Parameters.AddWithValue("@Recorded", xCall.Value("Recorded", "1"))
-        numAffected = Command.ExecuteNonQuery()
+        Command.ExecuteNonQuery()
 
         Dim newpacket As New UCClient.dbPacket("ConnectionHistory")
         newpacket.Value("NoShow") = "1"
