@@ -356,8 +356,7 @@ DoError:
     End Function
 
 
-    'Feb 23 2011 --- for passing custom images
-    ' for OFR passing placement card
+    ' Returns the named picture through the two-argument overload, with no state.
     Public Function GetPicture(ByVal sPicture As String) As System.Drawing.Image Implements UCClient.Interfaces.IDeviceAll.GetPicture
         Return GetPicture(sPicture, "")
     End Function

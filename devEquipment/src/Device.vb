@@ -38,7 +38,6 @@ Partial Public Class Device
     Private m_AllConnections(0) As clsConnection
     Private ReadOnly m_AllConnectionsLock As New Object
     Private WithEvents m_DirTimer As System.Threading.Timer
-    '***NEW for NG
     Friend m_DevTelephony As UCClient.Interfaces.IDeviceTelephony = Nothing
     Friend m_DeviceLocation As Boolean = False
     Friend m_License As String = "CLIENT,CRM"
@@ -48,12 +47,7 @@ Partial Public Class Device
     Private m_SoftphoneLicense As Boolean
 
     Private mrSync As New Object 'For synchronisation locking
-    '*** NEW FOR X3
     Declare Function lineTranslateAddress Lib "tapi32.DLL" (hLineApp As Integer, dwDeviceID As Integer, dwAPIVersion As Integer, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpszAddressIn As String, dwCard As Integer, dwTranslateOptions As Integer, ByRef lpTranslateOutput As LINETRANSLATEOUTPUT) As Integer
-
-    '*** NEW for C5.
-    ' ****events
-    '***newEventHandling
 
 #Region "IDevice"
     Private WithEvents m_DevUc As UCClient.Interfaces.IDeviceAll = Nothing
