@@ -180,7 +180,6 @@ Err_:
 Out_:
         gLocPath = My.Application.Info.DirectoryPath & "\"
         gLocConn = New SqliteConnection
-        ' The Jet provider exists only for 32-bit processes, so 64-bit uses ACE.
         If Environment.Is64BitProcess Then
             gLocConn.ConnectionString = "Data Source=" & gLocPath & "Areas.lib" & ";FailIfMissing=True"
         Else

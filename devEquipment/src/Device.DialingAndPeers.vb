@@ -19,7 +19,7 @@ Partial Public Class Device
     Public Sub RecalcState(ByVal sDevice As String)
         On Error GoTo DoError
 
-        'Calculate from the data in the local AllConnections Collection that holds all entries
+        'Calculate from the data in the local m_AllConnections array that holds all entries
         'from all devices
         Dim i As Integer
         Dim iWeight As Integer

@@ -154,9 +154,7 @@ Partial Public Class Device
                 Dim Countries As New dbPacket("Countries")
                 Dim localdirectory As String = My.Application.Info.DirectoryPath & "\"
                 Dim LocalConn As New SqliteConnection
-                ' A 64-bit process uses the ACE provider and a 32-bit process uses Jet 4.0,
-                ' because Jet 4.0 has no 64-bit provider. The string is also left in the shared
-                ' gLocConn.
+                ' The connection string is also left in the shared gLocConn.
                 If Environment.Is64BitProcess Then
                     gLocConn.ConnectionString = "Data Source=" & "" & localdirectory & "Areas.lib" & ";FailIfMissing=True"
                 Else

@@ -119,7 +119,6 @@ Proceed:
         m_Config.Value("FirstParty") = "1"
 
         If System.IO.File.Exists(DbFile) Then
-            ' Jet 4.0 exists only as a 32-bit provider, so a 64-bit process must use ACE 12.0.
             If System.Environment.Is64BitProcess Then
                 gContactCache = New SqliteConnection("Data Source=" & DbFile)
                 gContactCache.Open()

@@ -261,7 +261,6 @@ L0:         Return Code & IIf(Len(Code) > 0, " - ", "") & Name
 L1:
         gLocPath = My.Application.Info.DirectoryPath & "\"
         gLocConn = New SqliteConnection
-        ' The Jet 4.0 provider is 32-bit only, so a 64-bit process needs ACE.
         If Environment.Is64BitProcess Then
             gLocConn.ConnectionString = "Data Source=" & gLocPath & "Areas.lib" & ";FailIfMissing=True"
         Else
@@ -283,8 +282,6 @@ L2:
         ' example, "1,44" gives "Code=? or Code=?".
         cmd = New SqliteCommand("SELECT * FROM Country where " & Strings.Left(sWhere, Len(sWhere) - 4), gLocConn)
         For Each sCode As String In sCountryCodes.Split(",")
-            ' OLE DB parameters are positional, so they must be added in the same order as the
-            ' placeholders.
             cmd.Parameters.AddWithValue("Code", sCode)
         Next
         dr = cmd.ExecuteReader
