@@ -19,7 +19,7 @@ Partial Public Class Device
     Public Sub RecalcState(ByVal sDevice As String)
         On Error GoTo DoError
 
-        'Calculate from the data in the local AllConnections Collection that holds all entries
+        'Calculate from the data in the local m_AllConnections array that holds all entries
         'from all devices
         Dim i As Integer
         Dim iWeight As Integer
@@ -356,8 +356,7 @@ DoError:
     End Function
 
 
-    'Feb 23 2011 --- for passing custom images
-    ' for OFR passing placement card
+    ' Returns the named picture through the two-argument overload, with no state.
     Public Function GetPicture(ByVal sPicture As String) As System.Drawing.Image Implements UCClient.Interfaces.IDeviceAll.GetPicture
         Return GetPicture(sPicture, "")
     End Function

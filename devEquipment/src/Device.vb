@@ -38,7 +38,6 @@ Partial Public Class Device
     Private m_AllConnections(0) As clsConnection
     Private ReadOnly m_AllConnectionsLock As New Object
     Private WithEvents m_DirTimer As System.Threading.Timer
-    '***NEW for NG
     Friend m_DevTelephony As UCClient.Interfaces.IDeviceTelephony = Nothing
     Friend m_DeviceLocation As Boolean = False
     Friend m_License As String = "CLIENT,CRM"
@@ -48,12 +47,7 @@ Partial Public Class Device
     Private m_SoftphoneLicense As Boolean
 
     Private mrSync As New Object 'For synchronisation locking
-    '*** NEW FOR X3
     Declare Function lineTranslateAddress Lib "tapi32.DLL" (hLineApp As Integer, dwDeviceID As Integer, dwAPIVersion As Integer, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpszAddressIn As String, dwCard As Integer, dwTranslateOptions As Integer, ByRef lpTranslateOutput As LINETRANSLATEOUTPUT) As Integer
-
-    '*** NEW for C5.
-    ' ****events
-    '***newEventHandling
 
 #Region "IDevice"
     Private WithEvents m_DevUc As UCClient.Interfaces.IDeviceAll = Nothing
@@ -125,7 +119,6 @@ Proceed:
         m_Config.Value("FirstParty") = "1"
 
         If System.IO.File.Exists(DbFile) Then
-            ' Jet 4.0 exists only as a 32-bit provider, so a 64-bit process must use ACE 12.0.
             If System.Environment.Is64BitProcess Then
                 gContactCache = New SqliteConnection("Data Source=" & DbFile)
                 gContactCache.Open()
@@ -208,7 +201,6 @@ Proceed:
         ' Start is stored in UTC. Rows read back in FirstGetCalls return it unconverted.
         Dim startTime As DateTime = CDate(xCall.Value("_LocalStart", Now)).ToUniversalTime
 
-        Dim numAffected As Integer
         Dim sql As String = "insert into [Calls] ([Start], [Duration], [CallerTel], [CalledTel], [Direction], [Missed],[Recorded]) values (@Start, @Duration, @CallerTel, @CalledTel, @Direction, @Missed, @Recorded)"
         Dim Command As New SqliteCommand(sql, gContactCache)
         Command.Parameters.AddWithValue("@Start", startTime)
@@ -220,7 +212,7 @@ Proceed:
         ' Missed and Recorded default to "1" when the call packet lacks them.
         Command.Parameters.AddWithValue("@Missed", xCall.Value("Missed", "1"))
         Command.Parameters.AddWithValue("@Recorded", xCall.Value("Recorded", "1"))
-        numAffected = Command.ExecuteNonQuery()
+        Command.ExecuteNonQuery()
 
         Dim newpacket As New UCClient.dbPacket("ConnectionHistory")
         newpacket.Value("NoShow") = "1"
