@@ -282,7 +282,7 @@ L2:
         ' example, "1,44" gives "Code=? or Code=?".
         cmd = New SqliteCommand("SELECT * FROM Country where " & Strings.Left(sWhere, Len(sWhere) - 4), gLocConn)
         For Each sCode As String In sCountryCodes.Split(",")
-            cmd.Parameters.AddWithValue("Code", sCode)
+            cmd.Parameters.AddWithValue(Nothing, sCode)
         Next
         dr = cmd.ExecuteReader
         Dim oCountry As New clsLocation
@@ -421,7 +421,7 @@ L1:
         End If
 L3:     cmd = New SqliteCommand("SELECT * FROM Country where " & Strings.Left(sWhere, Len(sWhere) - 4) & " order by name", gLocConn)
         For Each sCode As String In sCountryCodes.Split(",")
-            cmd.Parameters.AddWithValue("Code", sCode)
+            cmd.Parameters.AddWithValue(Nothing, sCode)
         Next
         dr = cmd.ExecuteReader
         If Not dr Is Nothing Then

@@ -205,7 +205,7 @@ L1:
         loccomm = New Mono.Data.Sqlite.SqliteCommand("SELECT * FROM Country " & sWhere & " order by name", gLocConn)
         If Len(sWhere) > 0 Then
             For Each sCode As String In sCountryCodes.Split(",")
-                loccomm.Parameters.AddWithValue("?", sCode)
+                loccomm.Parameters.AddWithValue(Nothing, sCode)
             Next
         End If
         locdata = loccomm.ExecuteReader

@@ -16,7 +16,7 @@ Public Class DevSipTests
             End Get
         End Property
         Public Function GetText(sName As String, Optional sDefault As String = "") As String Implements Interfaces.IBranding.GetText
-            Return If(sName = "ApplicationDisplayName", "SipTest", sDefault)
+            Return If(sName = "ApplicationDisplayName", "SipTest", If(sName = "Country", "44,1", sDefault))
         End Function
         Public Function GetInteger(sName As String, Optional iDefault As Integer = 0) As Integer Implements Interfaces.IBranding.GetInteger
             Return iDefault
@@ -364,6 +364,7 @@ Public Class DevSipTests
             ctl.SetValues(m_Sip.GetProperty("CONFIGURATION"))
             Windows.Forms.Application.DoEvents()
             Assert.Equal("sip.test", ctl.setDomain.Text)
+            Assert.Equal(2, ctl.locCountry.Items.Count) ' the branding's two countries
             Dim xValues As dbPacket = ctl.GetValues()
             Assert.Equal("201", xValues("Username"))
             Assert.Equal("4420", xValues("LocationAreaId"))
