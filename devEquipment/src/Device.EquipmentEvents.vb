@@ -52,7 +52,7 @@ Partial Public Class Device
                             m_StdAccess = xLoc.Value("Country\StdAccess", "")
                             m_DialingRule = xLoc.Value("Area\DialingRule", "")
                             m_OverlayCode = xLoc.Value("Area\OverlayCode", "")
-                            m_LocalAreas = xLoc.Value("Area\OverlayCode", "")
+                            m_LocalAreas = xLoc.Value("Area\LocalAreas", "")
                             AppendLog(QT("Number:") & " " & xLoc.Value("DisplayTel"))
                         End If
                         AppendLog(QT("Country:") & " " & xLoc.Value("Country\Code") & " - " &

@@ -186,7 +186,7 @@ Partial Public Class Device
             m_StdAccess = loc.Value("Country\StdAccess", "")
             m_DialingRule = loc.Value("Area\DialingRule", "")
             m_OverlayCode = loc.Value("Area\OverlayCode", "")
-            m_LocalAreas = loc.Value("Area\OverlayCode", "")
+            m_LocalAreas = loc.Value("Area\LocalAreas", "")
         End If
 
 

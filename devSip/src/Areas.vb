@@ -450,6 +450,7 @@ EndSub:
       oArea("Area\Name") = oTemp("Name")
       oArea("Area\DialingRule") = oTemp("DialingRule")
       oArea("Area\OverlayCode") = oTemp("OverlayCode")
+      oArea("Area\LocalAreas") = oTemp("LocalAreas")
       oArea("Country\Code") = oTemp("CCode")
       oArea("Country\Name") = oTemp("CName")
       ' Gives the local area in national form, for example STD "0" plus "20" gives "020".

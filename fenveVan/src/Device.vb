@@ -993,7 +993,7 @@ EndErrorHandler:
         m_StdAccess = xLocation.Value("Country\StdAccess", "")
         m_DialingRule = xLocation.Value("Area\DialingRule", "")
         m_OverlayCode = xLocation.Value("Area\OverlayCode", "")
-        m_LocalAreas = xLocation.Value("Area\OverlayCode", "")
+        m_LocalAreas = xLocation.Value("Area\LocalAreas", "")
         Me.FirstLoad()
         m_Ready = True
         Return New dbResult("PENDING")

@@ -105,11 +105,17 @@ Public Class DevEquipmentTests
         Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\EquTest").SetValue("Serial", "S-1")
         Connected()
         Dim oReady As New dbPacket("Packet", "Entity=EQUIPMENT,Event=READY,ShortName=201")
+        ' The line's number sets the dial plan before the licence is asked: a New York line dials its own area in 7 digits.
+        CType(GetType(equBroadsoft3.Equipment).GetField("m_Pbx", F).GetValue(m_Pbx), dbPacket)("LocationNumber") = "+12125550100"
+        GetType(devEquipment.Device).GetField("m_DeviceLocation", F).SetValue(m_Dev, True)
+        Dim tGlobal As Type = GetType(devEquipment.Device).Assembly.GetType("devEquipment.devEquipmentGlobal") ' Areas.lib beside the plug-in, as beside the program
+        tGlobal.GetField("gCurrPath").SetValue(Nothing, IO.Path.GetDirectoryName(GetType(devEquipment.Device).Assembly.Location) & "\")
         Dim oService As New LicenceService
         oService.Start()
         Try
             GetType(devEquipment.Device).GetMethod("m_Equipment_EquipmentEvent", F).Invoke(m_Dev, {oReady})
             Assert.Equal("S-1", oService.Requests.Last()("Serial"))
+            Assert.Equal("5551234", CType(m_Dev, devEquipment.Device).ExternalNo("212 555 1234"))
         Finally
             oService.Stop()
         End Try

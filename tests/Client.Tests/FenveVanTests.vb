@@ -57,13 +57,13 @@ Public Class FenveVanTests
     End Sub
 
     ''' <summary>The account as the host sets it up: loaded by UCClient, branded, configured.</summary>
-    Private Function Account(Optional sBranding As String = "") As fenveVan.Device
+    Private Function Account(Optional sBranding As String = "", Optional sLocation As String = "LocationAreaId=4420,LocationCountry=44,LocationArea=20") As fenveVan.Device
         Dim oDev As fenveVan.Device = CType(AccountManagementGlobal.CreateDevice("fenveVan.dll", "fenveVan.Device"), fenveVan.Device)
         oDev.SetProperty("Branding", New Branding("ApplicationDisplayName=FenveVan Tests" & sBranding))
         oDev.SetProperty("Branding2", Nothing)
         Dim sId As String = "fvt" & Guid.NewGuid.ToString("N")
         m_Ids.Add(sId)
-        Assert.True(oDev.Initialize(New dbPacket("Configuration", "Id=" & sId & ",User=alice,Password=pw,Ip=pbx.test,LocationAreaId=4420,LocationCountry=44,LocationArea=20")).Success)
+        Assert.True(oDev.Initialize(New dbPacket("Configuration", "Id=" & sId & ",User=alice,Password=pw,Ip=pbx.test," & sLocation)).Success)
         AddHandler oDev.DeviceEvent, Sub(p) m_Events.Add(p.Clone(""))
         Return oDev
     End Function
@@ -114,6 +114,10 @@ Public Class FenveVanTests
         oDev.SetProperty("LICENSE", "CRM")
         Assert.Equal("CRM", oDev.GetProperty("LICENSE"))
         Assert.Equal("fenveVan.device", oDev.GetProperty("SHORTNAME"))
+        ' A New York line (no local-area list) dials its own area in 7 digits.
+        oDev = Account("", "LocationAreaId=1212,LocationCountry=1,LocationArea=212")
+        Assert.True(oDev.LoadData().Pending)
+        Assert.Equal("5551234", oDev.ExternalNo("212 555 1234"))
     End Sub
 
     <Fact>
