@@ -239,10 +239,10 @@ HandleError:
             Dim r As UCClient.dbResult = m_Equipment.FeatureCommand(cp)
             PostEvent("CONTACTUPDATE", xValues)
             Dim oConn As Connection
-            ' Connections is walked under its SyncRoot so the loop holds the lock other
-            ' holders of SyncRoot take. Empty slots are skipped. Each connection gets a
+            ' Connections is walked under m_ConnectionsLock so the loop holds the lock other
+            ' users of Connections take. Empty slots are skipped. Each connection gets a
             ' "Refresh=1" event carrying its current State.
-            SyncLock Connections.SyncRoot
+            SyncLock m_ConnectionsLock
                 For Each oConn In Connections
                     If oConn Is Nothing Then Continue For
                     PostConnectionEvent(oConn.Id, CStr(oConn.Value("State", Nothing)), New dbPacket("", "Refresh=1"))

@@ -108,7 +108,7 @@ Failed:
 
     Dim Conn As Connection
 
-    SyncLock Connections.SyncRoot
+    SyncLock m_ConnectionsLock
       For Each Conn In Connections
         If Conn IsNot Nothing AndAlso Len(Conn.Id) > 0 Then
           If Conn.Id = ConnectionId AndAlso (InStr(State & ",", Conn.Value("State", Nothing) & ",", CompareMethod.Text) Or Len(State) = 0) Then
@@ -197,7 +197,7 @@ Failed:
       Dim Ind As Integer = 0
       Dim Conn As Connection
 
-      SyncLock Connections.SyncRoot
+      SyncLock m_ConnectionsLock
         For Each Conn In Connections
           If Conn IsNot Nothing AndAlso Len(Conn.Id) > 0 Then Ind += 1
         Next
@@ -220,7 +220,7 @@ Failed:
       Dim Ind As Integer = 0
       Dim Conn As Connection
 
-      SyncLock Connections.SyncRoot
+      SyncLock m_ConnectionsLock
         For Each Conn In Connections
           If Conn Is Nothing Then Continue For
           If Len(Conn.Id) > 0 Then
@@ -428,7 +428,7 @@ Failed:
 
     'Remove all connections attached to this
     If m_State = "ONHOOK" AndAlso Not m_MultiDev AndAlso UBound(Connections) > 0 Then
-      SyncLock Connections.SyncRoot
+      SyncLock m_ConnectionsLock
         For Each Conn As Connection In Connections
           If Conn Is Nothing Then Continue For
 

@@ -184,7 +184,7 @@ Failed:
         PostEvent("CONTACTUPDATE", xValues)
 
         'Contacts will have changed so we need to regenerate the phonebook incase called number is affected
-        SyncLock Connections.SyncRoot
+        SyncLock m_ConnectionsLock
             For Each Conn In Connections
                 If Conn Is Nothing Then Continue For
                 PostConnectionEvent(Conn.Id, CStr(Conn.Value("State")), New dbPacket("", "Refresh=1"))

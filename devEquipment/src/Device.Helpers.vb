@@ -260,9 +260,9 @@ EH: DealError(Err.Description & "  @  Device.GetDisplayName")
         On Error GoTo EH
         Dim oConnection As Connection
 
-        ' Connections must not be Nothing before SyncLock. The lock is shared with
+        ' Connections must not be Nothing here. The lock is shared with
         ' SetConnectionValue, and Return inside it releases the lock.
-        SyncLock Connections.SyncRoot
+        SyncLock m_ConnectionsLock
             For Each oConnection In Connections
                 If Not oConnection Is Nothing AndAlso oConnection.Id = ConnId Then
                     Return oConnection.Value(sValueName)
@@ -278,7 +278,7 @@ EH:     DealError(Err.Description & " @ GetConnectionValue")
         On Error GoTo EH
         Dim oConnection As Connection
 
-        SyncLock Connections.SyncRoot
+        SyncLock m_ConnectionsLock
             For Each oConnection In Connections
                 If Not oConnection Is Nothing AndAlso oConnection.Id = ConnId Then
                     ' Only the first matching id is updated. With no match, nothing is created.

@@ -75,7 +75,7 @@ Partial Public Class Device
                 ' Connections is locked while it is walked, and entries that are Nothing or have
                 ' an empty Id are skipped. Call actions are added to the result of Clone(), not to
                 ' the stored entry.
-                SyncLock (Me.Connections.SyncRoot)
+                SyncLock (Me.m_ConnectionsLock)
                     For Each c As Connection In Me.Connections
                         If c IsNot Nothing AndAlso Len(c.Id) > 0 Then
                             DeviceDetails = c.Clone()

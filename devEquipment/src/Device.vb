@@ -73,6 +73,8 @@ Partial Public Class Device
     Dim m_Meeting As New UCClient.dbPacket
 
     Dim Connections(0) As Connection
+    ' Connections is replaced when it grows, so it is locked through this fixed object.
+    Private ReadOnly m_ConnectionsLock As New Object
     'AdQuery
     Dim m_MinSearchLen As Integer = 6
     Dim syncDeviceEvent As New Object

@@ -54,7 +54,7 @@ Partial Public Class Device
             Vars.Value("Number") = ""
         End If
 
-        SyncLock Connections.SyncRoot
+        SyncLock m_ConnectionsLock
 
             If Len(ConnId) > 0 Then
                 iEmpty = 0
@@ -444,7 +444,7 @@ Err_:
         sRingingId = ""
         sConnectedId = ""
 
-        SyncLock Connections.SyncRoot
+        SyncLock m_ConnectionsLock
             'First, set the held and active ids
             For Each conn In Connections
                 ' Slot 0 and any slots not yet filled are Nothing.

@@ -63,7 +63,7 @@ Partial Public Class Device
             Vars.Value("Number") = ""
         End If
 
-        SyncLock Connections.SyncRoot
+        SyncLock m_ConnectionsLock
             If Len(ConnId) > 0 Then
                 Dim freeIndex As Integer
                 freeIndex = 0
@@ -382,7 +382,7 @@ Errorhandler:
         Dim sConnectedConnectionId As String = ""
         Dim Conn As Connection
 
-        SyncLock Connections.SyncRoot
+        SyncLock m_ConnectionsLock
             For Each Conn In Connections
                 If Conn Is Nothing Then Continue For
                 Select Case Conn.State

@@ -373,7 +373,7 @@ PROC_ERR:
         Dim rConn As Connection
         Dim oPacket As dbPacket
 
-        SyncLock Connections.SyncRoot
+        SyncLock m_ConnectionsLock
             For Each rConn In Connections
                 If rConn Is Nothing Then Continue For
                 If Len(rConn.Id) > 0 Then
@@ -495,7 +495,7 @@ PROC_ERR:
 
             Dim rConn As Connection
 
-            SyncLock Connections.SyncRoot
+            SyncLock m_ConnectionsLock
                 For Each rConn In Connections
                     If Not rConn Is Nothing Then
                         If Len(rConn.Id) > 0 Then
@@ -524,7 +524,7 @@ PROC_ERR:
             Dim iPosition As Integer
             Dim rConn As Connection
 
-            SyncLock Connections.SyncRoot
+            SyncLock m_ConnectionsLock
                 For Each rConn In Connections
                     If Not rConn Is Nothing Then
                         If Len(rConn.Id) > 0 Then
@@ -678,7 +678,7 @@ PROC_ERR:
             Dim rConn As Connection
             Dim PostingPacket As dbPacket
 
-            SyncLock Connections.SyncRoot
+            SyncLock m_ConnectionsLock
                 For Each rConn In Connections
                     If Not rConn Is Nothing Then
 

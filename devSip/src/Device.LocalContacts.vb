@@ -92,9 +92,9 @@ L0:
 
         PostEvent("CONTACTUPDATE", xValues)
 
-        ' Connection slots may be Nothing. The array is locked so it is not changed while the
-        ' refresh is sent.
-        SyncLock Connections
+        ' Connection slots may be Nothing. The connections are locked so they are not changed
+        ' while the refresh is sent.
+        SyncLock m_ConnectionsLock
             For Each eConn In Connections
                 If eConn Is Nothing Then Continue For
                 PostConnectionEvent(eConn.Id, eConn.Value("State"), New dbPacket("", "Refresh=1"))

@@ -141,7 +141,7 @@ PropertyProcessing:
                 Dim res As New dbPacket("Connections")
                 ' Entries that are Nothing or have an empty Id are skipped. Each kept entry is
                 ' cloned before call actions are added to it.
-                SyncLock Connections.SyncRoot
+                SyncLock m_ConnectionsLock
                     For Each Connection As Connection In Connections
                         If Not Connection Is Nothing AndAlso Len(Connection.Id) > 0 Then
                             Dim Child As dbPacket = Connection.Clone("")

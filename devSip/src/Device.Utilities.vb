@@ -220,7 +220,7 @@ L0:
     Public Function GetConnectionValue(ConnId As String, sValueName As String) As String
         On Error GoTo L0
 
-        SyncLock Connections.SyncRoot
+        SyncLock m_ConnectionsLock
             For Each Connection As Connection In Connections
                 If Connection Is Nothing Then Continue For
                 ' With no matching id the function returns Nothing.
@@ -238,7 +238,7 @@ L0:
     Public Sub SetConnectionValue(ConnId As String, sValueName As String, sValue As String)
         On Error GoTo L0
 
-        SyncLock Connections.SyncRoot
+        SyncLock m_ConnectionsLock
             For Each Connection As Connection In Connections
                 If Connection Is Nothing Then Continue For
                 ' Only the first connection with this id is changed. With no match nothing

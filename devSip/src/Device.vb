@@ -564,6 +564,8 @@ EndSub:
     Private m_Meeting As UCClient.dbPacket
 
     Private Connections() As Connection
+    ' Connections is replaced when it grows, so it is locked through this fixed object.
+    Private ReadOnly m_ConnectionsLock As New Object
 
     Private m_MinSearchLen As Integer
 

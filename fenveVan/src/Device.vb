@@ -45,6 +45,8 @@ Public Class Device
     Private m_LastMeetingId As String = ""
     Private m_Meeting As dbPacket = New dbPacket
     Private Connections(0) As Connection            'Collection of connections
+    ' Connections is replaced when it grows, so it is locked through this fixed object.
+    Private ReadOnly m_ConnectionsLock As New Object
     Private m_MinSearchLen As Int32 = 6
 
     Friend m_Branding As IBranding = Nothing        'Core application branding
@@ -487,7 +489,7 @@ EndErrorHandler:
 
         xValues.Value("Id") = sEntityId
         PostEvent("CONTACTUPDATE", xValues)
-        SyncLock Connections.SyncRoot
+        SyncLock m_ConnectionsLock
             For Each oConn As Connection In Connections
                 If oConn Is Nothing Then GoTo NextConnection
                 PostConnectionEvent(oConn.Id, oConn.Value("State"), New dbPacket("", "Refresh=1"))
@@ -1896,7 +1898,7 @@ EndErrorHandler:
         End If
 
         Dim xConnection As dbPacket
-        SyncLock Connections.SyncRoot
+        SyncLock m_ConnectionsLock
             For Each oConn As Connection In Connections
                 If oConn Is Nothing OrElse Len(oConn.Id) = 0 Then GoTo NextConnection
                 If oConn.Id = ConnectionId Then
@@ -1956,7 +1958,7 @@ ErrorHandler:
 EndErrorHandler:
 
             Dim iReply As Int32 = 0
-            SyncLock Connections.SyncRoot
+            SyncLock m_ConnectionsLock
                 For Each oConn As Connection In Connections
                     If oConn Is Nothing OrElse Len(oConn.Id) = 0 Then GoTo NextConnection
                     iReply += 1
@@ -1980,7 +1982,7 @@ ErrorHandler:
 EndErrorHandler:
 
             Dim iCount As Int32 = 0
-            SyncLock Connections.SyncRoot
+            SyncLock m_ConnectionsLock
                 For Each oConn As Connection In Connections
                     If oConn Is Nothing Then GoTo NextConnection
                     If Len(oConn.Id) > 0 Then
@@ -2132,7 +2134,7 @@ EndErrorHandler:
         If m_State = "ONHOOK" AndAlso m_MultiDev = False Then
             If UBound(Connections) > 0 Then
                 Dim xData As dbPacket
-                SyncLock Connections.SyncRoot
+                SyncLock m_ConnectionsLock
                     For Each xConnection In Connections
                         If xConnection Is Nothing Then GoTo NextConnection
                         If Not xConnection.Valid Then GoTo NextConnection
@@ -2197,7 +2199,7 @@ EndErrorHandler:
         End If
         '======================================================================================
 
-        SyncLock Connections.SyncRoot
+        SyncLock m_ConnectionsLock
             If Len(ConnId) > 0 Then
                 Dim iAvail As Int32 = 0
                 For i = 1 To UBound(Connections)
@@ -2489,7 +2491,7 @@ EndErrorHandler:
         Dim sRingingConnId As String = ""
         Dim sActiveConnId As String = ""
         Dim sConnectedConnId As String = ""
-        SyncLock Connections.SyncRoot
+        SyncLock m_ConnectionsLock
             For Each xConnection In Connections
                 If xConnection Is Nothing Then GoTo NextConnection
                 Select Case xConnection.State
@@ -2716,7 +2718,7 @@ ErrorHandler:
 EndErrorHandler:
 
         Dim oConn As Connection
-        SyncLock Connections.SyncRoot
+        SyncLock m_ConnectionsLock
             For Each oConn In Connections
                 If oConn IsNot Nothing AndAlso oConn.Id = ConnId Then
                     Return oConn.Value(sValueName)
@@ -2738,7 +2740,7 @@ EndErrorHandler:
 
 
         Dim oConn As Connection
-        SyncLock Connections.SyncRoot
+        SyncLock m_ConnectionsLock
             For Each oConn In Connections
                 If oConn IsNot Nothing AndAlso oConn.Id = ConnId Then
                     oConn.Value(sValueName) = sValue
