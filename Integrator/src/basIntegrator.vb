@@ -399,7 +399,7 @@ ehError:
             If Request.HttpMethod = "OPTIONS" Then
                 Console.WriteLine("Options: " + slink)
 
-                Response.AppendHeader("Access-Control-Allow-Origin", Request.Headers.Item("Origin"))
+                Response.AppendHeader("Access-Control-Allow-Origin", AllowedOrigin(Request))
                 Response.AppendHeader("Access-Control-Allow-Headers", "content-type, x-access-token, x-refresh-token, x-domain")
                 Response.AppendHeader("Access-Control-Allow-Methods", "GET, POST, PUT, DELETE, OPTIONS, HEAD")
                 Response.AppendHeader("Access-Control-Allow-Credentials", "true")
@@ -420,7 +420,7 @@ ehError:
             End If
         End If
 
-        Response.AddHeader("Access-Control-Allow-Origin", Request.Headers.Item("Origin"))
+        Response.AddHeader("Access-Control-Allow-Origin", AllowedOrigin(Request))
         Response.AddHeader("Access-Control-Allow-Headers", "content-type, x-access-token, x-refresh-token, x-domain")
         Response.AddHeader("Access-Control-Allow-Credentials", "true")
 
@@ -436,6 +436,16 @@ ehError:
         DealError(Err.Description & "  @  ProcessHttpRequest") : Resume Next
 
     End Sub
+
+    ''' <summary>The page origin that may read the answers: the CRM's (Integrator\CrmUrl) or the listener's own; any other gets none.</summary>
+    Function AllowedOrigin(Request As System.Net.HttpListenerRequest) As String
+        Dim sOrigin As String = Request.Headers.Item("Origin")
+        For Each sUrl As String In {GetSetting("Integrator\CrmUrl", "https://crmhost.example"), Request.Url.ToString}
+            If String.Equals(sOrigin, New Uri(sUrl).GetLeftPart(UriPartial.Authority), StringComparison.OrdinalIgnoreCase) Then Return sOrigin
+        Next
+        Return Nothing
+    End Function
+
     Function ProcessHttpRequest2(sReq As String, Request As System.Net.HttpListenerRequest, Response As System.Net.HttpListenerResponse) As Byte()
 
         Dim httpReq As HttpWebRequest = System.Net.WebRequest.Create(GetSetting("Integrator\CrmUrl", "https://crmhost.example") & Request.Url.PathAndQuery)
@@ -827,7 +837,7 @@ ehError:
                                     """date"":""" & Format(Now.ToUniversalTime, "yyyy-MM-ddTHH:mm:ss.000Z") & """, "
 
                         szResult += """snippet"": """
-                        szResult += "<font size=1><i>Found: " & sAddr & "</i></font>"
+                        szResult += "<font size=1><i>Found: " & SafeText(sAddr) & "</i></font>"
                         If xItem.HasValue("Photo") Then
                             szResult &= "&nbsp;&nbsp;&nbsp;&nbsp;<style>.timelineItem .timelineItemContent .timelineItemDesc .emailDescription { overflow: visible}</style><img style='position: relative; left: -50px; top: 0px' height='48' width=48 src='https://loopback.phonelink.example:21059/photos/" & xItem.Value("Photo") & "' />"
                         End If

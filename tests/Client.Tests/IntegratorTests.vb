@@ -341,9 +341,12 @@ Public Class IntegratorTests
 
     <Fact>
     Public Sub HttpCorsPreflight()
-        Dim r = Http("OPTIONS", "/v1/sugarCRM/Contacts/context", Nothing, "https://crm.test")
-        Assert.Equal("https://crm.test", r.Item2("Access-Control-Allow-Origin"))
+        ' The CRM's pages may read the answers; a page from any other site gets no origin back.
+        Dim sCrm As String = New Uri(ClientApp.GetSetting("Integrator\CrmUrl", "")).GetLeftPart(UriPartial.Authority)
+        Dim r = Http("OPTIONS", "/v1/sugarCRM/Contacts/context", Nothing, sCrm)
+        Assert.Equal(sCrm, r.Item2("Access-Control-Allow-Origin"))
         Assert.Contains("POST", r.Item2("Access-Control-Allow-Methods"))
+        Assert.True(String.IsNullOrEmpty(Http("OPTIONS", "/v1/sugarCRM/Contacts/context", Nothing, "https://crm.test").Item2("Access-Control-Allow-Origin")))
     End Sub
 
     <Fact>
