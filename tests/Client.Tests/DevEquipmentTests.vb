@@ -285,12 +285,12 @@ Public Class DevEquipmentTests
                          c("txtRemote").Text = "0163296003" : c("chkDnd").Checked = True
                          c("txtInAlso").Text = "0163296004" : c("txtOutEmail").Text = "a@example.com"
                          c("txtBusyExclude1").Text = "0163296005" : c("txtUnavailForward").Text = "0163296006"
-                         c("txtOldPassword").Text = "secret" : c("txtNewPassword").Text = "secret2" : c("txtNewPassword2").Text = "secret2"
+                         c("txtOldPassword").Text = "secret" : c("txtNewPassword").Text = "s&cret2" : c("txtNewPassword2").Text = "s&cret2"
                          CType(c("OK"), Button).PerformClick()
                      End Sub)
             Assert.Contains("Password changed", Ev("Event=ERROR")("Text"))
             Assert.Equal("true", oXsi.Stored("alice@example.com", "services/callforwardingalways").DocumentElement("active", "http://schema.broadsoft.com/xsi").InnerText)
-            m_Config.Value("Password") = "secret2"
+            m_Config.Value("Password") = "s&cret2"
             m_Dev.Initialize(m_Config)
             Dim s As String = ""
             Settings(Sub(c)
