@@ -236,7 +236,8 @@ L1:
         lPacket.Value("Type", True) = inpType.SelectedItem.Id
         lPacket.Value("Contact", True) = txtName.Text
         lPacket.Value("Company", True) = txtCompany.Text
-        lPacket.Value("Telephone\Phone1", True) = txtPhone1.Text
+        ' The first number goes back where it was read from, whatever its name.
+        lPacket.Value(IIf(Packet.HasValue("Telephone\#1"), "Telephone\#1", "Telephone\Phone1"), True) = txtPhone1.Text
         lPacket.Value("Address\Main\Street", True) = txtAddress.Text
         lPacket.Value("Address\Main\Town", True) = txtTown.Text
         lPacket.Value("Address\Main\PostalCode", True) = txtZip.Text

@@ -326,7 +326,7 @@ Public Class DevSipTests
     Public Sub KeepsPersonalContactsAndDialsThem()
         Registered()
         Dim xContact As New dbPacket("Contact", "Contact=Alice Example")
-        xContact("Telephone\Phone1") = "020 7946 0001"
+        xContact("Telephone\Work") = "020 7946 0001"
         Dim sId As String = m_Sip.Save("Contact", "", xContact)("Id")
         WaitEvent("Event=CONTACTUPDATE,Id=" & sId)
         Dim sFile As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "/Device-" & m_Sip.Id & "/Contacts.xml"
@@ -340,7 +340,10 @@ Public Class DevSipTests
         Assert.Equal("020 7946 0001", frm.txtPhone1.Text)
         frm.btnDial1.PerformClick()
         WaitEvent("Event=CONNECTIONUPDATE,State=DIALING")
-        frm.Close()
+        ' The edited number is saved where the form read it.
+        frm.txtPhone1.Text = "020 7946 0002"
+        frm.btnSave.PerformClick()
+        Assert.Equal("020 7946 0002", m_Sip.GetContactData("Contact", sId).Packet.Value("Telephone\#1"))
         Assert.True(m_Sip.Delete("Contact", sId).Success)
         WaitEvent("Event=CONTACTREMOVE,Id=" & sId)
         Assert.DoesNotContain("Alice Example", IO.File.ReadAllText(sFile))
