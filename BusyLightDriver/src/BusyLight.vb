@@ -453,9 +453,10 @@ errl:
     Public Function IsConnected() As Boolean
         On Error GoTo errl
 
-        ' Only the handle is checked, not whether the file stream can write.
+        ' Only the handle is checked, not whether the file stream can write. Disconnect closes
+        ' the handle, which leaves it valid but closed.
         If (Not (hidHandle) Is Nothing) _
-                    AndAlso Not (hidHandle.IsInvalid) Then
+                    AndAlso Not (hidHandle.IsInvalid) AndAlso Not hidHandle.IsClosed Then
             Return True
         Else
             Return False

@@ -40,6 +40,10 @@ Public Class BusyLightTests
         PlugLamp()
         Assert.True(b.Connect())
         Assert.True(b.IsConnected())
+        ' The lamp's stream stops taking writes (unplugged): the next write disconnects, and the lamp is looked for again.
+        CType(GetType(BusyLight).GetField("fileStreamdevicedata", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(b), FileStream).Close()
+        b.SetColor(Color.Red)
+        Assert.False(b.IsConnected())
     End Sub
 
     <Fact>
