@@ -691,10 +691,10 @@ EndErrorHandler:
         End If
         Dim s As String
         s = readStream.ReadToEnd()
+        sResp = CInt(Resp.StatusCode)
         readStream.Close()
         receiveStream.Close()
         Resp.Close()
-        sResp = CInt(Resp.StatusCode)
 
         Return s
 
