@@ -38,9 +38,10 @@ namespace Rallato.Shared.Nondb.PaintType
 
 			try
 			{
-				// The bitmap is cloned so this record owns its own copy, separate from the one
-				// ReadData returned.
-				m_data = (Bitmap)myUtil.ReadData(m_toothImageId,m_paintId, mask1 , mask2 , mask3, ref m_file).Clone();
+				// The bitmap is cloned so this record owns its own copy; the one ReadData returned
+				// is disposed.
+				using (Bitmap read = myUtil.ReadData(m_toothImageId,m_paintId, mask1 , mask2 , mask3, ref m_file))
+					m_data = (Bitmap)read.Clone();
 				// DataSize acts as a status marker: 32767 on success, and on failure 0x8000, which
 				// as a short is -32768.
 				m_dataSize = 32767;

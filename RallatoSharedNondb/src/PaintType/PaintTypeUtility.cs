@@ -66,7 +66,7 @@ namespace Rallato.Shared.Nondb.PaintType
 		{
 			// Double-checked locking: the volatile field lets the first check skip the lock once
 			// set, and the second check stops two threads that both saw null from each creating an
-			// instance.
+			// instance. The field is set last, so a thread that skips the lock finds the tables set.
 			get
 			{
 				if (m_instance == null)
@@ -75,7 +75,6 @@ namespace Rallato.Shared.Nondb.PaintType
 					{
 						if (m_instance == null)
 						{
-							m_instance = new PaintTypeUtility();
 							// The shared code tables and the temporary-bitmap list are set up only
 							// here, so every member that uses them must be reached through
 							// Instance first.
@@ -83,6 +82,7 @@ namespace Rallato.Shared.Nondb.PaintType
 							m_tCodes = TeethCodes.Instance;
 							m_pCodes = PaintTypeCodes.Instance;
 							m_temporaryBitmaps = new ArrayList();
+							m_instance = new PaintTypeUtility();
 						}
 					}
 				}
