@@ -155,6 +155,15 @@ public class ValtaNixCommonTests : IDisposable
         Assert.Equal(new[] { 1 }, john.FutureAppointments.Select(a => a.Appointment_id));
         Assert.Equal(1, dp.GetPatientByID(2).Guarantor.PatID);
         Assert.Same(john, john.Guarantor);
+
+        john.LoadByID(3);
+        Assert.Equal("Jones, Bob ", john.FormatName_LFMP);
+        Assert.Null(john.SecondaryProvider);
+        Assert.Null(john.EmployedBy);
+        Assert.Equal(0, john.NextApptID);
+        Scalar("insert into admin.v_Appointment (Appointment_date, Start_hour, Start_minute, Patient_id, Patient_guid) values (curdate(), 23, 59, 3, 'PAT-0003')");
+        try { Assert.Single(john.FutureAppointments); }
+        finally { Scalar("delete from admin.v_Appointment where Patient_id = 3"); }
     }
 
     [Fact]

@@ -18,8 +18,8 @@ namespace ValtaNix.Common.Classes
     class Patient : IRallatoPatient
     {
         /// <summary>
-        /// Set by the constructor or replaced by LoadByID or LoadByGuid. Replacing it leaves the
-        /// cached related objects from the earlier patient in place.
+        /// Set by the constructor or replaced by LoadByID or LoadByGuid. Replacing it clears the
+        /// cached related objects of the earlier patient.
         /// </summary>
         private v_Patient _patient;
 
@@ -614,7 +614,7 @@ namespace ValtaNix.Common.Classes
         }
 
         /// <summary>
-        /// Runs a new query on every read and is not cached. The cutoff is DateTime.Now, so earlier
+        /// Runs a new query on every read and is not cached. The cutoff is today's date, so earlier
         /// appointments on the current day are still returned when the stored date has no time
         /// part.
         /// </summary>
@@ -630,7 +630,7 @@ namespace ValtaNix.Common.Classes
                 sql += " where appointment_date >= ? and patient_id = ?";
 
                 SPParamTuple[] param = new SPParamTuple[2];
-                param[0] = new SPParamTuple("@appointment_date", DateTime.Now);
+                param[0] = new SPParamTuple("@appointment_date", DateTime.Today);
                 param[1] = new SPParamTuple("@patient_id", this.PatID);
 
                 Rallato.Persist.EntityCollection<v_Appointment> appts = _connection.ExecuteSQLQuerySelect<v_Appointment>(sql, param);
@@ -743,18 +743,28 @@ namespace ValtaNix.Common.Classes
         }
 
         /// <summary>
-        /// Replaces only the patient record. Cached next appointment, provider, insurance and
-        /// employer values keep their old contents.
+        /// Replaces the patient record and clears the cached next appointment, provider, insurance
+        /// and employer values, so they are read again for the new patient.
         /// </summary>
         public void LoadByID(int ID)
         {
             _patient = new v_Patient(ID);
+            ClearCachedValues();
         }
 
         public void LoadByGuid(string GUID)
         {
             _patient = new v_Patient(GUID);
+            ClearCachedValues();
+        }
 
+        private void ClearCachedValues()
+        {
+            _nextApptID = 0;
+            _nextappt = null;
+            _prov1 = _prov2 = null;
+            _pri_dental_ins = _sec_dental_ins = _pri_medical_ins = _sec_medical_ins = null;
+            _employer = null;
         }
 
         public Patient(v_Patient rec)
@@ -779,13 +789,13 @@ namespace ValtaNix.Common.Classes
         }
 
         /// <summary>
-        /// Throws if PreferredName is null, because Length is read without a null check.
+        /// A null or empty PreferredName gives FormatName_LFM alone.
         /// </summary>
         public string FormatName_LFMP
         {
             get
             {
-                if (PreferredName.Length > 0)
+                if (!String.IsNullOrEmpty(PreferredName))
                 {
                     return String.Format("{0} ({1})", FormatName_LFM, PreferredName);
                 }

@@ -23,7 +23,7 @@ VALUES (1, 'PAT-0001', 'John', 'Smith', 'A', 'Jack', '1980-03-14', 1, 0, 1, 'PAT
         '12 Elm St', 'Springfield', 'IL', '62704', '217-555-0111', 'john@example.com', 'C001', 'Prefers mornings'),
        (2, 'PAT-0002', 'Mary', 'Smith', '', '', '2010-07-01', 2, 0, 1, 'PAT-0001', 'ORTHO1', 'Omar', 'Reyes', '', 0, 0, 0,
         '12 Elm St', 'Springfield', 'IL', '62704', '217-555-0111', '', 'C002', NULL),
-       (3, 'PAT-0003', 'Bob', 'Jones', '', '', '1955-11-30', 1, 1, 3, 'PAT-0003', 'DENTIST', 'Jane', 'Doe', '', 0, 0, 0,
+       (3, 'PAT-0003', 'Bob', 'Jones', '', NULL, '1955-11-30', 1, 1, 3, 'PAT-0003', 'DENTIST', 'Jane', 'Doe', '', 0, 0, 0,
         '9 Oak Ave', 'Springfield', 'IL', '62702', '217-555-0122', '', 'C003', NULL);
 INSERT INTO v_Referral (Ref_id, Ref_type, First_name, Last_name, Mi, Specialty_id, Phone, Email_address1, Note)
 VALUES (1, 1, 'Alan', 'Grey', '', 2, '217-555-0190', 'grey@example.com', 'Ortho referrals'), (2, 0, 'Bob', 'Jones', '', 1, '217-555-0122', '', '');
